@@ -1,0 +1,305 @@
+''' <summary>
+''' Register set saved as 31 semicolon-separated fields. The three six-slot arrays are indexed by
+''' RegisterIndex.
+''' </summary>
+Public Class DeviceRegisters
+    Private _offset As Cell
+    Private _scale As Cell
+    Private _limit As Cell
+    Private _mode As Cell
+    Private _speed As Cell
+    Private _range As Cell
+    Private _enabled As Cell
+    Private _timeout As Cell
+    Private _retries As Cell
+    Private _delay As Cell
+    Private _values() As Cell
+    Private _primary() As Cell
+    Private _secondary() As Cell
+    Private _active As Cell
+    Private _threshold As Cell
+    Private _marker As Cell
+    ''' <summary>
+    ''' Every Integer getter here uses CInt, which throws OverflowException if the stored value is
+    ''' outside Integer range.
+    ''' </summary>
+    Public Property Offset As Integer
+        Get
+            Return CInt(_offset.aha())
+        End Get
+        Set(value As Integer)
+            _offset.ahb(value)
+        End Set
+    End Property
+    Public Property Scale As Integer
+        Get
+            Return CInt(_scale.aha())
+        End Get
+        Set(value As Integer)
+            _scale.ahb(value)
+        End Set
+    End Property
+    Public ReadOnly Property Limit As Integer
+        Get
+            Return CInt(_limit.aha())
+        End Get
+    End Property
+    Public Property Mode As Integer
+        Get
+            Return CInt(_mode.aha())
+        End Get
+        Set(value As Integer)
+            _mode.ahb(value)
+        End Set
+    End Property
+    Public Property Speed As Integer
+        Get
+            Return CInt(_speed.aha())
+        End Get
+        Set(value As Integer)
+            _speed.ahb(value)
+        End Set
+    End Property
+    Public Property Range As Integer
+        Get
+            Return CInt(_range.aha())
+        End Get
+        Set(value As Integer)
+            _range.ahb(value)
+        End Set
+    End Property
+    ''' <summary>
+    ''' Only a stored 1 reads as True. Any other value, such as 2, reads as False.
+    ''' </summary>
+    Public Property Enabled As Boolean
+        Get
+            If _enabled.aha() = 1L Then
+                Return True
+            Else
+                Return False
+            End If
+        End Get
+        Set(value As Boolean)
+            If value Then
+                _enabled.ahb(1L)
+            Else
+                _enabled.ahb(0L)
+            End If
+        End Set
+    End Property
+    ''' <summary>
+    ''' Same rule as Enabled: only a stored 1 reads as True.
+    ''' </summary>
+    Public Property Active As Boolean
+        Get
+            If _active.aha() = 1L Then
+                Return True
+            Else
+                Return False
+            End If
+        End Get
+        Set(value As Boolean)
+            If value Then
+                _active.ahb(1L)
+            Else
+                _active.ahb(0L)
+            End If
+        End Set
+    End Property
+    Public Property Threshold As Integer
+        Get
+            Return CInt(_threshold.aha())
+        End Get
+        Set(value As Integer)
+            _threshold.ahb(value)
+        End Set
+    End Property
+    Public Property Timeout As Integer
+        Get
+            Return CInt(_timeout.aha())
+        End Get
+        Set(value As Integer)
+            _timeout.ahb(value)
+        End Set
+    End Property
+    Public Property Retries As Integer
+        Get
+            Return CInt(_retries.aha())
+        End Get
+        Set(value As Integer)
+            _retries.ahb(value)
+        End Set
+    End Property
+    Public Property Delay As Integer
+        Get
+            Return CInt(_delay.aha())
+        End Get
+        Set(value As Integer)
+            _delay.ahb(value)
+        End Set
+    End Property
+    ''' <summary>
+    ''' RegisterIndex can hold any Integer. A value outside 0 to 5 throws IndexOutOfRangeException.
+    ''' </summary>
+    Default Public Property Item(index As RegisterIndex) As Integer
+        Get
+            Return CInt(_values(index).aha())
+        End Get
+        Set(value As Integer)
+            _values(index).ahb(value)
+        End Set
+    End Property
+    Public Sub Pulse(index As RegisterIndex)
+        _primary(index).agy(1L)
+    End Sub
+    Public Function ReadPrimary(index As RegisterIndex) As Integer
+        Return CInt(_primary(index).aha())
+    End Function
+    Public Sub WriteSecondary(index As RegisterIndex, value As Integer)
+        _secondary(index).ahb(value)
+    End Sub
+    Public Function ReadSecondary(index As RegisterIndex) As Integer
+        Return CInt(_secondary(index).aha())
+    End Function
+    Public Property Marker As Integer
+        Get
+            Return CInt(_marker.aha())
+        End Get
+        Set(value As Integer)
+            _marker.ahb(value)
+        End Set
+    End Property
+    Public Sub ForceMarker(amount As Integer)
+        _marker.agz(amount)
+    End Sub
+    Public Sub PreloadLimit(amount As Integer)
+        _limit.agy(amount)
+    End Sub
+    Public Sub ForceLimit(amount As Integer)
+        _limit.agz(amount)
+    End Sub
+    ''' <summary>
+    ''' Every cell, including each array slot, starts at 0 with the same owner.
+    ''' </summary>
+    Private Sub Init(ByRef owner As String)
+        _offset = New Cell(owner, 0L, "")
+        _scale = New Cell(owner, 0L, "")
+        _limit = New Cell(owner, 0L, "")
+        _mode = New Cell(owner, 0L, "")
+        _speed = New Cell(owner, 0L, "")
+        _range = New Cell(owner, 0L, "")
+        _enabled = New Cell(owner, 0L, "")
+        _timeout = New Cell(owner, 0L, "")
+        _retries = New Cell(owner, 0L, "")
+        _delay = New Cell(owner, 0L, "")
+        _active = New Cell(owner, 0L, "")
+        _threshold = New Cell(owner, 0L, "")
+        Dim i As Integer = 0
+
+        ' This runs six times, 0 to 5, matching the ReDim bounds in both constructors.
+        Do While i <= 5
+
+            _primary(i) = New Cell(owner, 0L, "")
+            _secondary(i) = New Cell(owner, 0L, "")
+            _values(i) = New Cell(owner, 0L, "")
+
+            i = i + 1
+        Loop
+        _marker = New Cell(owner, 0L, "")
+        ' This is set only after _limit exists. In the restore constructor it runs before the
+        ' saved limit is written.
+        _limit.gaa = 100L
+    End Sub
+    Public Sub New(ByRef owner As String)
+        ' The arrays must be sized before Init fills indices 0 to 5, or Init throws
+        ' NullReferenceException.
+        ReDim _values(5)
+        ReDim _primary(5)
+        ReDim _secondary(5)
+        Init(owner)
+    End Sub
+    ''' <summary>
+    ''' Layout: fields 0 to 9 are scalars, 10 to 27 are slot triples, then 28 active, 29 threshold,
+    ''' 30 marker.
+    ''' </summary>
+    Public Function Serialize() As String
+        Dim parts(31) As String
+        parts(0) = CStr(_offset.aha())
+        parts(1) = CStr(_scale.aha())
+        parts(2) = CStr(_limit.aha())
+        parts(3) = CStr(_mode.aha())
+        parts(4) = CStr(_speed.aha())
+        parts(5) = CStr(_range.aha())
+        parts(6) = CStr(_enabled.aha())
+        parts(7) = CStr(_timeout.aha())
+        parts(8) = CStr(_retries.aha())
+        parts(9) = CStr(_delay.aha())
+        Dim i As Integer = 0
+        ' Slot i uses fields 10+3i for primary, 11+3i for secondary and 12+3i for values. Slot 2
+        ' uses 16, 17 and 18; slot 5 uses 25, 26 and 27.
+        Do While i <= 5
+            parts(10 + i * 3) = CStr(_primary(i).aha())
+            parts(11 + i * 3) = CStr(_secondary(i).aha())
+            parts(12 + i * 3) = CStr(_values(i).aha())
+            i += 1
+        Loop
+        parts(28) = CStr(_active.aha())
+        parts(29) = CStr(_threshold.aha())
+        parts(30) = CStr(_marker.aha())
+        Dim result As String = Join(parts, ";")
+        Return result
+    End Function
+    ''' <summary>
+    ''' Needs at least 30 fields, or it throws IndexOutOfRangeException. CInt throws on non-numeric
+    ''' text.
+    ''' </summary>
+    Public Sub New(ByRef owner As String, data As String)
+        ReDim _values(5)
+        ReDim _primary(5)
+        ReDim _secondary(5)
+        ' Init runs before any write, so every cell exists and holds its defaults first.
+        Dim parts = data.Split(New Char() {";"c})
+        Init(owner)
+        _offset.ahb(CInt(parts(0)))
+        _scale.ahb(CInt(parts(1)))
+        _limit.ahb(CInt(parts(2)))
+        _mode.ahb(CInt(parts(3)))
+        _speed.ahb(CInt(parts(4)))
+        _range.ahb(CInt(parts(5)))
+        _enabled.ahb(CInt(parts(6)))
+        _timeout.ahb(CInt(parts(7)))
+        _retries.ahb(CInt(parts(8)))
+        _delay.ahb(CInt(parts(9)))
+        Dim i As Integer = 0
+        ' These reads use the same 10+3i offsets that Serialize writes, so both loops must change
+        ' together.
+        Do While i <= 5
+            _primary(i).ahb(CInt(parts(10 + i * 3)))
+            _secondary(i).ahb(CInt(parts(11 + i * 3)))
+            _values(i).ahb(CInt(parts(12 + i * 3)))
+            i += 1
+        Loop
+        _active.ahb(CInt(parts(28)))
+        _threshold.ahb(CInt(parts(29)))
+        _marker.ahb(30L)
+    End Sub
+    ''' <summary>
+    ''' Only the primary slots are written. Secondary and values keep their contents.
+    ''' </summary>
+    Public Sub LoadSlots(value0 As Integer, value1 As Integer, value2 As Integer, value3 As Integer, value4 As Integer, value5 As Integer)
+        _primary(0).ahb(value0)
+        _primary(1).ahb(value1)
+        _primary(2).ahb(value2)
+        _primary(3).ahb(value3)
+        _primary(4).ahb(value4)
+        _primary(5).ahb(value5)
+    End Sub
+    Public Enum RegisterIndex
+        Slot0 = 0
+        Slot1 = 1
+        Slot2 = 2
+        Slot3 = 3
+        Slot4 = 4
+        Slot5 = 5
+    End Enum
+End Class

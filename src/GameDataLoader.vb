@@ -1,0 +1,548 @@
+Option Explicit On
+Option Strict On
+''' <summary>
+''' Holds eighteen tables parsed from one data file. The collections are never cleared, so
+''' LoadGameData must run only once per instance; a second run re-adds every key and throws on
+''' the first duplicate.
+''' </summary>
+Public Class GameDataLoader
+    Private itemRecords As New Collection
+    Private skillRecords As New Collection
+    Private questRecords As New Collection
+    Private mapRecords As New Collection
+    Private monsterRecords As New Collection
+    Private shopRecords As New Collection
+    Private eventRecords As New Collection
+    Private dialogRecords As New Collection
+    Private characterRecords As New Collection
+    Private terrainRecords As New Collection
+    Private itemEffectRecords As New Collection
+    Private stageRecords As New Collection
+    Private trophyRecords As New Collection
+    Private recipeRecords As New Collection
+    Private zoneRecords As New Collection
+    Private weaponRecords As New Collection
+    Private levelRecords As New Collection
+    Private gridPositionRecords As New Collection
+
+    ''' <summary>
+    ''' Returns True only when the file decodes into exactly 18 sections. Exceptions from
+    ''' parsing a record or from a duplicate key are not caught here. Tables loaded before the
+    ''' failing section stay filled.
+    ''' </summary>
+    Public Function LoadGameData(ByVal key As String) As Boolean
+        Dim loaded As Boolean
+        Dim path As String
+        path = Application.StartupPath & "\Data\krpe2gamedatatrial.yrt"
+        ' When this returns False nothing is read, no message is shown and False is returned.
+        loaded = Screens.Archive.os(path)
+        If loaded = True Then
+            Dim encrypted() As Byte = Screens.Archive.ow(path)
+            Dim sections() As String
+            Dim decoded() As Byte = Helpers.DecodeBytes(encrypted, key)
+            ' The decoded bytes are read as UTF-16 little-endian (Encoding.Unicode), so
+            ' DecodeBytes must produce text in that encoding.
+            Dim text As String = System.Text.Encoding.Unicode.GetString(decoded, 0, decoded.Length)
+            Dim dataText As String = text
+            ' Sections are separated by ';', so no record may contain a ';'. One extra
+            ' separator changes the count and rejects the whole file; a trailing ';' also
+            ' gives 19 parts.
+            sections = dataText.Split(";"c)
+            ' The section index alone decides the table, so this order must match the order of
+            ' sections in the file.
+            If sections.Length = 18 Then
+                LoadItemRecords(sections(0))
+                LoadSkillRecords(sections(1))
+                LoadQuestRecords(sections(2))
+                LoadMapRecords(sections(3))
+                LoadMonsterRecords(sections(4))
+                LoadShopRecords(sections(5))
+                LoadEventRecords(sections(6))
+                LoadDialogRecords(sections(7))
+                LoadCharacterRecords(sections(8))
+                LoadTerrainRecords(sections(9))
+                LoadItemEffectRecords(sections(10))
+                LoadStageRecords(sections(11))
+                LoadTrophyRecords(sections(12))
+                LoadRecipeRecords(sections(13))
+                LoadZoneRecords(sections(14))
+                LoadWeaponRecords(sections(15))
+                LoadLevelRecords(sections(16))
+                LoadGridPositionRecords(sections(17))
+            Else
+                ' A wrong section count is treated as a failed decode: the user sees this
+                ' message and False is returned.
+                MsgBox("ゲームデータを正常に復号できませんでした")
+                loaded = False
+            End If
+        End If
+        Return loaded
+    End Function
+    ''' <summary>
+    ''' Every loader below works the same way. CRLF becomes CR and the text is split on CR, so a
+    ''' bare LF does not end a line. Empty lines, such as a trailing line break, are skipped,
+    ''' but a line of only spaces is parsed.
+    ''' </summary>
+    Private Sub LoadItemRecords(ByVal data As String)
+        Dim normalized As String = data.Replace(vbCrLf, vbCr)
+        Dim lines() As String
+        lines = normalized.Split(CChar(vbCr))
+        For i As Integer = 0 To lines.Count - 1
+            If lines(i) <> "" Then
+                Dim record As New ShipDefinition
+                record.Parse(lines(i))
+                ' The key is "ID" plus the record's Id, so Id 12 gives "ID12". A repeated Id
+                ' throws ArgumentException and stops the load.
+                itemRecords.Add(record, "ID" & record.Id)
+                record = Nothing
+            End If
+        Next
+    End Sub
+    Private Sub LoadSkillRecords(ByVal data As String)
+        Dim normalized As String = data.Replace(vbCrLf, vbCr)
+        Dim lines() As String
+        lines = normalized.Split(CChar(vbCr))
+        For i As Integer = 0 To lines.Count - 1
+            If lines(i) <> "" Then
+                Dim record As New ScoreTriple
+                record.Parse(lines(i))
+                ' Stored without a key, so these records can be reached only by 1-based
+                ' position or by enumeration.
+                skillRecords.Add(record)
+                record = Nothing
+            End If
+        Next
+    End Sub
+    Private Sub LoadQuestRecords(ByVal data As String)
+        Dim normalized As String = data.Replace(vbCrLf, vbCr)
+        Dim lines() As String
+        lines = normalized.Split(CChar(vbCr))
+        For i As Integer = 0 To lines.Count - 1
+            If lines(i) <> "" Then
+                Dim record As New ItemSlot
+                record.Parse(lines(i))
+                ' Keyed by SlotIndex, which GetQuest takes as its id.
+                questRecords.Add(record, "ID" & record.SlotIndex)
+                record = Nothing
+            End If
+        Next
+    End Sub
+    Private Sub LoadMapRecords(ByVal data As String)
+        Dim normalized As String = data.Replace(vbCrLf, vbCr)
+        Dim lines() As String
+        lines = normalized.Split(CChar(vbCr))
+        For i As Integer = 0 To lines.Count - 1
+            If lines(i) <> "" Then
+                Dim record As New RangeRecord
+                record.Parse(lines(i))
+                mapRecords.Add(record, "ID" & record.Id)
+                record = Nothing
+            End If
+        Next
+    End Sub
+    Private Sub LoadMonsterRecords(ByVal data As String)
+        Dim normalized As String = data.Replace(vbCrLf, vbCr)
+        Dim lines() As String
+        lines = normalized.Split(CChar(vbCr))
+        For i As Integer = 0 To lines.Count - 1
+            If lines(i) <> "" Then
+                Dim record As New ItemRecord
+                record.Parse(lines(i))
+                monsterRecords.Add(record, "ID" & record.Id)
+                record = Nothing
+            End If
+        Next
+    End Sub
+    Private Sub LoadShopRecords(ByVal data As String)
+        Dim normalized As String = data.Replace(vbCrLf, vbCr)
+        Dim lines() As String
+        lines = normalized.Split(CChar(vbCr))
+        For i As Integer = 0 To lines.Count - 1
+            If lines(i) <> "" Then
+                Dim record As New MixedRecord
+                record.Parse(lines(i))
+                ' Keyed by Code, which GetShop takes as its id.
+                shopRecords.Add(record, "ID" & record.Code)
+                record = Nothing
+            End If
+        Next
+    End Sub
+    Private Sub LoadEventRecords(ByVal data As String)
+        Dim normalized As String = data.Replace(vbCrLf, vbCr)
+        Dim lines() As String
+        lines = normalized.Split(CChar(vbCr))
+        For i As Integer = 0 To lines.Count - 1
+            If lines(i) <> "" Then
+                Dim record As New Pair
+                record.ParseLine(lines(i))
+                ' Keyed by Index, which GetEvent takes as its id.
+                eventRecords.Add(record, "ID" & record.Index)
+                record = Nothing
+            End If
+        Next
+    End Sub
+    Private Sub LoadDialogRecords(ByVal data As String)
+        Dim normalized As String = data.Replace(vbCrLf, vbCr)
+        Dim lines() As String
+        lines = normalized.Split(CChar(vbCr))
+        For i As Integer = 0 To lines.Count - 1
+            If lines(i) <> "" Then
+                Dim record As New ShortRecord
+                record.Parse(lines(i))
+                ' Keyed by Code, which GetDialog takes as its id.
+                dialogRecords.Add(record, "ID" & record.Code)
+                record = Nothing
+            End If
+        Next
+    End Sub
+    Private Sub LoadCharacterRecords(ByVal data As String)
+        Dim normalized As String = data.Replace(vbCrLf, vbCr)
+        Dim lines() As String
+        lines = normalized.Split(CChar(vbCr))
+        For i As Integer = 0 To lines.Count - 1
+            If lines(i) <> "" Then
+                Dim record As New PairRecord
+                record.Parse(lines(i))
+                characterRecords.Add(record, "ID" & record.Id)
+                record = Nothing
+            End If
+        Next
+    End Sub
+    Private Sub LoadTerrainRecords(ByVal data As String)
+        Dim normalized As String = data.Replace(vbCrLf, vbCr)
+        Dim lines() As String
+        lines = normalized.Split(CChar(vbCr))
+        For i As Integer = 0 To lines.Count - 1
+            If lines(i) <> "" Then
+                Dim record As New Ratings
+                record.Parse(lines(i))
+                ' Stored without a key; reachable only by position or enumeration.
+                terrainRecords.Add(record)
+                record = Nothing
+            End If
+        Next
+    End Sub
+    Private Sub LoadItemEffectRecords(ByVal data As String)
+        Dim normalized As String = data.Replace(vbCrLf, vbCr)
+        Dim lines() As String
+        lines = normalized.Split(CChar(vbCr))
+        For i As Integer = 0 To lines.Count - 1
+            If lines(i) <> "" Then
+                Dim record As New SingleRecord
+                record.Parse(lines(i))
+                itemEffectRecords.Add(record, "ID" & record.Id)
+                record = Nothing
+            End If
+        Next
+    End Sub
+    Private Sub LoadStageRecords(ByVal data As String)
+        Dim normalized As String = data.Replace(vbCrLf, vbCr)
+        Dim lines() As String
+        lines = normalized.Split(CChar(vbCr))
+        For i As Integer = 0 To lines.Count - 1
+            If lines(i) <> "" Then
+                Dim record As New UnitStats
+                record.Parse(lines(i))
+                stageRecords.Add(record, "ID" & record.Id)
+                record = Nothing
+            End If
+        Next
+    End Sub
+    Private Sub LoadTrophyRecords(ByVal data As String)
+        Dim normalized As String = data.Replace(vbCrLf, vbCr)
+        Dim lines() As String
+        lines = normalized.Split(CChar(vbCr))
+        For i As Integer = 0 To lines.Count - 1
+            If lines(i) <> "" Then
+                Dim record As New NineFieldRecord
+                record.Parse(lines(i))
+                ' Keyed by Value1, which GetTrophy takes as its id. Two rows with the same
+                ' Value1 throw while loading.
+                trophyRecords.Add(record, "ID" & record.Value1)
+                record = Nothing
+            End If
+        Next
+    End Sub
+    Private Sub LoadRecipeRecords(ByVal data As String)
+        Dim normalized As String = data.Replace(vbCrLf, vbCr)
+        Dim lines() As String
+        lines = normalized.Split(CChar(vbCr))
+        For i As Integer = 0 To lines.Count - 1
+            If lines(i) <> "" Then
+                Dim record As New SegmentRecord
+                record.Parse(lines(i))
+                ' Keyed by Ordinal, which GetRecipe takes as its id.
+                recipeRecords.Add(record, "ID" & record.Ordinal)
+                record = Nothing
+            End If
+        Next
+    End Sub
+    Private Sub LoadZoneRecords(ByVal data As String)
+        Dim normalized As String = data.Replace(vbCrLf, vbCr)
+        Dim lines() As String
+        lines = normalized.Split(CChar(vbCr))
+        For i As Integer = 0 To lines.Count - 1
+            If lines(i) <> "" Then
+                Dim record As New Coordinates
+                record.Parse(lines(i))
+                ' Stored without a key; reachable only by position or enumeration.
+                zoneRecords.Add(record)
+                record = Nothing
+            End If
+        Next
+    End Sub
+    Private Sub LoadWeaponRecords(ByVal data As String)
+        Dim normalized As String = data.Replace(vbCrLf, vbCr)
+        Dim lines() As String
+        lines = normalized.Split(CChar(vbCr))
+        For i As Integer = 0 To lines.Count - 1
+            If lines(i) <> "" Then
+                Dim record As New Triple
+                record.Parse(lines(i))
+                ' Keyed by X, so two weapon rows with the same X throw while loading.
+                weaponRecords.Add(record, "ID" & record.X)
+                record = Nothing
+            End If
+        Next
+    End Sub
+    Private Sub LoadLevelRecords(ByVal data As String)
+        Dim normalized As String = data.Replace(vbCrLf, vbCr)
+        Dim lines() As String
+        lines = normalized.Split(CChar(vbCr))
+        For i As Integer = 0 To lines.Count - 1
+            If lines(i) <> "" Then
+                Dim record As New Viewport
+                record.Parse(lines(i))
+                ' Stored without a key; reachable only by position or enumeration.
+                levelRecords.Add(record)
+                record = Nothing
+            End If
+        Next
+    End Sub
+    Private Sub LoadGridPositionRecords(ByVal data As String)
+        Dim normalized As String = data.Replace(vbCrLf, vbCr)
+        Dim lines() As String
+        lines = normalized.Split(CChar(vbCr))
+        For i As Integer = 0 To lines.Count - 1
+            If lines(i) <> "" Then
+                Dim record As New GridPosition
+                record.Parse(lines(i))
+                ' Keyed by X, so two rows with the same X throw while loading, while rows that
+                ' differ only in Y are fine.
+                gridPositionRecords.Add(record, "ID" & record.X)
+                record = Nothing
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Returns the live collection, not a copy. Adding or removing items through it changes
+    ''' what the lookups below find, and the same holds for every getter in this group.
+    ''' </summary>
+    Public Function GetItemRecords() As Collection
+        Dim records As Collection = itemRecords
+        Return records
+    End Function
+    Public Function GetSkillRecords() As Collection
+        Dim records As Collection = skillRecords
+        Return records
+    End Function
+    Public Function GetQuestRecords() As Collection
+        Dim records As Collection = questRecords
+        Return records
+    End Function
+    Public Function GetMapRecords() As Collection
+        Dim records As Collection = mapRecords
+        Return records
+    End Function
+    Public Function GetMonsterRecords() As Collection
+        Dim records As Collection = monsterRecords
+        Return records
+    End Function
+    Public Function GetShopRecords() As Collection
+        Dim records As Collection = shopRecords
+        Return records
+    End Function
+    Public Function GetEventRecords() As Collection
+        Dim records As Collection = eventRecords
+        Return records
+    End Function
+    Public Function GetDialogRecords() As Collection
+        Dim records As Collection = dialogRecords
+        Return records
+    End Function
+    Public Function GetCharacterRecords() As Collection
+        Dim records As Collection = characterRecords
+        Return records
+    End Function
+    Public Function GetTerrainRecords() As Collection
+        Dim records As Collection = terrainRecords
+        Return records
+    End Function
+    Public Function GetItemEffectRecords() As Collection
+        Dim records As Collection = itemEffectRecords
+        Return records
+    End Function
+    Public Function GetStageRecords() As Collection
+        Dim records As Collection = stageRecords
+        Return records
+    End Function
+    Public Function GetTrophyRecords() As Collection
+        Dim records As Collection = trophyRecords
+        Return records
+    End Function
+    Public Function GetRecipeRecords() As Collection
+        Dim records As Collection = recipeRecords
+        Return records
+    End Function
+    Public Function GetZoneRecords() As Collection
+        Dim records As Collection = zoneRecords
+        Return records
+    End Function
+    Public Function GetWeaponRecords() As Collection
+        Dim records As Collection = weaponRecords
+        Return records
+    End Function
+    Public Function GetLevelRecords() As Collection
+        Dim records As Collection = levelRecords
+        Return records
+    End Function
+    Public Function GetGridPositionRecords() As Collection
+        Dim records As Collection = gridPositionRecords
+        Return records
+    End Function
+
+    ''' <summary>
+    ''' A missing key makes the Collection throw, and the catch returns a new blank record
+    ''' instead of Nothing. Any exception, not only a missing key, gives the blank record. Every
+    ''' lookup below works the same way.
+    ''' </summary>
+    Public Function GetItem(ByVal id As Integer) As ShipDefinition
+        Dim record As ShipDefinition
+        Try
+            ' Collection string keys compare without regard to case, and the id is turned into
+            ' text the same way as when loading, e.g. 7 becomes "ID7".
+            record = CType(itemRecords(CType("ID" & id, String)), ShipDefinition)
+        Catch
+            record = New ShipDefinition
+        End Try
+        Return record
+    End Function
+    Public Function GetQuest(ByVal id As Integer) As ItemSlot
+        Dim record As ItemSlot
+        Try
+            record = CType(questRecords(CType("ID" & id, String)), ItemSlot)
+        Catch
+            record = New ItemSlot
+        End Try
+        Return record
+    End Function
+    Public Function GetMap(ByVal id As Integer) As RangeRecord
+        Dim record As RangeRecord
+        Try
+            record = CType(mapRecords(CType("ID" & id, String)), RangeRecord)
+        Catch
+            record = New RangeRecord
+        End Try
+        Return record
+    End Function
+    Public Function GetMonster(ByVal id As Integer) As ItemRecord
+        Dim record As ItemRecord
+        Try
+            record = CType(monsterRecords(CType("ID" & id, String)), ItemRecord)
+        Catch
+            record = New ItemRecord
+        End Try
+        Return record
+    End Function
+    Public Function GetShop(ByVal id As Integer) As MixedRecord
+        Dim record As MixedRecord
+        Try
+            record = CType(shopRecords(CType("ID" & id, String)), MixedRecord)
+        Catch
+            record = New MixedRecord
+        End Try
+        Return record
+    End Function
+    Public Function GetEvent(ByVal id As Integer) As Pair
+        Dim record As Pair
+        Try
+            record = CType(eventRecords(CType("ID" & id, String)), Pair)
+        Catch
+            record = New Pair
+        End Try
+        Return record
+    End Function
+    Public Function GetDialog(ByVal id As Integer) As ShortRecord
+        Dim record As ShortRecord
+        Try
+            record = CType(dialogRecords(CType("ID" & id, String)), ShortRecord)
+        Catch
+            record = New ShortRecord
+        End Try
+        Return record
+    End Function
+    Public Function GetCharacter(ByVal id As Integer) As PairRecord
+        Dim record As PairRecord
+        Try
+            record = CType(characterRecords(CType("ID" & id, String)), PairRecord)
+        Catch
+            record = New PairRecord
+        End Try
+        Return record
+    End Function
+    Public Function GetItemEffect(ByVal id As Integer) As SingleRecord
+        Dim record As SingleRecord
+        Try
+            record = CType(itemEffectRecords(CType("ID" & id, String)), SingleRecord)
+        Catch
+            record = New SingleRecord
+        End Try
+        Return record
+    End Function
+    Public Function GetStage(ByVal id As Integer) As UnitStats
+        Dim record As UnitStats
+        Try
+            record = CType(stageRecords(CType("ID" & id, String)), UnitStats)
+        Catch
+            record = New UnitStats
+        End Try
+        Return record
+    End Function
+    Public Function GetTrophy(ByVal id As Integer) As NineFieldRecord
+        Dim record As NineFieldRecord
+        Try
+            record = CType(trophyRecords(CType("ID" & id, String)), NineFieldRecord)
+        Catch
+            record = New NineFieldRecord
+        End Try
+        Return record
+    End Function
+    Public Function GetRecipe(ByVal id As Integer) As SegmentRecord
+        Dim record As SegmentRecord
+        Try
+            record = CType(recipeRecords(CType("ID" & id, String)), SegmentRecord)
+        Catch
+            record = New SegmentRecord
+        End Try
+        Return record
+    End Function
+    Public Function GetWeapon(ByVal id As Integer) As Triple
+        Dim record As Triple
+        Try
+            record = CType(weaponRecords(CType("ID" & id, String)), Triple)
+        Catch
+            record = New Triple
+        End Try
+        Return record
+    End Function
+    Public Function GetGridPosition(ByVal id As Integer) As GridPosition
+        Dim record As GridPosition
+        Try
+            record = CType(gridPositionRecords(CType("ID" & id, String)), GridPosition)
+        Catch
+            record = New GridPosition
+        End Try
+        Return record
+    End Function
+End Class

@@ -1,0 +1,146 @@
+Partial Public Class ItemRecord2
+
+    Private _label As String
+    Public Property Label() As String
+        Get
+            Return _label
+        End Get
+        Set(ByVal value As String)
+            _label = value
+        End Set
+    End Property
+
+    Private _description As String
+    Public Property Description() As String
+        Get
+            Return _description
+        End Get
+        Set(ByVal value As String)
+            _description = value
+        End Set
+    End Property
+
+    Private _weight As Cell
+    Public Property Weight() As Integer
+        Get
+            Return _weight.aha
+        End Get
+        Set(ByVal value As Integer)
+            _weight.ahb(value)
+        End Set
+    End Property
+
+    Private _price As Cell
+    Public Property Price() As Integer
+        Get
+            Return _price.aha
+        End Get
+        Set(ByVal value As Integer)
+            _price.ahb(value)
+        End Set
+    End Property
+
+    Private _durability As Cell
+    Public Property Durability() As Integer
+        Get
+            Return _durability.aha
+        End Get
+        Set(ByVal value As Integer)
+            _durability.ahb(value)
+        End Set
+    End Property
+
+    Private _tag As String
+    Public Property Tag() As String
+        Get
+            Return _tag
+        End Get
+        Set(ByVal value As String)
+            _tag = value
+        End Set
+    End Property
+
+    Private _slots As Cell
+    Public Property Slots() As Integer
+        Get
+            Return _slots.aha
+        End Get
+        Set(ByVal value As Integer)
+            _slots.ahb(value)
+        End Set
+    End Property
+
+    Private _rarity As Cell
+    Public Property Rarity() As Integer
+        Get
+            Return _rarity.aha
+        End Get
+        Set(ByVal value As Integer)
+            _rarity.ahb(value)
+        End Set
+    End Property
+
+    Private _tier As Cell
+    Public Property Tier() As Integer
+        Get
+            Return _tier.aha
+        End Get
+        Set(ByVal value As Integer)
+            _tier.ahb(value)
+        End Set
+    End Property
+
+    Private _quantity As Cell
+    Public Property Quantity() As Integer
+        Get
+            Return _quantity.aha
+        End Get
+        Set(ByVal value As Integer)
+            _quantity.ahb(value)
+        End Set
+    End Property
+
+    Public Sub New(ByRef key As String)
+        ' The same key goes to fgb in both constructors.
+        fgb(key)
+    End Sub
+    ''' <summary>
+    ''' Ten fields, indices 0 to 9, joined with ";". The loading constructor reads the same indices,
+    ''' so field order must change in both places together. Label, Description and Tag must not
+    ''' contain a semicolon, or later fields shift on load.
+    ''' </summary>
+    Public Function Serialize() As String
+        Dim parts(9) As String
+        parts(0) = _label
+        parts(1) = _description
+        parts(2) = _weight.aha
+        parts(3) = _price.aha
+        parts(4) = _durability.aha
+        parts(5) = _tag
+        parts(6) = _slots.aha
+        parts(7) = _rarity.aha
+        parts(8) = _tier.aha
+        parts(9) = _quantity.aha
+        Dim line As String = Join(parts, ";")
+        Return line
+    End Function
+    '********************************************************************************
+    Public Sub New(ByRef key As String, ByVal data As String)
+        ' A line with fewer than ten fields throws IndexOutOfRangeException when the missing index
+        ' is read. By then fgb and the earlier assignments have already run. Extra fields are
+        ' ignored.
+        Dim parts As String() = data.Split(";")
+        ' fgb(key) runs before any ahb call, as in the one-argument constructor.
+        fgb(key)
+        _label = parts(0)
+        _description = parts(1)
+        _weight.ahb(parts(2))
+        _price.ahb(parts(3))
+        _durability.ahb(parts(4))
+        _tag = parts(5)
+        _slots.ahb(parts(6))
+        _rarity.ahb(parts(7))
+        _tier.ahb(parts(8))
+        _quantity.ahb(parts(9))
+    End Sub
+End Class

@@ -1,0 +1,66 @@
+Partial Public Class QuadBlock
+    ''' <summary>
+    ''' Four numeric cells saved in the order first;second;third;fourth, for example "3;0;12;7".
+    ''' </summary>
+    Private _first As Cell
+    Public Property First As Integer
+        Get
+            Return CInt(_first.aha())
+        End Get
+        Set(value As Integer)
+            _first.ahb(value)
+        End Set
+    End Property
+    Private _second As Cell
+    Public Property Second As Integer
+        Get
+            Return CInt(_second.aha())
+        End Get
+        Set(value As Integer)
+            _second.ahb(value)
+        End Set
+    End Property
+    Private _third As Cell
+    Public Property Third As Integer
+        Get
+            Return CInt(_third.aha())
+        End Get
+        Set(value As Integer)
+            _third.ahb(value)
+        End Set
+    End Property
+    Private _fourth As Cell
+    Public Property Fourth As Integer
+        Get
+            Return CInt(_fourth.aha())
+        End Get
+        Set(value As Integer)
+            _fourth.ahb(value)
+        End Set
+    End Property
+    Public Sub New(ByRef owner As String)
+        ' ekt must have created _first to _fourth before any property is read.
+        ekt(owner)
+    End Sub
+    Public Function Serialize() As String
+        Dim parts(3) As String
+        parts(0) = CStr(_first.aha())
+        parts(1) = CStr(_second.aha())
+        parts(2) = CStr(_third.aha())
+        parts(3) = CStr(_fourth.aha())
+        Dim result As String = Join(parts, ";")
+        Return result
+    End Function
+    ''' <summary>
+    ''' Needs at least four numeric fields in Serialize order, and extra fields are ignored.
+    ''' </summary>
+    Public Sub New(ByRef owner As String, data As String)
+        Dim parts = data.Split(New Char() {";"c})
+        ' This runs before the writes below, which need all four cells to exist.
+        ekt(owner)
+        _first.ahb(CInt(parts(0)))
+        _second.ahb(CInt(parts(1)))
+        _third.ahb(CInt(parts(2)))
+        _fourth.ahb(CInt(parts(3)))
+    End Sub
+End Class

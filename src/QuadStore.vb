@@ -1,0 +1,78 @@
+''' <summary>
+''' Four numeric cells saved in the order first;second;third;fourth, for example "5;0;12;7".
+''' </summary>
+Public Class QuadStore
+
+    Private _first As Cell
+    Public Property First As Integer
+        Get
+            Return CInt(_first.aha())
+        End Get
+        Set(value As Integer)
+            _first.ahb(value)
+        End Set
+    End Property
+    Private _second As Cell
+    Public Property Second As Integer
+        Get
+            Return CInt(_second.aha())
+        End Get
+        Set(value As Integer)
+            _second.ahb(value)
+        End Set
+    End Property
+    Private _third As Cell
+    Public Property Third As Integer
+        Get
+            Return CInt(_third.aha())
+        End Get
+        Set(value As Integer)
+            _third.ahb(value)
+        End Set
+    End Property
+    Private _fourth As Cell
+    Public Property Fourth As Integer
+        Get
+            Return CInt(_fourth.aha())
+        End Get
+        Set(value As Integer)
+            _fourth.ahb(value)
+        End Set
+    End Property
+    ''' <summary>
+    ''' Both constructors call this before touching any cell. Each cell starts at 0.
+    ''' </summary>
+    Private Sub Init(ByRef owner As String)
+        _first = New Cell(owner, 0L, "")
+        _second = New Cell(owner, 0L, "")
+        _third = New Cell(owner, 0L, "")
+        _fourth = New Cell(owner, 0L, "")
+    End Sub
+    Public Sub New(ByRef owner As String)
+        Init(owner)
+    End Sub
+    ''' <summary>
+    ''' The field order here must match the restore constructor. Both use positions 0 to 3.
+    ''' </summary>
+    Public Function Serialize() As String
+        Dim parts(3) As String
+        parts(0) = CStr(_first.aha())
+        parts(1) = CStr(_second.aha())
+        parts(2) = CStr(_third.aha())
+        parts(3) = CStr(_fourth.aha())
+        Dim result As String = Join(parts, ";")
+        Return result
+    End Function
+    ''' <summary>
+    ''' Fewer than four fields throws IndexOutOfRangeException, and CInt throws on non-numeric text.
+    ''' Init runs first, so the saved values replace the zero defaults.
+    ''' </summary>
+    Public Sub New(ByRef owner As String, data As String)
+        Dim parts = data.Split(New Char() {";"c})
+        Init(owner)
+        _first.ahb(CInt(parts(0)))
+        _second.ahb(CInt(parts(1)))
+        _third.ahb(CInt(parts(2)))
+        _fourth.ahb(CInt(parts(3)))
+    End Sub
+End Class

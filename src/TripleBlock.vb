@@ -1,0 +1,55 @@
+Partial Public Class TripleBlock
+    ''' <summary>
+    ''' Three numeric cells saved in the order first;second;third, for example "4;0;9".
+    ''' </summary>
+    Private _first As Cell
+    Public Property First As Integer
+        Get
+            Return CInt(_first.aha())
+        End Get
+        Set(value As Integer)
+            _first.ahb(value)
+        End Set
+    End Property
+    Private _second As Cell
+    Public Property Second As Integer
+        Get
+            Return CInt(_second.aha())
+        End Get
+        Set(value As Integer)
+            _second.ahb(value)
+        End Set
+    End Property
+    Private _third As Cell
+    Public Property Third As Integer
+        Get
+            Return CInt(_third.aha())
+        End Get
+        Set(value As Integer)
+            _third.ahb(value)
+        End Set
+    End Property
+    Public Sub New(ByRef owner As String)
+        ' elu must have created _first to _third before any property is read.
+        elu(owner)
+    End Sub
+    Public Function Serialize() As String
+        Dim parts(2) As String
+        parts(0) = CStr(_first.aha())
+        parts(1) = CStr(_second.aha())
+        parts(2) = CStr(_third.aha())
+        Dim result As String = Join(parts, ";")
+        Return result
+    End Function
+    ''' <summary>
+    ''' Needs at least three numeric fields in Serialize order. elu runs before the writes so that
+    ''' the cells exist.
+    ''' </summary>
+    Public Sub New(ByRef owner As String, data As String)
+        Dim parts = data.Split(New Char() {";"c})
+        elu(owner)
+        _first.ahb(CInt(parts(0)))
+        _second.ahb(CInt(parts(1)))
+        _third.ahb(CInt(parts(2)))
+    End Sub
+End Class
