@@ -295,6 +295,7 @@ Public Class DeviceRegisters
         _primary(5).ahb(value5)
     End Sub
     Public Enum RegisterIndex
+        None = -1
         Slot0 = 0
         Slot1 = 1
         Slot2 = 2

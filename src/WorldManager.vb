@@ -2888,6 +2888,7 @@ Public Class WorldManager
     End Enum
 
     Public Enum PromotionKind As Integer
+        None = 0
         Sale = 1
         Trend = 2
     End Enum
