@@ -172,6 +172,9 @@ Public Class DeviceRegisters
     Public Sub ForceMarker(amount As Integer)
         _marker.agz(amount)
     End Sub
+    Public Sub AddMarker(amount As Integer)
+        _marker.agy(amount)
+    End Sub
     Public Sub PreloadLimit(amount As Integer)
         _limit.agy(amount)
     End Sub
@@ -250,7 +253,7 @@ Public Class DeviceRegisters
         Return result
     End Function
     ''' <summary>
-    ''' Needs at least 30 fields, or it throws IndexOutOfRangeException. CInt throws on non-numeric
+    ''' Needs at least 31 fields, or it throws IndexOutOfRangeException. CInt throws on non-numeric
     ''' text.
     ''' </summary>
     Public Sub New(ByRef owner As String, data As String)
@@ -281,7 +284,7 @@ Public Class DeviceRegisters
         Loop
         _active.ahb(CInt(parts(28)))
         _threshold.ahb(CInt(parts(29)))
-        _marker.ahb(30L)
+        _marker.ahb(CInt(parts(30)))
     End Sub
     ''' <summary>
     ''' Only the primary slots are written. Secondary and values keep their contents.
@@ -302,5 +305,28 @@ Public Class DeviceRegisters
         Slot3 = 3
         Slot4 = 4
         Slot5 = 5
+        なし = None
+        統率 = Slot0
+        Leadership = Slot0
+        Command = Slot0
+        I統率 = Slot0
+        戦闘 = Slot1
+        Combat = Slot1
+        Fight = Slot1
+        戦闘センス = Slot1
+        Boarding = Slot1
+        I生命 = Slot1
+        観察 = Slot2
+        Sight = Slot2
+        I知恵 = Slot2
+        知略 = Slot3
+        Intellect = Slot3
+        Intelligence = Slot3
+        器用 = Slot4
+        発掘センス = Slot4
+        Navigation = Slot4
+        I気品 = Slot4
+        交渉 = Slot5
+        操作 = Slot5
     End Enum
 End Class

@@ -412,6 +412,10 @@ Partial Public Class ExcavationPanel
         Call cDrawBasicInfoPlaceholder_Click(SelectedSlot)
     End Sub
 
+    Private Sub cExcute_ButtonClick(ByVal ID As String)
+        If CanConfirm Then Call cExcute_excute()
+    End Sub
+
     Private Sub cMap_cItemMko(ByVal nIndex As Integer) Handles cMap.AreaClicked
         If Screens.Islands.CanExploreSpot(Screens.Game.ShipCount, nIndex + 1) Then
             Me.SelectedSlot = nIndex

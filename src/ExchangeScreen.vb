@@ -76,9 +76,9 @@ Public Class ExchangeScreen
                 Dim mCount As Integer = 0
                 Dim pCount As Integer
                 For tnt As Integer = 0 To cList.LastRow
-                    pCount = CInt(cList.GetCellValueByHeader(tnt, "選択"))
+                    pCount = CInt(cList.GetCellValueByHeader(tnt, "交換数"))
                     If pCount > 0 Then
-                        mCount += CInt(cList.GetCellValueByHeader(tnt, "項目")) * pCount
+                        mCount += CInt(cList.GetCellValueByHeader(tnt, "必要AP")) * pCount
                     End If
                 Next
 
@@ -217,10 +217,10 @@ Public Class ExchangeScreen
                     Dim tIsError As Boolean = False
 
                     For tnt As Integer = 0 To cList.LastRow
-                        Dim tpm As Integer = CInt(cList.GetCellValueByHeader(tnt, "選択"))
+                        Dim tpm As Integer = CInt(cList.GetCellValueByHeader(tnt, "交換数"))
                         If tpm > 0 Then
-                            Dim tnum As Integer = CInt(cList.GetCellValueByHeader(tnt, "項目"))
-                            Dim tk As GameState.UpgradeKind = CType(CInt(cList.GetCellValueByHeader(tnt, "項目")), GameState.UpgradeKind)
+                            Dim tnum As Integer = CInt(cList.GetCellValueByHeader(tnt, "ID"))
+                            Dim tk As GameState.UpgradeKind = CType(CInt(cList.GetCellValueByHeader(tnt, "ExpantionType")), GameState.UpgradeKind)
                             Dim tv As Integer = Screens.Game.FindUpgradeValue(tk, tnum) * tpm
                             If tv <= (Screens.Game.Renown) Then
                                 '正常購入した
@@ -261,9 +261,9 @@ Public Class ExchangeScreen
     End Sub
 
     Private Sub cList_アイテムクリック時(ByVal tKey As Integer, ByVal tButtonKey As Integer) Handles cList.RowSelected
-        Dim tcost As Integer = CInt(cList.GetCellValueByHeader(tKey, "選択"))
-        Dim tcount As Integer = CInt(cList.GetCellValueByHeader(tKey, "項目"))
-        Dim tKind As GameState.UpgradeKind = CType(CInt(cList.GetCellValueByHeader(tKey, "項目")), GameState.UpgradeKind)
+        Dim tcost As Integer = CInt(cList.GetCellValueByHeader(tKey, "交換数"))
+        Dim tcount As Integer = CInt(cList.GetCellValueByHeader(tKey, "ID"))
+        Dim tKind As GameState.UpgradeKind = CType(CInt(cList.GetCellValueByHeader(tKey, "ExpantionType")), GameState.UpgradeKind)
 
         Select Case tButtonKey
             Case 3

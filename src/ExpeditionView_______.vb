@@ -433,7 +433,7 @@ Partial Public Class ExpeditionView
     Next
 
     For j As Integer = 0 To 8
-      Map(j) = QFlg(j)
+      Map.area(j) = QFlg(j)
     Next
 
     Screens.DrawHeader(Display, "探検")
@@ -738,6 +738,21 @@ Partial Public Class ExpeditionView
       ImgPos = Screens.Ships.RenderCrewCard(cItemDragged)
       Iconimg = ControlCapture.CreateDragIcon(ImgPos, 2, 56, False)
     End If
+    Dim cr As New Cursor(Iconimg.Handle)
+    Cursor.Current = cr
+
+    'アイコンを削除
+    ControlCapture.DestroyIcon(Iconimg.Handle)
+  End Sub
+
+  '航海士リストからドラッグを開始する
+  Private Sub ItemListRowTargeted(ByVal ID As Integer, ByVal Pic As PictureBox)
+    cItemDragged = CInt(ItemList.GetCellValueByHeader(ID, "ID"))
+    Pic.DoDragDrop("航海士:" & cItemDragged, DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link Or DragDropEffects.Scroll)
+
+    'カーソルを設定する
+    Dim ImgPos As Bitmap = Screens.Ships.RenderCrewCard(cItemDragged)
+    Dim Iconimg As Icon = ControlCapture.CreateDragIcon(ImgPos, 2, 56, False)
     Dim cr As New Cursor(Iconimg.Handle)
     Cursor.Current = cr
 

@@ -386,6 +386,11 @@ Partial Public Class ExplorationPanel
         DrawAreaInfo(areaIndex)
     End Sub
 
+    '確定ボタン（実行できない理由は基底クラスが表示する）
+    Private Sub bxv(ByVal ID As String)
+        If CanConfirm Then FinishExpedition()
+    End Sub
+
     Private Sub EmptyHandler()
 
     End Sub

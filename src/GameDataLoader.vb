@@ -121,7 +121,7 @@ Public Class GameDataLoader
             If lines(i) <> "" Then
                 Dim record As New ItemSlot
                 record.Parse(lines(i))
-                ' Keyed by SlotIndex, which GetQuest takes as its id.
+                ' Keyed by SlotIndex, which GetBonusSlot takes as its id.
                 questRecords.Add(record, "ID" & record.SlotIndex)
                 record = Nothing
             End If
@@ -161,7 +161,7 @@ Public Class GameDataLoader
             If lines(i) <> "" Then
                 Dim record As New MixedRecord
                 record.Parse(lines(i))
-                ' Keyed by Code, which GetShop takes as its id.
+                ' Keyed by Code, which GetCrewInfo takes as its id.
                 shopRecords.Add(record, "ID" & record.Code)
                 record = Nothing
             End If
@@ -175,7 +175,7 @@ Public Class GameDataLoader
             If lines(i) <> "" Then
                 Dim record As New Pair
                 record.ParseLine(lines(i))
-                ' Keyed by Index, which GetEvent takes as its id.
+                ' Keyed by Index, which djp takes as its id.
                 eventRecords.Add(record, "ID" & record.Index)
                 record = Nothing
             End If
@@ -189,7 +189,7 @@ Public Class GameDataLoader
             If lines(i) <> "" Then
                 Dim record As New ShortRecord
                 record.Parse(lines(i))
-                ' Keyed by Code, which GetDialog takes as its id.
+                ' Keyed by Code, which djq takes as its id.
                 dialogRecords.Add(record, "ID" & record.Code)
                 record = Nothing
             End If
@@ -256,7 +256,7 @@ Public Class GameDataLoader
             If lines(i) <> "" Then
                 Dim record As New NineFieldRecord
                 record.Parse(lines(i))
-                ' Keyed by Value1, which GetTrophy takes as its id. Two rows with the same
+                ' Keyed by Value1, which GetGrowthTable takes as its id. Two rows with the same
                 ' Value1 throw while loading.
                 trophyRecords.Add(record, "ID" & record.Value1)
                 record = Nothing
@@ -271,7 +271,7 @@ Public Class GameDataLoader
             If lines(i) <> "" Then
                 Dim record As New SegmentRecord
                 record.Parse(lines(i))
-                ' Keyed by Ordinal, which GetRecipe takes as its id.
+                ' Keyed by Ordinal, which GetGood takes as its id.
                 recipeRecords.Add(record, "ID" & record.Ordinal)
                 record = Nothing
             End If
@@ -339,11 +339,11 @@ Public Class GameDataLoader
     ''' Returns the live collection, not a copy. Adding or removing items through it changes
     ''' what the lookups below find, and the same holds for every getter in this group.
     ''' </summary>
-    Public Function GetItemRecords() As Collection
+    Public Function GetShipDefinitions() As Collection
         Dim records As Collection = itemRecords
         Return records
     End Function
-    Public Function GetSkillRecords() As Collection
+    Public Function GetBonusTable() As Collection
         Dim records As Collection = skillRecords
         Return records
     End Function
@@ -355,27 +355,27 @@ Public Class GameDataLoader
         Dim records As Collection = mapRecords
         Return records
     End Function
-    Public Function GetMonsterRecords() As Collection
+    Public Function GetItems() As Collection
         Dim records As Collection = monsterRecords
         Return records
     End Function
-    Public Function GetShopRecords() As Collection
+    Public Function GetCrewList() As Collection
         Dim records As Collection = shopRecords
         Return records
     End Function
-    Public Function GetEventRecords() As Collection
+    Public Function diy() As Collection
         Dim records As Collection = eventRecords
         Return records
     End Function
-    Public Function GetDialogRecords() As Collection
+    Public Function diz() As Collection
         Dim records As Collection = dialogRecords
         Return records
     End Function
-    Public Function GetCharacterRecords() As Collection
+    Public Function dja() As Collection
         Dim records As Collection = characterRecords
         Return records
     End Function
-    Public Function GetTerrainRecords() As Collection
+    Public Function GetRoutePoints() As Collection
         Dim records As Collection = terrainRecords
         Return records
     End Function
@@ -383,7 +383,7 @@ Public Class GameDataLoader
         Dim records As Collection = itemEffectRecords
         Return records
     End Function
-    Public Function GetStageRecords() As Collection
+    Public Function djd() As Collection
         Dim records As Collection = stageRecords
         Return records
     End Function
@@ -391,11 +391,11 @@ Public Class GameDataLoader
         Dim records As Collection = trophyRecords
         Return records
     End Function
-    Public Function GetRecipeRecords() As Collection
+    Public Function djf() As Collection
         Dim records As Collection = recipeRecords
         Return records
     End Function
-    Public Function GetZoneRecords() As Collection
+    Public Function GetUpgradeTable() As Collection
         Dim records As Collection = zoneRecords
         Return records
     End Function
@@ -403,7 +403,7 @@ Public Class GameDataLoader
         Dim records As Collection = weaponRecords
         Return records
     End Function
-    Public Function GetLevelRecords() As Collection
+    Public Function GetRewardTable() As Collection
         Dim records As Collection = levelRecords
         Return records
     End Function
@@ -417,7 +417,7 @@ Public Class GameDataLoader
     ''' instead of Nothing. Any exception, not only a missing key, gives the blank record. Every
     ''' lookup below works the same way.
     ''' </summary>
-    Public Function GetItem(ByVal id As Integer) As ShipDefinition
+    Public Function GetShipDefinition(ByVal id As Integer) As ShipDefinition
         Dim record As ShipDefinition
         Try
             ' Collection string keys compare without regard to case, and the id is turned into
@@ -428,7 +428,7 @@ Public Class GameDataLoader
         End Try
         Return record
     End Function
-    Public Function GetQuest(ByVal id As Integer) As ItemSlot
+    Public Function GetBonusSlot(ByVal id As Integer) As ItemSlot
         Dim record As ItemSlot
         Try
             record = CType(questRecords(CType("ID" & id, String)), ItemSlot)
@@ -437,7 +437,7 @@ Public Class GameDataLoader
         End Try
         Return record
     End Function
-    Public Function GetMap(ByVal id As Integer) As RangeRecord
+    Public Function GetItemCategory(ByVal id As Integer) As RangeRecord
         Dim record As RangeRecord
         Try
             record = CType(mapRecords(CType("ID" & id, String)), RangeRecord)
@@ -446,7 +446,7 @@ Public Class GameDataLoader
         End Try
         Return record
     End Function
-    Public Function GetMonster(ByVal id As Integer) As ItemRecord
+    Public Function GetShipItem(ByVal id As Integer) As ItemRecord
         Dim record As ItemRecord
         Try
             record = CType(monsterRecords(CType("ID" & id, String)), ItemRecord)
@@ -455,7 +455,7 @@ Public Class GameDataLoader
         End Try
         Return record
     End Function
-    Public Function GetShop(ByVal id As Integer) As MixedRecord
+    Public Function GetCrewInfo(ByVal id As Integer) As MixedRecord
         Dim record As MixedRecord
         Try
             record = CType(shopRecords(CType("ID" & id, String)), MixedRecord)
@@ -464,7 +464,7 @@ Public Class GameDataLoader
         End Try
         Return record
     End Function
-    Public Function GetEvent(ByVal id As Integer) As Pair
+    Public Function djp(ByVal id As Integer) As Pair
         Dim record As Pair
         Try
             record = CType(eventRecords(CType("ID" & id, String)), Pair)
@@ -473,7 +473,7 @@ Public Class GameDataLoader
         End Try
         Return record
     End Function
-    Public Function GetDialog(ByVal id As Integer) As ShortRecord
+    Public Function djq(ByVal id As Integer) As ShortRecord
         Dim record As ShortRecord
         Try
             record = CType(dialogRecords(CType("ID" & id, String)), ShortRecord)
@@ -482,7 +482,7 @@ Public Class GameDataLoader
         End Try
         Return record
     End Function
-    Public Function GetCharacter(ByVal id As Integer) As PairRecord
+    Public Function GetPort(ByVal id As Integer) As PairRecord
         Dim record As PairRecord
         Try
             record = CType(characterRecords(CType("ID" & id, String)), PairRecord)
@@ -491,7 +491,7 @@ Public Class GameDataLoader
         End Try
         Return record
     End Function
-    Public Function GetItemEffect(ByVal id As Integer) As SingleRecord
+    Public Function GetEffect(ByVal id As Integer) As SingleRecord
         Dim record As SingleRecord
         Try
             record = CType(itemEffectRecords(CType("ID" & id, String)), SingleRecord)
@@ -500,7 +500,7 @@ Public Class GameDataLoader
         End Try
         Return record
     End Function
-    Public Function GetStage(ByVal id As Integer) As UnitStats
+    Public Function GetItem(ByVal id As Integer) As UnitStats
         Dim record As UnitStats
         Try
             record = CType(stageRecords(CType("ID" & id, String)), UnitStats)
@@ -509,7 +509,7 @@ Public Class GameDataLoader
         End Try
         Return record
     End Function
-    Public Function GetTrophy(ByVal id As Integer) As NineFieldRecord
+    Public Function GetGrowthTable(ByVal id As Integer) As NineFieldRecord
         Dim record As NineFieldRecord
         Try
             record = CType(trophyRecords(CType("ID" & id, String)), NineFieldRecord)
@@ -518,7 +518,7 @@ Public Class GameDataLoader
         End Try
         Return record
     End Function
-    Public Function GetRecipe(ByVal id As Integer) As SegmentRecord
+    Public Function GetGood(ByVal id As Integer) As SegmentRecord
         Dim record As SegmentRecord
         Try
             record = CType(recipeRecords(CType("ID" & id, String)), SegmentRecord)
@@ -527,7 +527,7 @@ Public Class GameDataLoader
         End Try
         Return record
     End Function
-    Public Function GetWeapon(ByVal id As Integer) As Triple
+    Public Function GetExchangeRate(ByVal id As Integer) As Triple
         Dim record As Triple
         Try
             record = CType(weaponRecords(CType("ID" & id, String)), Triple)
@@ -544,5 +544,69 @@ Public Class GameDataLoader
             record = New GridPosition
         End Try
         Return record
+    End Function
+
+    ''' <summary>
+    ''' The other names under which callers reach the tables above.
+    ''' </summary>
+    Public Function GetIslandKeys() As Collection
+        Return dja()
+    End Function
+    Public Function djk(ByVal id As Integer) As ShipDefinition
+        Return GetShipDefinition(id)
+    End Function
+    Public Function GetShip(ByVal id As Integer) As ShipDefinition
+        Return GetShipDefinition(id)
+    End Function
+    Public Function djn(ByVal id As Integer) As ItemRecord
+        Return GetShipItem(id)
+    End Function
+    Public Function GetMixedRecord(ByVal id As Integer) As MixedRecord
+        Return GetCrewInfo(id)
+    End Function
+    Public Function djo(ByVal id As Integer) As MixedRecord
+        Return GetCrewInfo(id)
+    End Function
+    Public Function GetRecord(ByVal id As Integer) As MixedRecord
+        Return GetCrewInfo(id)
+    End Function
+    Public Function djr(ByVal id As Integer) As PairRecord
+        Return GetPort(id)
+    End Function
+    Public Function GetPosition(ByVal id As Integer) As PairRecord
+        Return GetPort(id)
+    End Function
+    Public Function GetPortLocation(ByVal id As Integer) As PairRecord
+        Return GetPort(id)
+    End Function
+    Public Function GetIslandPosition(ByVal id As Integer) As PairRecord
+        Return GetPort(id)
+    End Function
+    Public Function GetStage(ByVal id As Integer) As UnitStats
+        Return GetItem(id)
+    End Function
+    Public Function GetUnit(ByVal id As Integer) As UnitStats
+        Return GetItem(id)
+    End Function
+    Public Function GetUnitStats(ByVal id As Integer) As UnitStats
+        Return GetItem(id)
+    End Function
+    Public Function GetCrewItem(ByVal id As Integer) As UnitStats
+        Return GetItem(id)
+    End Function
+    Public Function GetGoods(ByVal id As Integer) As UnitStats
+        Return GetItem(id)
+    End Function
+    Public Function djt(ByVal id As Integer) As UnitStats
+        Return GetItem(id)
+    End Function
+    Public Function djv(ByVal id As Integer) As SegmentRecord
+        Return GetGood(id)
+    End Function
+    Public Function GetSegment(ByVal id As Integer) As SegmentRecord
+        Return GetGood(id)
+    End Function
+    Public Function djx(ByVal id As Integer) As GridPosition
+        Return GetGridPosition(id)
     End Function
 End Class

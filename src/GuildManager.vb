@@ -58,6 +58,10 @@ Partial Public Class GuildManager
         Return 品目ID
     End Function
 
+    Public Function GetRival(ByVal 地域ID As Integer) As Integer
+        Return GetBaseItemId(地域ID)
+    End Function
+
     Public Function GetRegionName(ByVal id As RegionId) As String
         Dim 国名文字列 As String = 国名(id)
         Return 国名文字列
@@ -155,7 +159,7 @@ Partial Public Class GuildManager
                     メッセージ = "ギルドポイントが不足しているため、交換を中止しました"
                 End If
             Case ExchangeKind.Equipment
-                Dim 装備 As ItemRecord = Screens.ShipItems.GetItem(番号)
+                Dim 装備 As ItemRecord = Screens.ShipItems.GetShipItem(番号)
                 If GetGuildPoints() >= 装備.Rank * 2 * 数 Then
                     SpendGuildPoints(装備.Rank * 2 * 数)
                     For i As Integer = 1 To 数
@@ -1040,6 +1044,15 @@ Partial Public Class GuildManager
         End Try
     End Sub
 
+    Private Sub HandleDroppedRequest()
+        Try
+            Dim 領地データ As SixteenCounterStore = 依頼達成回数("ID" & 最終更新時刻.GetValue)
+            領地データ.Counter14 += 1
+        Catch ex As Exception
+
+        End Try
+    End Sub
+
     Public Sub RetreatCurrentRequest()
         Try
             Dim 領地データ As SixteenCounterStore = 依頼達成回数("ID" & 最終更新時刻.GetValue)
@@ -1113,6 +1126,10 @@ Partial Public Class GuildManager
                 End If
             End With
         Next
+    End Sub
+
+    Public Sub Reset()
+        RemoveLetterRequests()
     End Sub
 
     Public Function AllTerritoriesRankedFirst() As Boolean
@@ -1246,6 +1263,37 @@ Partial Public Class GuildManager
         SpecialtySales = 7
         DangerReduction = 8
         PirateSubjugation = 9
+        金貨納品 = GoldDelivery
+        DeliverGold = GoldDelivery
+        投資 = GoldDelivery
+        資材納品 = MaterialDelivery
+        DeliverMaterials = MaterialDelivery
+        資材 = MaterialDelivery
+        手紙 = LetterDelivery
+        Letter = LetterDelivery
+        伝達 = LetterDelivery
+        Trend = SpecialtyTrend
+        流行 = SpecialtyTrend
+        Sale = SpecialtyDiscount
+        安売り = SpecialtyDiscount
+        Undercut = SpecialtyDiscount
+        売る = SpecialtyDiscount
+        品物納品 = SpecialtyDelivery
+        DeliverGoods = SpecialtyDelivery
+        納品 = SpecialtyDelivery
+        売上 = SpecialtySales
+        SalesTarget = SpecialtySales
+        売上達成系 = SpecialtySales
+        開拓 = SpecialtySales
+        危険度 = DangerReduction
+        Danger = DangerReduction
+        DangerLevel = DangerReduction
+        Security = DangerReduction
+        治安 = DangerReduction
+        Pirates = PirateSubjugation
+        PirateHunt = PirateSubjugation
+        海賊 = PirateSubjugation
+        討伐 = PirateSubjugation
     End Enum
 
     Public Enum ExchangeKind As Integer
@@ -1256,5 +1304,9 @@ Partial Public Class GuildManager
         Goods = 5
         ShipyardExperience = 6
         Unused = 7
+        造船木製 = Blueprint
+        造船金属 = Blueprint
+        造船速度 = Gold
+        造船耐久 = Materials
     End Enum
 End Class

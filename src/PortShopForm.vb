@@ -427,9 +427,9 @@ Public Class PortShopForm
             If .Visible = True Then
 
                 For cnt = 0 To .LastRow
-                    If IsNumeric(.GetCellValueByHeader(cnt, "")) = True Then
-                        su2 = .GetCellValueByHeader(cnt, "")
-                        su3 = .GetCellValueByHeader(cnt, "")
+                    If IsNumeric(.GetCellValueByHeader(cnt, "売却数")) = True Then
+                        su2 = .GetCellValueByHeader(cnt, "売値")
+                        su3 = .GetCellValueByHeader(cnt, "売却数")
                         su += su2 * su3
                     End If
                 Next
@@ -465,9 +465,9 @@ Public Class PortShopForm
         Helpers.DrawBitmapBorder(bta1, dialogPos, dialogSize, Color.Gold, 1)
         With Me.cItemList
             For cnt = 0 To .LastRow
-                If IsNumeric(.GetCellValueByHeader(cnt, "")) = True Then
-                    Dim n1 As Integer = .GetCellValueByHeader(cnt, "")
-                    Dim n2 As Integer = .GetCellValueByHeader(cnt, "")
+                If IsNumeric(.GetCellValueByHeader(cnt, "売却数")) = True Then
+                    Dim n1 As Integer = .GetCellValueByHeader(cnt, "売却数")
+                    Dim n2 As Integer = .GetCellValueByHeader(cnt, "ID")
                     If n1 > 0 Then
                         If n1 <= Screens.Ships.GetItemCount(n2) Then
                             b1 = Screens.ShipItems.djt(n2)
@@ -2016,8 +2016,8 @@ Public Class PortShopForm
     End Sub
     Private Sub cItemList_RowSelected(e As Integer, se As Integer) Handles cItemList.RowSelected
         If se = 4 OrElse se = 5 Then
-            Dim [str1] As String = Me.cItemList.GetCellValueByHeader(e, "")
-            Dim [str6] As String = Me.cItemList.GetCellValueByHeader(e, "")
+            Dim [str1] As String = Me.cItemList.GetCellValueByHeader(e, "売却数")
+            Dim [str6] As String = Me.cItemList.GetCellValueByHeader(e, "所持数")
             If IsNumeric([str1]) = True AndAlso IsNumeric([str6]) = True Then
                 If se = 4 Then
                     If CInt([str1]) > 0 Then

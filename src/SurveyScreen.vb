@@ -408,6 +408,14 @@ Partial Public Class SurveyScreen
         AddHandler cExcute.Choice, AddressOf Event_Choice
     End Sub
 
+    Private Sub Event_Choice(ByVal ID As String)
+        If CanConfirm Then Excute()
+    End Sub
+
+    Private Function AddText(ByVal Text As String, ByVal Line As String) As String
+        Return Helpers.AppendLine(Text, Line)
+    End Function
+
     '－－－－－－－－－－－－－－－－－－－－－－－－－－－－－－－－ 
     '　EventHandle_JobAction
     '－－－－－－－－－－－－－－－－－－－－－－－－－－－－－－－－ 

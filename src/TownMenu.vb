@@ -120,12 +120,12 @@ Partial Public Class TownMenu
                 sum = 0
 
                 For i As Integer = 0 To Me.ItemGrid.LastRow
-                    Dim tes As Integer = CType(Me.ItemGrid.GetCellValueByHeader(i, ""), Integer)
+                    Dim tes As Integer = CType(Me.ItemGrid.GetCellValueByHeader(i, "消費数"), Integer)
 
                     If tes > 0 Then
 
                         '行動力回復合計値計算
-                        sum += CType(Me.ItemGrid.GetCellValueByHeader(i, ""), Integer) * tes
+                        sum += CType(Me.ItemGrid.GetCellValueByHeader(i, "回復値"), Integer) * tes
 
                     End If
 
@@ -351,11 +351,11 @@ Partial Public Class TownMenu
 
                         'アイテム個数を指定するリストの値
                         Dim cou As Integer
-                        cou = CType(Me.ItemGrid.GetCellValueByHeader(i, ""), Integer)
+                        cou = CType(Me.ItemGrid.GetCellValueByHeader(i, "消費数"), Integer)
 
                         'アイテムidを指定するリストの値
                         Dim itid As Integer
-                        itid = CType(Me.ItemGrid.GetCellValueByHeader(i, ""), Integer)
+                        itid = CType(Me.ItemGrid.GetCellValueByHeader(i, "ID"), Integer)
 
                         '所持アイテム数
                         Dim hv As Integer
@@ -391,6 +391,20 @@ Partial Public Class TownMenu
 
         End Select
 
+    End Sub
+
+    '戻す・消費で消費数を一つずつ動かす
+    Private Sub OnItemGridRowSelected(ByVal row As Integer, ByVal col As Integer)
+        Dim held As Integer = CInt(Me.ItemGrid.GetCellValueByHeader(row, "所持数"))
+        Dim used As Integer = CInt(Me.ItemGrid.GetCellValueByHeader(row, "消費数"))
+        If col = 5 AndAlso held > 0 Then
+            Me.ItemGrid.SetCellValue(row, 3, CStr(held - 1))
+            Me.ItemGrid.SetCellValue(row, 6, CStr(used + 1))
+        ElseIf col = 4 AndAlso used > 0 Then
+            Me.ItemGrid.SetCellValue(row, 6, CStr(used - 1))
+            Me.ItemGrid.SetCellValue(row, 3, CStr(held + 1))
+        End If
+        Me.DrawActionPointTotal()
     End Sub
 
     Private Sub OnMessageClosed() Handles MessageDialog.Closed

@@ -127,6 +127,10 @@ Public Class WorldManager
         Return rumor
     End Function
 
+    Public Function GetIslandRumor(ByVal regionId As Integer, ByVal seed As Integer) As String
+        Return GetRuinRumor(regionId, seed)
+    End Function
+
     Public Function CanExploreSpot(ByVal regionId As Integer, ByVal spotIndex As Integer) As Boolean
         Dim result As Boolean
         result = False
@@ -269,6 +273,10 @@ Public Class WorldManager
             End With
         Next
         Return count
+    End Function
+
+    Public Function CountExcavatedRuins() As Integer
+        Return CountCompletedRuins()
     End Function
 
     Public Function TryDigUpperRuin(ByVal ruinId As Integer, ByVal amount As Integer) As Boolean
@@ -425,6 +433,10 @@ Public Class WorldManager
             Next
         End If
         Return rumor
+    End Function
+
+    Public Function GetTradeRumor(ByVal regionId As Integer, ByVal seed As Integer) As String
+        Return GetShipBlueprintRumor(regionId, seed)
     End Function
 
     Public Function GetRuinReport() As ArrayList
@@ -814,6 +826,18 @@ Public Class WorldManager
         Return volume
     End Function
 
+    Public Function GetGoodsPrice(ByVal goodId As Integer, ByVal placeId As Integer, Optional ByVal isSelling As Boolean = False) As Integer
+        Return CalcTradeVolume(goodId, placeId, isSelling)
+    End Function
+
+    Public Function den(ByVal goodId As Integer, ByVal placeId As Integer, Optional ByVal isSelling As Boolean = False) As Integer
+        Return CalcTradeVolume(goodId, placeId, isSelling)
+    End Function
+
+    Public Function GetBaseScore(ByVal goodId As Integer, ByVal placeId As Integer, Optional ByVal isSelling As Boolean = False) As Integer
+        Return CalcTradeVolume(goodId, placeId, isSelling)
+    End Function
+
     Public Sub SetDayCounter(ByVal value As Integer)
         dayCounter.agy(value)
     End Sub
@@ -822,6 +846,10 @@ Public Class WorldManager
         Dim day As Integer
         day = dayCounter.aha()
         Return day
+    End Function
+
+    Public Function GetSalesTotal() As Integer
+        Return GetDayCounter()
     End Function
 
     Public Function CountSuppliedListings() As Integer
@@ -836,6 +864,14 @@ Public Class WorldManager
             End With
         Next
         Return count
+    End Function
+
+    Public Function CountGoodsTraded() As Integer
+        Return CountSuppliedListings()
+    End Function
+
+    Public Function CountGoodsHandled() As Integer
+        Return CountSuppliedListings()
     End Function
 
     Public Sub MarkListingSupplied(ByVal goodId As Integer)
@@ -874,6 +910,10 @@ Public Class WorldManager
         Dim result As Collection
         result = listings
         Return result
+    End Function
+
+    Public Function GetCommands() As Collection
+        Return GetListings()
     End Function
 
     Public Sub UpdateListingPrices()
@@ -928,6 +968,10 @@ Public Class WorldManager
         Return price
     End Function
 
+    Public Function GetGoodsBasePrice(ByVal goodId As Integer) As Integer
+        Return GetAdjustedGoodPrice(goodId)
+    End Function
+
     Public Function GetVoyageReport() As ArrayList
         Dim rows As ArrayList
         rows = New ArrayList
@@ -967,6 +1011,14 @@ Public Class WorldManager
         End Try
     End Sub
 
+    Public Sub AddStock(ByVal placeId As Integer, ByVal goodId As Integer, ByVal amount As Integer)
+        AddVoyageProgress(placeId, goodId, amount)
+    End Sub
+
+    Public Sub RegisterFind(ByVal placeId As Integer, ByVal goodId As Integer, ByVal amount As Integer)
+        AddVoyageProgress(placeId, goodId, amount)
+    End Sub
+
     Public Function GetMinListingQuantity(ByVal villageId As Integer) As Integer
         Dim quantity As Integer
         quantity = 0
@@ -985,6 +1037,10 @@ Public Class WorldManager
         Return quantity
     End Function
 
+    Public Function GetNextSpecialtyLevel(ByVal villageId As Integer) As Integer
+        Return GetMinListingQuantity(villageId)
+    End Function
+
     Public Function GetListingVillageId(ByVal goodId As Integer) As Integer
         Dim villageId As Integer
         Try
@@ -995,6 +1051,22 @@ Public Class WorldManager
             villageId = 0
         End Try
         Return villageId
+    End Function
+
+    Public Function GetProductionRegion(ByVal goodId As Integer) As Integer
+        Return GetListingVillageId(goodId)
+    End Function
+
+    Public Function GetGoodsOrigin(ByVal goodId As Integer) As Integer
+        Return GetListingVillageId(goodId)
+    End Function
+
+    Public Function GetOriginIsland(ByVal goodId As Integer) As Integer
+        Return GetListingVillageId(goodId)
+    End Function
+
+    Public Function GetRequiredSkill(ByVal goodId As Integer) As Integer
+        Return GetListingVillageId(goodId)
     End Function
 
     Public Function GetListingPrice(ByVal goodId As Integer) As Integer
@@ -1018,7 +1090,7 @@ Public Class WorldManager
         End Try
     End Sub
 
-    Public Function PickListingTarget(ByVal kind As GuildManager.RequestKind, ByVal excluded As Collection, ByVal seed As Integer) As Integer
+    Public Function PickSpecialty(ByVal kind As GuildManager.RequestKind, ByVal excluded As Collection, ByVal seed As Integer) As Integer
         Dim targetId As Integer
         targetId = 0
         Dim candidates As Collection
@@ -1134,6 +1206,22 @@ Public Class WorldManager
         goodInfo = Screens.ShipItems.djv(goodId)
         name = goodInfo.Label
         Return name
+    End Function
+
+    Public Function GetGoodsName(ByVal goodId As Integer) As String
+        Return GetGoodName(goodId)
+    End Function
+
+    Public Function GoodsName(ByVal goodId As Integer) As String
+        Return GetGoodName(goodId)
+    End Function
+
+    Public Function GetSpecialtyName(ByVal goodId As Integer) As String
+        Return GetGoodName(goodId)
+    End Function
+
+    Public Function dfg(ByVal goodId As Integer) As String
+        Return GetGoodName(goodId)
     End Function
 
     Public Function GetPromotionRows(ByVal kindName As String) As ArrayList
@@ -1452,6 +1540,10 @@ Public Class WorldManager
         Return name
     End Function
 
+    Public Function dfq(ByVal category As Integer) As String
+        Return GetGoodCategoryName(category)
+    End Function
+
     Public Function FindGoodIdByName(ByVal goodName As String) As Integer
         Dim goodId As Integer
         goodId = 0
@@ -1623,6 +1715,14 @@ Public Class WorldManager
         Return distance
     End Function
 
+    Public Function GetDistance(ByVal fromId As Integer, ByVal toId As Integer) As Integer
+        Return CalcPlaceDistance(fromId, toId)
+    End Function
+
+    Public Function GetSkill(ByVal fromId As Integer, ByVal toId As Integer) As Integer
+        Return CalcPlaceDistance(fromId, toId)
+    End Function
+
     Public Function CountRecruitedVillages() As Integer
         Dim count As Integer
         count = 0
@@ -1635,6 +1735,10 @@ Public Class WorldManager
             End With
         Next
         Return count
+    End Function
+
+    Public Function CountVisitedIslands() As Integer
+        Return CountRecruitedVillages()
     End Function
 
     Public Sub MarkVillageRecruited(ByVal villageId As Integer)
@@ -1655,6 +1759,10 @@ Public Class WorldManager
         End Try
     End Sub
 
+    Public Sub RaiseReputation(ByVal villageId As Integer)
+        AdvanceVillageSchedule(villageId)
+    End Sub
+
     Public Function GetVillageIncome(ByVal villageId As Integer) As Integer
         Dim income As Integer
         income = 0
@@ -1665,6 +1773,10 @@ Public Class WorldManager
         Catch ex As Exception
         End Try
         Return income
+    End Function
+
+    Public Function GetReputation(ByVal villageId As Integer) As Integer
+        Return GetVillageIncome(villageId)
     End Function
 
     Public Property IsCompleted() As Boolean
@@ -1684,6 +1796,15 @@ Public Class WorldManager
             End If
             Return completed
         End Get
+    End Property
+
+    Public Property TreatedToday() As Boolean
+        Get
+            Return IsCompleted
+        End Get
+        Set(ByVal value As Boolean)
+            IsCompleted = value
+        End Set
     End Property
 
     Public Function GetVillageRows() As ArrayList
@@ -1722,12 +1843,36 @@ Public Class WorldManager
         Return name
     End Function
 
+    Public Function IslandName(ByVal placeId As Integer) As String
+        Return GetPlaceName(placeId)
+    End Function
+
+    Public Function dge(ByVal placeId As Integer) As String
+        Return GetPlaceName(placeId)
+    End Function
+
+    Public Function GetKindName(ByVal placeId As Integer) As String
+        Return GetPlaceName(placeId)
+    End Function
+
+    Public Function GetPortName(ByVal placeId As Integer) As String
+        Return GetPlaceName(placeId)
+    End Function
+
     Public Function GetVillageValue(ByVal villageId As Integer) As Integer
         Dim value As Integer
         Dim village As EightSettingStore
         village = villages("ID" & villageId)
         value = village.Counter05
         Return value
+    End Function
+
+    Public Function GetDanger(ByVal villageId As Integer) As Integer
+        Return GetVillageValue(villageId)
+    End Function
+
+    Public Function DangerLevel(ByVal villageId As Integer) As Integer
+        Return GetVillageValue(villageId)
     End Function
 
     Public Sub SetVillageValue(ByVal villageId As Integer, ByVal amount As Integer)
@@ -1745,6 +1890,14 @@ Public Class WorldManager
         village = villages("ID" & villageId)
         level = village.Counter04
         Return level
+    End Function
+
+    Public Function GetDevelopment(ByVal villageId As Integer) As Integer
+        Return GetVillageLevel(villageId)
+    End Function
+
+    Public Function GetPriceLevel(ByVal villageId As Integer) As Integer
+        Return GetVillageLevel(villageId)
     End Function
 
     Public Function CalcVillageUpgradeCost(ByVal level As Integer) As Integer
@@ -1827,6 +1980,18 @@ Public Class WorldManager
         End Try
     End Sub
 
+    Public Function GetPortSeed(ByVal villageId As Integer) As Integer
+        Dim visits As Integer
+        visits = 0
+        Try
+            Dim village As EightSettingStore
+            village = villages("ID" & villageId)
+            visits = village.Counter08
+        Catch ex As Exception
+        End Try
+        Return visits
+    End Function
+
     Public Sub SetListingValue(ByVal goodId As Integer, ByVal value As Integer)
         Try
             Dim listing As FullSettings
@@ -1846,6 +2011,10 @@ Public Class WorldManager
             End With
         Catch ex As Exception
         End Try
+    End Sub
+
+    Public Sub RecordSale(ByVal goodId As Integer, ByVal firstAmount As Integer, ByVal secondAmount As Integer)
+        SetListingRange(goodId, firstAmount, secondAmount)
     End Sub
 
     Public Function ActivateNextListing(ByVal villageId As Integer) As Integer
@@ -1903,6 +2072,14 @@ Public Class WorldManager
         Return stage
     End Function
 
+    Public Function GetPortLevel(ByVal villageId As Integer) As Integer
+        Return GetVillageStage(villageId)
+    End Function
+
+    Public Function GetPiratePower(ByVal villageId As Integer) As Integer
+        Return GetVillageStage(villageId)
+    End Function
+
     Public Function GetAllocationTarget(ByVal villageId As Integer, ByVal slot As Integer) As Integer
         Dim target As Integer
         target = 0
@@ -1920,6 +2097,10 @@ Public Class WorldManager
         Return target
     End Function
 
+    Public Function GetYieldRate(ByVal villageId As Integer, ByVal slot As Integer) As Integer
+        Return GetAllocationTarget(villageId, slot)
+    End Function
+
     Public Sub SetAllocationTarget(ByVal villageId As Integer, ByVal slot As Integer, ByVal amount As Integer)
         Dim allocation As ShortSettings
         For Each allocation In allocations
@@ -1932,6 +2113,10 @@ Public Class WorldManager
                 End If
             End With
         Next
+    End Sub
+
+    Public Sub AddYield(ByVal villageId As Integer, ByVal slot As Integer, ByVal amount As Integer)
+        SetAllocationTarget(villageId, slot, amount)
     End Sub
 
     Public Function GetAllocationCurrent(ByVal villageId As Integer, ByVal slot As Integer) As Integer
@@ -2115,6 +2300,10 @@ Public Class WorldManager
         Return result
     End Function
 
+    Public Function dgy() As String
+        Return SerializeState()
+    End Function
+
     Public Sub LoadState(ByVal data As String)
         Dim sections() As String
         sections = data.Split("/"c)
@@ -2187,6 +2376,10 @@ Public Class WorldManager
                 Next
             End If
         End If
+    End Sub
+
+    Public Sub dgz(ByVal data As String)
+        LoadState(data)
     End Sub
 
     Public Sub GenerateWorld(ByVal seed As Integer)
@@ -2885,11 +3078,21 @@ Public Class WorldManager
         Youth = 1
         Twenties = 2
         Child = 3
+        Item = Youth
+        Recipe = Youth
+        Companion = Youth
+        遺物 = Twenties
+        航海士 = Child
     End Enum
 
     Public Enum PromotionKind As Integer
         None = 0
         Sale = 1
         Trend = 2
+        安売り = Sale
+        安売り特産品 = Sale
+        廃れ = Sale
+        流行 = Trend
+        流行特産品 = Trend
     End Enum
 End Class
