@@ -10,7 +10,7 @@ Partial Public Class CrewManager
     '--------------------------------------
     '　crewId:　航海士ID
     '　satisfied:　条件を満たしているかをbyrefで返す
-    Public Function GetConditionText(ByVal crewId As Integer, ByRef satisfied As Boolean) As String
+    Public Function GetCaptainDescription(ByVal crewId As Integer, ByRef satisfied As Boolean) As String
         Dim ok As Boolean
         Dim result As String
         Dim message As String = "" '　制限メッセージ
@@ -116,7 +116,7 @@ Partial Public Class CrewManager
     '--------------------------------------
     '　crewId:　航海士ID
     '　message:　メッセージをbyrefで返す
-    Public Function TryRecruit(ByVal crewId As Integer, ByRef message As String) As Boolean
+    Public Function RecruitCaptain(ByVal crewId As Integer, ByRef message As String) As Boolean
         message = "" '　メッセージ
         Dim ok As Boolean = False
         Try
@@ -217,7 +217,7 @@ Partial Public Class CrewManager
 
 
     '　まだ仲間でない航海士を返す
-    Public Function GetUnjoinedAtPort(ByVal port As Integer) As Collection
+    Public Function GetTavernCaptains(ByVal port As Integer) As Collection
         Dim list As New Collection
         For Each crew As DeviceRegisters In crews
             With crew
@@ -497,6 +497,10 @@ Partial Public Class CrewManager
         Return count
 
     End Function
+    'セーブ一覧に出す仲間の人数
+    Public Function GetDayCount() As Integer
+        Return CountJoined()
+    End Function
 
     Public Function CountUnjoinedAtPort(ByVal port As Integer) As Integer
         Dim count As Integer = 0
@@ -511,6 +515,9 @@ Partial Public Class CrewManager
 
         Return count
 
+    End Function
+    Public Function dzp(ByVal port As Integer) As Integer
+        Return CountUnjoinedAtPort(port)
     End Function
 
     Public Sub ClearMoodFlags()
@@ -730,7 +737,7 @@ Partial Public Class CrewManager
     End Function
 
     '　仲間リスト
-    Public Function BuildCrewListRows() As ArrayList
+    Public Function GetCrewRows() As ArrayList
         Dim rows As New ArrayList
         For Each crew As DeviceRegisters In crews
             With crew
@@ -816,6 +823,9 @@ Partial Public Class CrewManager
         Dim info As MixedRecord = Screens.ShipItems.GetCrewInfo(crewId)
         name = info.Name
         Return name
+    End Function
+    Public Function GetCaptainName(ByVal crewId As Integer) As String
+        Return GetCrewName(crewId)
     End Function
 
     Public Function GetSkillName(ByVal skill As Specialty) As String
@@ -1009,6 +1019,9 @@ Partial Public Class CrewManager
         End Using
         face.Dispose()
         Return card
+    End Function
+    Public Function GetCaptainPortrait(ByVal crewId As Integer) As Bitmap
+        Return RenderCrewCard(crewId)
     End Function
 
     Public Function BuildFreeCrewRows(ByVal excluded As Collection) As ArrayList
@@ -1248,7 +1261,7 @@ Partial Public Class CrewManager
         Return rows
     End Function
 
-    Public Function BuildItemRows() As ArrayList
+    Public Function GetCrewItemRows() As ArrayList
         Dim rows As New ArrayList
         For Each entry As DualBlock In items
             With entry
@@ -1304,7 +1317,7 @@ Partial Public Class CrewManager
         Return rows
     End Function
 
-    Public Function BuildShipRows() As ArrayList
+    Public Function GetItemList() As ArrayList
         Dim rows As New ArrayList
 
         For Each entry As DualBlock In items
@@ -1354,6 +1367,9 @@ Partial Public Class CrewManager
         End Select
         Return key
     End Function
+    Public Function GetCrewItemImage(ByVal id As Integer) As String
+        Return GetIconKey(id)
+    End Function
 
     Public Function GetItemCount(ByVal id As Integer) As Integer
         Dim count As Integer = 0
@@ -1389,6 +1405,9 @@ Partial Public Class CrewManager
 
 
         Return text
+    End Function
+    Public Function GetRewardName(ByVal kind As Integer, ByVal value As Integer) As String
+        Return FormatEffect(kind, value)
     End Function
 
     Public Function BuildRewardRows() As ArrayList
@@ -1453,6 +1472,21 @@ Partial Public Class CrewManager
 
         Return quantity
     End Function
+    '　アイテムを1個加える
+    Public Sub AddItem(ByVal id As Integer)
+        Try
+            Dim entry As DualBlock = items("ID" & id)
+            entry.PresetSecondary(1)
+        Catch ex As Exception
+            Dim entry As New DualBlock("王国見聞録2")
+            entry.Primary = id
+            entry.Secondary = 1
+            items.Add(entry, "ID" & id)
+        End Try
+    End Sub
+    Public Sub AddGoods(ByVal id As Integer)
+        AddItem(id)
+    End Sub
 
     Public Sub ReduceItem(ByVal id As Integer, ByVal amount As Integer)
         For Each entry As DualBlock In items
@@ -1463,6 +1497,15 @@ Partial Public Class CrewManager
             End With
         Next
 
+    End Sub
+    Public Sub ConsumeItem(ByVal id As Integer, ByVal amount As Integer)
+        ReduceItem(id, amount)
+    End Sub
+    Public Sub RemoveItem(ByVal id As Integer, ByVal amount As Integer)
+        ReduceItem(id, amount)
+    End Sub
+    Public Sub lSub(ByVal id As Integer)
+        ReduceItem(id, 1)
     End Sub
 
     Public Function GetRoleName(ByVal role As CrewRole) As String
@@ -1895,6 +1938,9 @@ Partial Public Class CrewManager
 
         Return result
     End Function
+    Public Function ebw() As String
+        Return Save()
+    End Function
 
     Public Sub Load(ByVal data As String)
         Dim parts() As String = data.Split("/"c)
@@ -1967,6 +2013,9 @@ Partial Public Class CrewManager
             Next
         End If
 
+    End Sub
+    Public Sub ebx(ByVal data As String)
+        Load(data)
     End Sub
 
     '　初期状態にする
@@ -2148,6 +2197,23 @@ Partial Public Class CrewManager
         RumorSpreader = 10
         DiggerWisdom = 11
         HighSpeed = 12
+        '　各画面での呼び名（その画面で使う能力の特技）
+        Boarding = FlameCharge
+        WarGenius = LoneFighter
+        Range = LoneFighter
+        ルインアーマーマスタリー = LoneFighter
+        吹っかけ名人 = Haggler
+        暗算 = Negotiator
+        Entertainer = Negotiator
+        Hero = QuickOrders
+        Gunnery = CannonBoost
+        宝探しマスタリー = ThiefNose
+        Support = ThiefNose
+        Melee = ExplorerInstinct
+        Strategist = NinjaHeart
+        Merchant = RumorSpreader
+        発掘センスマスタリー = DiggerWisdom
+        Evasion = HighSpeed
     End Enum
 
     Public Enum CrewRole As Integer
@@ -2161,6 +2227,12 @@ Partial Public Class CrewManager
         Shipwright = 8
         Strategist = 9
         Surveyor = 10
+        '　航海中の呼び名
+        Navigator = Lookout
+        Quartermaster = Captain
+        Purser = Deputy
+        Carpenter = Shipwright
+        Admiral = Surveyor
     End Enum
 
     Public Enum Tier As Integer
@@ -2168,6 +2240,11 @@ Partial Public Class CrewManager
         SecondTier = 2
         ThirdTier = 3
         FourthTier = 4
+        '　報酬の種類としての呼び名
+        航海士アイテム = FirstTier
+        Navigator = FirstTier
+        ShipItem = SecondTier
+        Ship = SecondTier
     End Enum
 
 End Class

@@ -112,8 +112,8 @@ Public Class CrewMenu
 
                 Dim 経験値ステータス加算量(5) As Integer
                 For t = 0 To Me.cEnergyList.LastRow
-                    Dim 種類 As Integer = CInt(Me.cEnergyList.GetCellValueByHeader(t, ""))
-                    Dim 個数 As Integer = CInt(Me.cEnergyList.GetCellValueByHeader(t, ""))
+                    Dim 種類 As Integer = CInt(Me.cEnergyList.GetCellValueByHeader(t, "ID"))
+                    Dim 個数 As Integer = CInt(Me.cEnergyList.GetCellValueByHeader(t, "消費数"))
                     If (個数 > 0) Then
                         Dim info As UnitStats = Screens.ShipItems.GetItem(種類)
                         If (info.Attack <> 19) Then
@@ -376,8 +376,8 @@ Public Class CrewMenu
 
                             Dim Osirase As String = ""
                             For t = 0 To Me.cEnergyList.LastRow
-                                Dim 種類 As Integer = CInt(Me.cEnergyList.GetCellValueByHeader(t, ""))
-                                Dim 個数 As Integer = CInt(Me.cEnergyList.GetCellValueByHeader(t, ""))
+                                Dim 種類 As Integer = CInt(Me.cEnergyList.GetCellValueByHeader(t, "ID"))
+                                Dim 個数 As Integer = CInt(Me.cEnergyList.GetCellValueByHeader(t, "消費数"))
                                 If (個数 > 0) Then
                                     If Screens.Ships.GetItemQuantity(種類) >= 個数 Then
                                         Dim info As UnitStats = Screens.ShipItems.GetItem(種類)
@@ -479,8 +479,8 @@ Public Class CrewMenu
 
     Private Sub cList_RowTargeted(ByVal index As Integer, ByVal sender As System.Windows.Forms.PictureBox) Handles cList.RowTargeted
         Dim 個数 As Integer
-        Dim アイテムID As Integer = CInt(cList.GetCellValueByHeader(index, ""))
-        個数 = CInt(cList.GetCellValueByHeader(index, ""))
+        Dim アイテムID As Integer = CInt(cList.GetCellValueByHeader(index, "ID"))
+        個数 = CInt(cList.GetCellValueByHeader(index, "所持数"))
         If 個数 > 0 Then
             Me.インベントリ移動情報 = Screens.Ships.GetIconKey(アイテムID)
 
@@ -557,14 +557,14 @@ Public Class CrewMenu
 
 
                     For i = 0 To Me.cList.LastRow
-                        Dim アイテムID As Integer = CInt(cList.GetCellValueByHeader(i, ""))
+                        Dim アイテムID As Integer = CInt(cList.GetCellValueByHeader(i, "ID"))
                         If tmpVal = アイテムID Then
 
-                            Dim 後個数 As Integer = CInt(cList.GetCellValueByHeader(i, ""))
+                            Dim 後個数 As Integer = CInt(cList.GetCellValueByHeader(i, "所持数"))
                             cList.SetCellValue(i, 3, CStr(後個数 + 1))
                         End If
                         If Val = アイテムID Then
-                            Dim 先個数 As Integer = CInt(cList.GetCellValueByHeader(i, ""))
+                            Dim 先個数 As Integer = CInt(cList.GetCellValueByHeader(i, "所持数"))
                             cList.SetCellValue(i, 3, CStr(先個数 - 1))
                         End If
                     Next
@@ -605,9 +605,9 @@ Public Class CrewMenu
         Me.ai航海士.SetValue(0)
 
         For i = 0 To Me.cList.LastRow
-            Dim アイテムID As Integer = CInt(cList.GetCellValueByHeader(i, ""))
+            Dim アイテムID As Integer = CInt(cList.GetCellValueByHeader(i, "ID"))
             If アイテムID = tmpVal Then
-                Dim 先個数 As Integer = CInt(cList.GetCellValueByHeader(i, ""))
+                Dim 先個数 As Integer = CInt(cList.GetCellValueByHeader(i, "所持数"))
                 cList.SetCellValue(i, 3, CStr(先個数 + 1))
 
                 Call Me.航海士アイテムリスト作成()
@@ -626,9 +626,9 @@ Public Class CrewMenu
 
         If e = 2 OrElse e = 3 Then
             Dim 種類 As Integer
-            Dim 個数 As String = cEnergyList.GetCellValueByHeader(index, "")
-            Dim AfterValue As String = cEnergyList.GetCellValueByHeader(index, "")
-            種類 = CInt(cEnergyList.GetCellValueByHeader(index, ""))
+            Dim 個数 As String = cEnergyList.GetCellValueByHeader(index, "消費数")
+            Dim AfterValue As String = cEnergyList.GetCellValueByHeader(index, "所持数")
+            種類 = CInt(cEnergyList.GetCellValueByHeader(index, "ID"))
 
             If IsNumeric(個数) AndAlso IsNumeric(AfterValue) Then
                 If 種類 >= 151 AndAlso 種類 <= 159 Then

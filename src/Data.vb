@@ -112,6 +112,10 @@ Public Class FullSettings
         rCounter6.Change(Value)
     End Sub
 
+    Public Sub bhp(ByVal Value As Integer)
+        rCounter6.Add(Value)
+    End Sub
+
     Public Property Counter7 As Integer
         Get
             Return CInt(rCounter7.GetValue())
@@ -397,6 +401,10 @@ Public Class MediumSettings
             rCounter3.SetValue(Value)
         End Set
     End Property
+
+    Public Sub bjl(ByVal Value As Integer)
+        rCounter3.Add(Value)
+    End Sub
 
     Public Sub SubtractFromCounter3(ByVal Value As Integer)
         rCounter3.Change(Value)
@@ -745,6 +753,15 @@ Partial Public Class TripleSettings
             rCounter2.SetValue(Value)
         End Set
     End Property
+
+    ''' <summary>
+    ''' 保存データへの設定を行います。
+    ''' </summary>
+    Private Sub SetData(ByRef SaveData As String)
+        rCounter0 = New Counter(SaveData, 0, "")
+        rCounter1 = New Counter(SaveData, 0, "")
+        rCounter2 = New Counter(SaveData, 0, "")
+    End Sub
 
     ''' <summary>
     ''' 保存データからのインスタンス化を行います。

@@ -22,7 +22,7 @@ Public Class FleetManager
     Dim retreatCounter As Counter
     Dim expeditionCounter As Counter
 #Region "海賊討伐系"
-    Public Function AreAllSlotsFilled() As Boolean
+    Public Function HasAllCaptains() As Boolean
         Dim result As Boolean = True
         For slot As Integer = 0 To Screens.Game.GetUpgradeLevel(GameState.UpgradeKind.FleetCapacity) - 1
             For Each ship As PlayerStats In ownedShips
@@ -46,7 +46,13 @@ Public Class FleetManager
         End Try
 
     End Sub
-    Public Function TargetDamagedPirate(fullReveal As Boolean) As Integer
+    Public Sub DefeatPirates(pirateId As Integer)
+        RemovePirate(pirateId)
+    End Sub
+    Public Sub UpdatePirateStrength(pirateId As Integer)
+        RemovePirate(pirateId)
+    End Sub
+    Public Function RevealPirateFleet(fullReveal As Boolean) As Integer
         Dim targetId As Integer = -1
         Dim count As Integer = 0
         For Each item In pirates
@@ -103,6 +109,9 @@ Public Class FleetManager
         Next
         Return capped
     End Function
+    Public Function SetScouted(pirateId As Integer, amount As Integer) As Boolean
+        Return SetPirateHp(pirateId, amount)
+    End Function
     Public Function GetRequiredWisdom(pirateId As Integer) As Integer
         Dim wisdom As Integer = 0
         Try
@@ -114,6 +123,9 @@ Public Class FleetManager
         End Try
         Return wisdom
     End Function
+    Public Function GetSchemeRequirement(pirateId As Integer) As Integer
+        Return GetRequiredWisdom(pirateId)
+    End Function
     Public Function GetPirateMaxHp(pirateId As Integer) As Integer
         Dim maxHp As Integer = 0
         Try
@@ -124,7 +136,14 @@ Public Class FleetManager
         End Try
         Return maxHp
     End Function
-    Public Function GetRecruitCost() As Integer
+    Public Function GetIntelThreshold(pirateId As Integer) As Integer
+        Return GetPirateMaxHp(pirateId)
+    End Function
+    '索敵に要る知略は、海賊を知り尽くすのに要る値
+    Public Function GetScoutRequirement(pirateId As Integer) As Integer
+        Return GetPirateMaxHp(pirateId)
+    End Function
+    Public Function GetFeintRequirement() As Integer
         Dim cost As Integer = 0
 
         Dim level As Integer = Screens.Islands.GetPortLevel(Screens.Game.ShipCount)
@@ -141,6 +160,9 @@ Public Class FleetManager
         End Try
         Return cost
     End Function
+    Public Function GetScoutCost(pirateId As Integer) As Integer
+        Return GetSearchCost(pirateId)
+    End Function
 
     Public Function GetTrickCost(pirateId As Integer) As Integer
         Dim cost As Integer = 0
@@ -153,7 +175,10 @@ Public Class FleetManager
         End Try
         Return cost
     End Function
-    Public Function BuildPirateInfo(pirateId As Integer, action As String) As CrewRow
+    Public Function GetSchemeCost(pirateId As Integer) As Integer
+        Return GetTrickCost(pirateId)
+    End Function
+    Public Function GetPirateRecord(pirateId As Integer, action As String) As CrewRow
         Dim row As New CrewRow(8)
         Try
             Dim pirate As StatBlock = pirates("ID" & pirateId)
@@ -206,7 +231,7 @@ Public Class FleetManager
                             Dim unit As UnitStats = Screens.ShipItems.GetUnit(pirate.Level)
                             .SetCell(2, "宝箱 " & unit.Name)
                         Case RewardKind.ItemChest
-                            Dim reward As ItemRecord = Screens.ShipItems.GetItem(pirate.Level)
+                            Dim reward As ItemRecord = Screens.ShipItems.GetShipItem(pirate.Level)
                             .SetCell(2, "宝箱 " & reward.Name)
 
                     End Select
@@ -221,7 +246,7 @@ Public Class FleetManager
     End Function
 
 
-    Public Sub ActivatePirate(pirateId As Integer)
+    Public Sub AddPirate(pirateId As Integer)
         Try
             Dim pirate As StatBlock = pirates("ID" & pirateId)
             pirate.IsEnabled = True
@@ -231,7 +256,7 @@ Public Class FleetManager
     End Sub
 
     '海賊が知られているか？
-    Public Function IsPirateActive(pirateId As Integer) As Boolean
+    Public Function HasPirate(pirateId As Integer) As Boolean
         Dim result As Boolean = False
         For Each item In pirates
             With DirectCast(item, StatBlock)
@@ -243,7 +268,10 @@ Public Class FleetManager
         Next
         Return result
     End Function
-    Public Function IsPirateCleared(pirateId As Integer) As Boolean
+    Public Function HasPirates(pirateId As Integer) As Boolean
+        Return HasPirate(pirateId)
+    End Function
+    Public Function CanScout(pirateId As Integer) As Boolean
         Dim result As Boolean = True
         For Each item In pirates
             With DirectCast(item, StatBlock)
@@ -259,7 +287,7 @@ Public Class FleetManager
         Next
         Return result
     End Function
-    Public Function GetPirateKind(pirateId As Integer) As String
+    Public Function GetPirateImageName(pirateId As Integer) As String
         Dim kind As String = "海賊未判明"
         For Each item In pirates
             With DirectCast(item, StatBlock)
@@ -354,7 +382,7 @@ Public Class FleetManager
         End If
         Return stats
     End Function
-    Public Function CreatePirateShips(pirate As StatBlock) As Collection
+    Public Function CreatePirateFleet(pirate As StatBlock) As Collection
         Dim result As New Collection
         Dim rank As Integer = pirate.Stamina
         Dim types As Integer() = GetPirateShipTypes(rank)
@@ -398,7 +426,7 @@ Public Class FleetManager
         Next
         Return result
     End Function
-    Public Function GeneratePirates(seed As Integer, Optional hiddenCount As Integer = 2) As Collection
+    Public Function CreatePirates(seed As Integer, Optional hiddenCount As Integer = 2) As Collection
         Dim hiddenRows As New Collection
 
         Dim seeds() As Integer = Helpers.CreateShuffledSequence(20, 1, 1000000, seed)
@@ -510,37 +538,49 @@ Public Class FleetManager
         Return result
     End Function
 #End Region
-    Public Sub RecordWin(count As Integer)
+    Public Sub RecordPirateRank(count As Integer)
         winCounter.Increase(count)
         Screens.Game.AddSeaPoints(count)
     End Sub
-    Public Sub RecordLoss()
+    Public Sub SpawnPirates(count As Integer)
+        RecordPirateRank(count)
+    End Sub
+    Public Sub RecordDefeat()
         lossCounter.Increase(1)
     End Sub
-    Public Sub RecordRetreat()
+    Public Sub RecordPirateLoss()
+        RecordDefeat()
+    End Sub
+    Public Sub RecordDraw()
         retreatCounter.Increase(1)
     End Sub
-    Public Sub RecordExpedition()
+    Public Sub RecordPirateTruce()
+        RecordDraw()
+    End Sub
+    Public Sub RecordVictory()
         expeditionCounter.Increase(1)
     End Sub
-    Public Function GetWinCount() As Integer
+    Public Sub RemovePirates()
+        RecordVictory()
+    End Sub
+    Public Function GetBattlePoints() As Integer
         Dim count As Integer = winCounter.GetValue()
         Return count
     End Function
 
-    Public Function GetLossCount() As Integer
+    Public Function GetBattleLosses() As Integer
         Dim count As Integer = lossCounter.GetValue()
         Return count
     End Function
 
 
-    Public Function GetRetreatCount() As Integer
+    Public Function GetBattleDraws() As Integer
         Dim count As Integer = retreatCounter.GetValue()
         Return count
     End Function
 
 
-    Public Function GetExpeditionCount() As Integer
+    Public Function GetBattleWins() As Integer
         Dim count As Integer = expeditionCounter.GetValue()
         Return count
     End Function
@@ -606,7 +646,7 @@ Public Class FleetManager
         Next
         Return result
     End Function
-    Public Function GetShipBonusRows() As ArrayList
+    Public Function GetBlueprintRows() As ArrayList
         Dim rows As New ArrayList
         Dim definitions As Collection = Screens.ShipItems.GetShipDefinitions()
         For Each entry In definitions
@@ -676,6 +716,9 @@ Public Class FleetManager
         Catch ex As Exception
         End Try
     End Sub
+    Public Sub AddBlueprint(shipType As Integer)
+        MarkAreaCleared(shipType)
+    End Sub
     Public Function IsAreaCleared(shipType As Integer) As Boolean
         Dim result As Boolean = False
         For Each entry In areaFlags
@@ -689,7 +732,7 @@ Public Class FleetManager
         Return result
 
     End Function
-    Public Function CountClearedAreas() As Integer
+    Public Function CountBlueprints() As Integer
         Dim count As Integer = 0
         For Each area As FlagPair In areaFlags
             With area
@@ -713,6 +756,9 @@ Public Class FleetManager
         End Try
         Return price
     End Function
+    Public Function GetShipPrice(shipType As Integer) As Integer
+        Return GetDiscountedPrice(shipType)
+    End Function
     Public Function GetExperienceNeeded(shipType As Integer) As Integer
         Dim turns As Integer = 0
         Try
@@ -735,7 +781,7 @@ Public Class FleetManager
         End Try
         Return turns
     End Function
-    Public Function GetClearedAreaRows() As ArrayList
+    Public Function GetBuildableShips() As ArrayList
         Dim rows As New ArrayList
         For Each area As FlagPair In areaFlags
             With area
@@ -815,7 +861,7 @@ Public Class FleetManager
         Next
         Return rows
     End Function
-    Public Function GetAreaRows() As ArrayList
+    Public Function GetShapeRows() As ArrayList
         Dim rows As New ArrayList
         Dim definitions As Collection = Screens.ShipItems.GetShipDefinitions()
         For Each entry In definitions
@@ -901,7 +947,7 @@ Public Class FleetManager
                 With DirectCast(entry, AttributeSet)
                     Dim item As ItemRecord
                     If .Depth = shipId AndAlso .Height > 0 Then
-                        item = Screens.ShipItems.GetItem(.Height)
+                        item = Screens.ShipItems.GetShipItem(.Height)
                         Select Case category
                             Case EquipmentCategory.Luck
                                 If item.Cost = 1 Then
@@ -978,7 +1024,7 @@ Public Class FleetManager
         Next
     End Sub
 
-    Public Function GetEquipmentCount(shipId As Integer, slotNo As Integer) As Integer
+    Public Function GetEquipmentId(shipId As Integer, slotNo As Integer) As Integer
         Dim itemId As Integer = 0
         For Each entry In equipmentSlots
             With DirectCast(entry, AttributeSet)
@@ -990,6 +1036,9 @@ Public Class FleetManager
         Next
         Return itemId
     End Function
+    Public Function dwi(shipId As Integer, slotNo As Integer) As Integer
+        Return GetEquipmentId(shipId, slotNo)
+    End Function
     Public Sub SetEquipmentCount(shipId As Integer, slotNo As Integer, itemId As Integer)
         For Each entry In equipmentSlots
             With DirectCast(entry, AttributeSet)
@@ -999,6 +1048,9 @@ Public Class FleetManager
                 End If
             End With
         Next
+    End Sub
+    Public Sub dwj(shipId As Integer, slotNo As Integer, itemId As Integer)
+        SetEquipmentCount(shipId, slotNo, itemId)
     End Sub
     Public Function RollDropItem(maxSlot As Integer, chance As Integer, seed As Integer) As Integer
         Dim itemId As Integer = 0
@@ -1069,6 +1121,12 @@ Public Class FleetManager
         End If
         Return itemId
     End Function
+    Public Function RollLevel(maxSlot As Integer, chance As Integer, seed As Integer) As Integer
+        Return RollDropItem(maxSlot, chance, seed)
+    End Function
+    Public Function GetMaterialNo(maxSlot As Integer, chance As Integer, seed As Integer) As Integer
+        Return RollDropItem(maxSlot, chance, seed)
+    End Function
     Public Function GetSoundEffectName(value As Integer) As String
         Dim name As String = ""
         Try
@@ -1094,10 +1152,26 @@ Public Class FleetManager
         End Try
         Return name
     End Function
-    Public Function GetItemName(itemId As Integer) As String
+    '船アイテムの画像名
+    Public Function GetEquipmentImageName(itemId As Integer) As String
+        Return GetSoundEffectName(itemId)
+    End Function
+    Public Function GetItemImageName(itemId As Integer) As String
+        Return GetSoundEffectName(itemId)
+    End Function
+    Public Function GetIconKey(itemId As Integer) As String
+        Return GetSoundEffectName(itemId)
+    End Function
+    Public Function GetShipPart(itemId As Integer) As String
+        Return GetSoundEffectName(itemId)
+    End Function
+    Public Function dwl(itemId As Integer) As String
+        Return GetSoundEffectName(itemId)
+    End Function
+    Public Function GetEquipmentName(itemId As Integer) As String
         Dim name As String = ""
         Try
-            Dim item As ItemRecord = Screens.ShipItems.GetItem(itemId)
+            Dim item As ItemRecord = Screens.ShipItems.GetShipItem(itemId)
             name = item.Name
 
 
@@ -1106,6 +1180,9 @@ Public Class FleetManager
         End Try
         Return name
 
+    End Function
+    Public Function dwm(itemId As Integer) As String
+        Return GetEquipmentName(itemId)
     End Function
     Public Sub AddItemStock(itemId As Integer)
         Dim found As Boolean = False
@@ -1119,7 +1196,7 @@ Public Class FleetManager
             End With
         Next
         If found = False Then
-            Dim item As ItemRecord = Screens.ShipItems.GetItem(itemId)
+            Dim item As ItemRecord = Screens.ShipItems.GetShipItem(itemId)
             Dim stock As New PairState("王国見聞録2")
             With stock
                 .First = item.Id
@@ -1128,7 +1205,10 @@ Public Class FleetManager
             itemStock.Add(stock, "ID" & itemId)
         End If
     End Sub
-    Public Function HasItemStock(itemId As Integer, amount As Integer) As Boolean
+    Public Sub AddItem(itemId As Integer)
+        AddItemStock(itemId)
+    End Sub
+    Public Function HasEquipment(itemId As Integer, amount As Integer) As Boolean
         Dim result As Boolean = False
         For Each entry In itemStock
             With DirectCast(entry, PairState)
@@ -1144,14 +1224,14 @@ Public Class FleetManager
         Next
         Return result
     End Function
-    Public Function GetItemRows() As ArrayList
+    Public Function GetPartRows() As ArrayList
         Dim rows As New ArrayList
         Dim row As CrewRow
         Dim item As ItemRecord
         For Each entry In itemStock
             With DirectCast(entry, PairState)
                 row = New CrewRow(4)
-                item = Screens.ShipItems.GetItem(.First)
+                item = Screens.ShipItems.GetShipItem(.First)
                 row.SetCell(0, item.Name)
                 row.SetCell(1, GetEquipmentEffectText(.First, True))
                 row.SetCell(2, item.Rank)
@@ -1173,7 +1253,10 @@ Public Class FleetManager
             End With
         Next
     End Sub
-    Public Function GetUsableItemRows() As ArrayList
+    Public Sub RemoveEquipment(itemId As Integer, amount As Integer)
+        ConsumeItem(itemId, amount)
+    End Sub
+    Public Function GetSellableEquipment() As ArrayList
         Dim rows As New ArrayList
         Dim row As CrewRow
         Dim item As ItemRecord
@@ -1183,7 +1266,7 @@ Public Class FleetManager
                 equippedCount = CountEquippedItems(.First, 0)
                 If .Second > equippedCount Then
                     row = New CrewRow(7)
-                    item = Screens.ShipItems.GetItem(.First)
+                    item = Screens.ShipItems.GetShipItem(.First)
                     row.SetCell(0, item.Name)
                     row.SetCell(1, GetEquipmentEffectText(.First, True))
                     row.SetCell(2, item.Rank)
@@ -1225,7 +1308,7 @@ Public Class FleetManager
         For Each entry In itemStock
             With DirectCast(entry, PairState)
                 Dim usable As Boolean = False
-                Dim item As ItemRecord = Screens.ShipItems.GetItem(.First)
+                Dim item As ItemRecord = Screens.ShipItems.GetShipItem(.First)
                 Dim category As RangeRecord = Screens.ShipItems.GetItemCategory(item.Cost)
                 Select Case item.Cost
                     Case 2
@@ -1257,6 +1340,9 @@ Public Class FleetManager
         Next
         Return rows
     End Function
+    Public Function dwt(shipId As Integer) As ArrayList
+        Return GetItemsForShip(shipId)
+    End Function
     Public Function GetShipClassName(sizeClass As Integer) As String
         Dim name As String = ""
         Select Case sizeClass
@@ -1271,7 +1357,7 @@ Public Class FleetManager
     End Function
     Public Function GetEquipmentEffectText(itemId As Integer, Optional showSize As Boolean = True) As String
         Dim text As String = ""
-        Dim item As ItemRecord = Screens.ShipItems.GetItem(itemId)
+        Dim item As ItemRecord = Screens.ShipItems.GetShipItem(itemId)
         Select Case item.Cost
             Case 1
                 text = "運" & "+" & item.Power
@@ -1296,6 +1382,15 @@ Public Class FleetManager
         End Select
         Return text
     End Function
+    Public Function GetEquipmentOption(itemId As Integer, Optional showSize As Boolean = True) As String
+        Return GetEquipmentEffectText(itemId, showSize)
+    End Function
+    Public Function GetItemDescription(itemId As Integer, Optional showSize As Boolean = True) As String
+        Return GetEquipmentEffectText(itemId, showSize)
+    End Function
+    Public Function dwv(itemId As Integer, Optional showSize As Boolean = True) As String
+        Return GetEquipmentEffectText(itemId, showSize)
+    End Function
     Public Function GetShipTypeName(shipType As Integer) As String
         Dim name As String = ""
         Try
@@ -1307,8 +1402,14 @@ Public Class FleetManager
         End Try
         Return name
     End Function
+    Public Function GetShipShape(shipType As Integer) As String
+        Return GetShipTypeName(shipType)
+    End Function
+    Public Function dww(shipType As Integer) As String
+        Return GetShipTypeName(shipType)
+    End Function
 
-    Public Function GetSortieCostBonus() As Integer
+    Public Function GetFleetSpeed() As Integer
         Dim result As Integer = 1
         Dim shipCount As Integer = 0
         Dim slot As Integer = 0
@@ -1345,6 +1446,9 @@ Public Class FleetManager
         End If
         Return result
     End Function
+    Public Function GetSailSpeed() As Integer
+        Return GetFleetSpeed()
+    End Function
     Public Function CountDeployedShips() As Integer
         Dim count As Integer = 0
         Dim slot As Integer = 0
@@ -1363,6 +1467,12 @@ Public Class FleetManager
             End If
         Loop
         Return count
+    End Function
+    Public Function GetFleetCount() As Integer
+        Return CountDeployedShips()
+    End Function
+    Public Function GetShipCount() As Integer
+        Return CountDeployedShips()
     End Function
     Public Function BuildShipInfoRow(shipId As Integer, Optional equipped As Boolean = False) As CrewRow
         Dim row As New CrewRow(15)
@@ -1396,8 +1506,11 @@ Public Class FleetManager
         End Try
         Return row
     End Function
+    Public Function dwz(shipId As Integer, Optional equipped As Boolean = False) As CrewRow
+        Return BuildShipInfoRow(shipId, equipped)
+    End Function
 
-    Public Sub SetShipCurrentHp(shipId As Integer, hp As Integer)
+    Public Sub SetHull(shipId As Integer, hp As Integer)
         For Each ship As PlayerStats In ownedShips
             With ship
                 If .Strength = shipId Then
@@ -1408,7 +1521,10 @@ Public Class FleetManager
         Next
 
     End Sub
-    Public Sub SetShipRepairTime(shipId As Integer, amount As Integer)
+    Public Sub UpdateCrewHealth(shipId As Integer, hp As Integer)
+        SetHull(shipId, hp)
+    End Sub
+    Public Sub SetCargo(shipId As Integer, amount As Integer)
         For Each ship As PlayerStats In ownedShips
             With ship
                 If .Strength = shipId Then
@@ -1420,7 +1536,7 @@ Public Class FleetManager
         Next
 
     End Sub
-    Public Function GetShipDetailRows() As Collection
+    Public Function GetShipRows() As Collection
         Dim rows As New Collection
         For slot = 0 To 17
             For Each ship As PlayerStats In ownedShips
@@ -1460,7 +1576,7 @@ Public Class FleetManager
         Next
         Return rows
     End Function
-    Public Sub SetShipSlot(shipId As Integer, slot As Integer)
+    Public Sub SetFormation(shipId As Integer, slot As Integer)
         For Each ship As PlayerStats In ownedShips
             With ship
                 If .Strength = shipId Then
@@ -1574,9 +1690,9 @@ Public Class FleetManager
                         .Speed = ship.Stamina + GetEquipmentBonus(EquipmentCategory.Melee, ship.Strength, True)
                         .Charm = ship.Charisma + GetEquipmentBonus(EquipmentCategory.Turning, ship.Strength, True)
                         .Spirit = ship.Agility
-                        .Rank = Screens.Ships.FindRoleCrew(slot, CrewManager.CrewRole.Navigator)
+                        .Rank = Screens.Ships.FindRoleCrew(slot, CrewManager.CrewRole.BoardingLeader)
                         .Kills = Screens.Ships.FindRoleCrew(slot, CrewManager.CrewRole.Gunner)
-                        .Bank = Screens.Ships.FindRoleCrew(slot, CrewManager.CrewRole.Quartermaster)
+                        .Bank = Screens.Ships.FindRoleCrew(slot, CrewManager.CrewRole.Helmsman)
                         .Wins = Screens.Ships.FindRoleCrew(slot, CrewManager.CrewRole.Captain)
                     End With
                     list.Add(profile, "ID" & ship.Strength)
@@ -1587,7 +1703,7 @@ Public Class FleetManager
         Next
         Return list
     End Function
-    Public Function HasShipInSlot(slot As Integer) As Boolean
+    Public Function HasShip(slot As Integer) As Boolean
 
         Dim result As Boolean = False
 
@@ -1601,6 +1717,9 @@ Public Class FleetManager
         Next
 
         Return result
+    End Function
+    Public Function HasSlot(slot As Integer) As Boolean
+        Return HasShip(slot)
     End Function
 
     Public Function GetShipDetailsList(Optional portId As Integer = 0) As Collection
@@ -1635,7 +1754,10 @@ Public Class FleetManager
         Next
         Return rows
     End Function
-    Public Function TryGetShipSupply(shipId As Integer, ByRef goodsId As Integer, ByRef amount As Integer) As Boolean
+    Public Function GetShipList(Optional portId As Integer = 0) As Collection
+        Return GetShipDetailsList(portId)
+    End Function
+    Public Function GetSpecialtyCargo(shipId As Integer, ByRef goodsId As Integer, ByRef amount As Integer) As Boolean
         Dim result As Boolean = False
         goodsId = 0
         amount = 0
@@ -1683,8 +1805,11 @@ Public Class FleetManager
         Next
         Return list
     End Function
+    Public Function dxl() As Collection
+        Return GetShipSummaryList()
+    End Function
 
-    Public Sub ReorderShipSlots()
+    Public Sub RenumberShips()
         For slot = 0 To 5
             Dim found As Boolean = False
             Dim minSlot As Integer = -1
@@ -1770,6 +1895,9 @@ Public Class FleetManager
         Return total
 
     End Function
+    Public Function dxn(slot As Integer) As Integer
+        Return HarvestShipSupply(slot)
+    End Function
 
     Public Sub SetShipExpedition(slot As Integer, goodsId As Integer, amount As Integer)
         For Each entry In ownedShips
@@ -1784,8 +1912,11 @@ Public Class FleetManager
         Next
 
     End Sub
+    Public Sub dxo(slot As Integer, goodsId As Integer, amount As Integer)
+        SetShipExpedition(slot, goodsId, amount)
+    End Sub
 
-    Public Function SumExpeditionProgress(goodsId As Integer) As Integer
+    Public Function GetStock(goodsId As Integer) As Integer
         Dim total As Integer = 0
         For Each ship As PlayerStats In ownedShips
             With ship
@@ -1814,7 +1945,10 @@ Public Class FleetManager
         Next
         Return result
     End Function
-    Public Sub ReduceExpeditionProgress(goodsId As Integer, amount As Integer)
+    Public Function dxq(goodsId As Integer, amount As Integer) As Boolean
+        Return IsExpeditionSatisfied(goodsId, amount)
+    End Function
+    Public Sub RemoveStock(goodsId As Integer, amount As Integer)
         Dim remaining As Integer = amount
         For Each ship As PlayerStats In ownedShips
 
@@ -1903,8 +2037,14 @@ Public Class FleetManager
 
         End Try
     End Sub
+    Public Sub SetShipOwned(shipId As Integer, Optional consumeItems As Boolean = False)
+        RemoveShip(shipId, consumeItems)
+    End Sub
+    Public Sub SetCrewLost(shipId As Integer, Optional consumeItems As Boolean = False)
+        RemoveShip(shipId, consumeItems)
+    End Sub
 
-    Public Function GetShipRepairCost(shipId As Integer) As Integer
+    Public Function GetTradeInPrice(shipId As Integer) As Integer
         Dim cost As Integer = 0
         Try
             Dim ship As PlayerStats = ownedShips("ID" & shipId)
@@ -1919,7 +2059,7 @@ Public Class FleetManager
         Return cost
     End Function
 
-    Public Function GetRecruitRows() As ArrayList
+    Public Function GetUsedShips() As ArrayList
         Dim rows As New ArrayList
         Dim row As CrewRow
         For Each recruit As PlayerStats In recruits
@@ -1975,7 +2115,10 @@ Public Class FleetManager
             recruits.Add(recruit, "ID" & index)
         Next
     End Sub
-    Public Sub AddRecruit(shipType As Integer, seed As Integer)
+    Public Sub AdvanceDay()
+        GenerateRecruits()
+    End Sub
+    Public Sub MarkUsedShip(shipType As Integer, seed As Integer)
         Dim recruit As PlayerStats = CreateRecruit(shipType, seed)
         Dim recruitId As Integer = 0
 
@@ -2001,7 +2144,7 @@ Public Class FleetManager
         End If
 
     End Sub
-    Public Function RollRecruitLevel(seed As Integer) As Integer
+    Public Function FindHiddenUsedShip(seed As Integer) As Integer
         Dim level As Integer = 0
         Dim voyages As Integer = Screens.Game.VoyageCount
 
@@ -2018,7 +2161,7 @@ Public Class FleetManager
         End If
         Return level
     End Function
-    Public Function RecruitShip(recruitId As Integer, name As String) As Boolean
+    Public Function BuyUsedShip(recruitId As Integer, name As String) As Boolean
         Dim result As Boolean = False
         Try
             Dim recruit As PlayerStats = recruits("ID" & recruitId)
@@ -2131,16 +2274,26 @@ Public Class FleetManager
 
     End Function
 #End Region
-    Public Function HasActiveShipyardJob() As Boolean
+    Public Function HasDock() As Boolean
         Dim result As Boolean = False
         If shipyard.Infantry > 0 Then result = True
         Return result
+    End Function
+    Public Function HasBase() As Boolean
+        Return HasDock()
+    End Function
+    Public Function IsShipyardUnlocked() As Boolean
+        Return HasDock()
+    End Function
+    'ドックがあれば資材を1000より多く持てる
+    Public Function IsUnlimited() As Boolean
+        Return HasDock()
     End Function
     Public Function GetShipyardLevelCost(level As Integer) As Integer
         Dim cost As Integer = 30 * (1 + level ^ 2 * 13 / 100)
         Return cost
     End Function
-    Public Function GetShipyardSlots() As Integer
+    Public Function MaxMooring() As Integer
         Dim slots As Integer = shipyard.Siege
         Return slots
     End Function
@@ -2154,19 +2307,42 @@ Public Class FleetManager
         If shipyard.Navy > 0 Then count += 1
         Return count
     End Function
-    Public Sub AdvanceShipyardTurn()
+    Public Function MooredCount() As Integer
+        Return CountShipsInPort()
+    End Function
+    Public Sub ExpandDock()
         shipyard.AddProgress(1)
     End Sub
     Public Function GetShipyardLevel() As Integer
         Dim level As Integer = shipyard.Cavalry
         Return level
     End Function
-    Public Function GetShipyardRemainingExp() As Integer
+    Public Function DockLevel() As Integer
+        Return GetShipyardLevel()
+    End Function
+    Public Function GetShipLevel() As Integer
+        Return GetShipyardLevel()
+    End Function
+    '造船所の経験値を加算し、造船Lvが上がったらTrueを返す
+    Public Function AddShipyardExperience(amount As Integer) As Boolean
+        Dim levelUp As Boolean = False
+        shipyard.GrowArchers(amount)
+        Do While shipyard.Cavalry < 60 AndAlso shipyard.Archers >= GetShipyardLevelCost(shipyard.Cavalry)
+            shipyard.ShrinkArchers(GetShipyardLevelCost(shipyard.Cavalry))
+            shipyard.GrowCavalry(1)
+            levelUp = True
+        Loop
+        Return levelUp
+    End Function
+    Public Function AddRepairExperience(amount As Integer) As Boolean
+        Return AddShipyardExperience(amount)
+    End Function
+    Public Function GetShipyardExp() As Integer
         Dim remaining As Integer = shipyard.Archers
         If shipyard.Cavalry >= 60 Then remaining = 0
         Return remaining
     End Function
-    Public Function GetShipyardLevelPercent() As Integer
+    Public Function GetBaseDurabilityPercent() As Integer
         Dim percent As Integer
         If shipyard.Cavalry < 60 Then
             percent = Fix(shipyard.Archers / GetShipyardLevelCost(shipyard.Cavalry) * 100)
@@ -2176,7 +2352,7 @@ Public Class FleetManager
 
         Return percent
     End Function
-    Public Function GetShipyardIncome() As Integer
+    Public Function GetExpansionPrice() As Integer
         Dim income As Integer = CalculateTravelCost(shipyard.Infantry) \ 10
         income = income * (shipyard.Siege * 2 + 2)
         Return income
@@ -2240,7 +2416,7 @@ Public Class FleetManager
         shipyard.Navy = GetExperienceNeeded(shipType)
 
     End Sub
-    Public Function FinishShipBuild() As String
+    Public Function UpdateCrewStatus() As String
         Dim message As String = ""
 
         If shipyard.Navy > 0 Then
@@ -2273,19 +2449,19 @@ Public Class FleetManager
 
         Return message
     End Function
-    Public Function HasShipBuildInProgress() As Boolean
+    Public Function IsShipUnderConstruction() As Boolean
         Dim result As Boolean = False
         If shipyard.Navy > 0 Then result = True
         Return result
     End Function
 
-    Public Sub SetShipyardJobType(portId As Integer)
+    Public Sub BuyDock(portId As Integer)
         shipyard.Infantry = portId
     End Sub
     Public Sub AdvanceShipyardBuildQueue()
         shipyard.AddProgress(1)
     End Sub
-    Public Function GetShipyardJobType() As Integer
+    Public Function DockIsland() As Integer
         Dim portId As Integer = shipyard.Infantry
         Return portId
     End Function
@@ -2301,7 +2477,10 @@ Public Class FleetManager
         End Try
         Return cost
     End Function
-    Public Function GetBuildingRows(Optional includeFleet As Boolean = False) As Collection
+    Public Function GetDockPrice(portId As Integer) As Integer
+        Return CalculateTravelCost(portId)
+    End Function
+    Public Function GetRepairRows(Optional includeFleet As Boolean = False) As Collection
         Dim rows As New Collection
         Dim firstSlot As Integer = 6
         If includeFleet = True Then firstSlot = 0
@@ -2341,7 +2520,7 @@ Public Class FleetManager
         Next
         Return rows
     End Function
-    Public Sub RestoreShipHp(slot As Integer)
+    Public Sub RepairShip(slot As Integer)
 
         For Each ship As PlayerStats In ownedShips
             With ship
@@ -2420,6 +2599,9 @@ Public Class FleetManager
         parts(13) = expeditionCounter.GetValue()
         result = Join(parts, "/")
         Return result
+    End Function
+    Public Function dyx() As String
+        Return SerializeState()
     End Function
 
     Public Sub DeserializeState(data As String)
@@ -2525,6 +2707,9 @@ Public Class FleetManager
         retreatCounter.SetValue(CInt(sections(12)))
         expeditionCounter.SetValue(CInt(sections(13)))
 
+    End Sub
+    Public Sub dyy(data As String)
+        DeserializeState(data)
     End Sub
 
     Public Sub InitializeMap(seed As Integer)

@@ -33,6 +33,12 @@ Public Class GameState
         SeaBattle = 0 '戦闘 0
         ActionPoints '行動力 1
         Distance '航行距離　2
+        SeaPoints = SeaBattle '海戦ポイント(GetSeaPoints)
+        航海 = SeaBattle
+        Materials = ActionPoints '行動力消費ポイント(GetMaterials)
+        資材 = ActionPoints
+        Coins = Distance '航行距離ポイント(GetCoins)
+        金貨 = Distance
     End Enum
     Public Enum Rank
         First = 1
@@ -59,13 +65,44 @@ Public Class GameState
         StrategyManual '知略マニュアル
         DexterityManual '器用マニュアル
         NegotiationManual '交渉マニュアル
+
+        '呼び出し側の別名
+        積荷 = Fleet '埠頭の船枠
+        FleetSize = Fleet
+        FleetCapacity = Fleet
+        手番分割数 = Trade '交易の航海士枠
+        Exploration = Expedition
+        r探検 = Expedition
+        r調査 = Survey
+        遺跡調査 = Excavation
+        r発掘 = Excavation
+        Navigators = Scheme '計略の航海士枠
+        Crew = Scheme
+        戦艦 = Training '訓練の航海士枠（戦艦 + 能力値の種類でリンク先）
+        依頼数 = Request
+        '交換所で枠を一つずつ増やす8項目（Fleet～Request の順）
+        労 = Fleet
+        美 = Trade
+        学 = Expedition
+        働 = Survey
+        運 = Excavation
+        銀 = Scheme
+        統 = Training
+        士 = Request
     End Enum
 
     Public Enum CapacityKind
         Expedition = 0
         Trade = 1
         Voyage = 2
-        Survey = 3
+        Battle = 3 '出撃に要る行動力、討伐で得る名声
+        人数 = Expedition '訓練
+        人員 = Expedition '発掘
+        Party = Expedition '調査
+        航海士特産品投資提案 = Trade
+        航海士期間売買 = Trade
+        Scheme = Voyage
+        Sortie = Battle
 
     End Enum
 
@@ -532,6 +569,9 @@ Public Class GameState
         Return result
 
     End Function
+    Public Function GetRankMessage() As String
+        Return GetLevelUpMessage()
+    End Function
 
     Public Function GetMaxActionPoints() As Integer
         Dim result As Integer = 10 + Me.levelCell.GetValue - 1
@@ -597,6 +637,9 @@ Public Class GameState
         Return result
 
     End Function
+    Public Function AddFame(ByVal amount As Integer) As Boolean
+        Return GainExperience(amount)
+    End Function
 
     Public ReadOnly Property Fame() As Integer
         Get
@@ -626,6 +669,9 @@ Public Class GameState
             Me.actionPointCell.SetValue(Me.levelCell.GetValue + 10 - 1)
         End If
 
+    End Sub
+    Public Sub RecoverActionPoints(ByVal amount As Integer)
+        AddActionPoints(amount)
     End Sub
 
     '航海遅れによる行動力減少
@@ -669,6 +715,27 @@ Public Class GameState
             Return actionPointCell.GetValue
         End Get
     End Property
+    '乱数の種や行動力を残した航海のアルバイトで使う別名
+    Public ReadOnly Property gmr() As Integer
+        Get
+            Return ActionPoints
+        End Get
+    End Property
+    Public ReadOnly Property TradeCount() As Integer
+        Get
+            Return ActionPoints
+        End Get
+    End Property
+    Public ReadOnly Property Turns() As Integer
+        Get
+            Return ActionPoints
+        End Get
+    End Property
+    Public ReadOnly Property CrewCount() As Integer
+        Get
+            Return ActionPoints
+        End Get
+    End Property
     Public Sub AddVoyage()
         Me.voyageCountCell.Increase(1)
     End Sub
@@ -681,11 +748,36 @@ Public Class GameState
             Return voyageCountCell.GetValue
         End Get
     End Property
+    Public ReadOnly Property gmu() As Integer
+        Get
+            Return VoyageCount
+        End Get
+    End Property
+    Public ReadOnly Property Days() As Integer
+        Get
+            Return VoyageCount
+        End Get
+    End Property
+    Public ReadOnly Property LimitY() As Integer
+        Get
+            Return VoyageCount
+        End Get
+    End Property
     Public Sub AddGold(ByVal amount As Integer)
         Me.goldCell.Increase(amount)
     End Sub
     Public Sub SpendGold(ByVal amount As Integer)
         Me.goldCell.Decrease(amount)
+    End Sub
+    Public Sub PayGold(ByVal amount As Integer)
+        SpendGold(amount)
+    End Sub
+    Public Sub PayMoney(ByVal amount As Integer)
+        SpendGold(amount)
+    End Sub
+    '行動力を残して航海するときのアルバイト代
+    Public Sub ChargeCost(ByVal amount As Integer)
+        AddGold(amount)
     End Sub
 
     Public ReadOnly Property Gold() As Integer
@@ -693,6 +785,16 @@ Public Class GameState
 
 
             Return goldCell.GetValue
+        End Get
+    End Property
+    Public ReadOnly Property gmv() As Integer
+        Get
+            Return Gold
+        End Get
+    End Property
+    Public ReadOnly Property Money() As Integer
+        Get
+            Return Gold
         End Get
     End Property
 
@@ -734,12 +836,23 @@ Public Class GameState
     Public Sub UseSupplies(ByVal amount As Integer)
         Me.suppliesCell.Decrease(amount)
     End Sub
+    Public Sub AddMaterials(ByVal amount As Integer)
+        AddSupplies(amount)
+    End Sub
+    Public Sub UseMaterials(ByVal amount As Integer)
+        UseSupplies(amount)
+    End Sub
 
     Public ReadOnly Property Supplies() As Integer
         Get
 
 
             Return suppliesCell.GetValue
+        End Get
+    End Property
+    Public ReadOnly Property Materials() As Integer
+        Get
+            Return Supplies
         End Get
     End Property
 
@@ -791,6 +904,15 @@ Public Class GameState
         Me.sailorsCell.Increase(amount)
         Me.coinsCell.Increase(amount)
     End Sub
+    '航行距離（総航行距離とイベントの距離ポイント）
+    Public Sub AddDistance(ByVal amount As Integer)
+        AddSailorsAndCoins(amount)
+    End Sub
+    Public ReadOnly Property TotalDistance() As Integer
+        Get
+            Return GetSailors()
+        End Get
+    End Property
     Public Sub AddGoodsAndMaterials(ByVal amount As Integer)
         Me.goodsCell.Increase(amount)
         Me.materialsCell.Increase(amount)
@@ -834,6 +956,35 @@ Public Class GameState
 
             shipCountCell.SetValue(value)
         End Set
+    End Property
+    '今いる島（呼び出し側の別名）
+    Public Property Location() As Integer
+        Get
+            Return ShipCount
+        End Get
+        Set(ByVal value As Integer)
+            ShipCount = value
+        End Set
+    End Property
+    Public ReadOnly Property CurrentIsland() As Integer
+        Get
+            Return ShipCount
+        End Get
+    End Property
+    Public ReadOnly Property CurrentRegion() As Integer
+        Get
+            Return ShipCount
+        End Get
+    End Property
+    Public ReadOnly Property gna() As Integer
+        Get
+            Return ShipCount
+        End Get
+    End Property
+    Public ReadOnly Property BattleCount() As Integer
+        Get
+            Return ShipCount
+        End Get
     End Property
 
     Public Sub StartNewGame(ByVal day As Integer)
@@ -962,6 +1113,9 @@ Public Class GameState
         Return joined
 
     End Function
+    Public Function dnb() As String
+        Return GetProfileData()
+    End Function
 
     Public Function GetSaveData() As String
         Dim astr() As String
@@ -1015,6 +1169,9 @@ Public Class GameState
 
         Return joined
 
+    End Function
+    Public Function dnc() As String
+        Return GetSaveData()
     End Function
 
     Public Sub LoadSaveData(ByVal data As String)
@@ -1075,6 +1232,9 @@ Public Class GameState
         lastUpdateTime = Now
 
     End Sub
+    Public Sub dnd(ByVal data As String)
+        LoadSaveData(data)
+    End Sub
 
     Public Property IsEventSeen() As Boolean
         Get
@@ -1110,6 +1270,16 @@ Public Class GameState
             stageCell.SetValue(value)
         End Set
     End Property
+    Public ReadOnly Property gnc() As Integer
+        Get
+            Return Stage
+        End Get
+    End Property
+    Public ReadOnly Property Difficulty() As Integer
+        Get
+            Return Stage
+        End Get
+    End Property
 
 
     Public Property PlayerName() As String
@@ -1124,6 +1294,11 @@ Public Class GameState
 
             Me.playerNameText = value
         End Set
+    End Property
+    Public ReadOnly Property gnd() As String
+        Get
+            Return PlayerName
+        End Get
     End Property
 
 

@@ -41,6 +41,12 @@ Public Class Garrison
     Public Sub GrowArchers(ByVal amount As Integer)
         _archers.Add(amount)
     End Sub
+    ''' <summary>
+    ''' Archers holds the shipyard's progress towards its next level, so progress is added there.
+    ''' </summary>
+    Public Sub AddProgress(ByVal amount As Integer)
+        GrowArchers(amount)
+    End Sub
     Public Sub ShrinkArchers(ByVal amount As Integer)
         _archers.Subtract(amount)
     End Sub

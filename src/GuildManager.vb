@@ -1044,7 +1044,7 @@ Partial Public Class GuildManager
         End Try
     End Sub
 
-    Private Sub HandleDroppedRequest()
+    Public Sub HandleDroppedRequest()
         Try
             Dim 領地データ As SixteenCounterStore = 依頼達成回数("ID" & 最終更新時刻.GetValue)
             領地データ.Counter14 += 1

@@ -698,6 +698,14 @@ Partial Public Class GuildPanel
         If ReDisp Then Call On_Ayu納品()
     End Sub
 
+    Private Sub OnDispHaki(ByVal e As String) '破棄の処理
+        If OnCMSG("依頼を破棄しますか？", False) Then
+            Screens.Calendar.RemoveActiveRequest(NowSel(CInt(e)))
+            Screens.Calendar.HandleDroppedRequest()
+            Call On_Ayu納品()
+        End If
+    End Sub
+
     Private Sub OnDispZentai(ByVal e As String) '全体
         If Not Disp.Visible Then Exit Sub
         If Not Disp.Enabled Then Exit Sub

@@ -298,6 +298,37 @@ Module Helpers
         Return result
     End Function
 
+    ''' <summary>
+    ''' Joins two message texts on a new line. An empty first text gives the second alone, so a
+    ''' message built up from "" starts without a blank line. The other names below are the same
+    ''' routine under the names its callers use.
+    ''' </summary>
+    Public Function AppendLine(text As String, line As String) As String
+        If text = "" Then Return line
+        Return text & vbCrLf & line
+    End Function
+    Public Function tc(text As String, line As String) As String
+        Return AppendLine(text, line)
+    End Function
+    Public Function AddLine(text As String, line As String) As String
+        Return AppendLine(text, line)
+    End Function
+    Public Function JoinLines(text As String, line As String) As String
+        Return AppendLine(text, line)
+    End Function
+    Public Function JoinMessage(text As String, line As String) As String
+        Return AppendLine(text, line)
+    End Function
+    Public Function JoinText(text As String, line As String) As String
+        Return AppendLine(text, line)
+    End Function
+    Public Function JoinMessages(text As String, line As String) As String
+        Return AppendLine(text, line)
+    End Function
+    Public Function AddText(text As String, line As String) As String
+        Return AppendLine(text, line)
+    End Function
+
     Public Function IsNotContainingAny(ByRef text As String, ByRef characters As String) As Boolean
 
         Dim result As Boolean = True

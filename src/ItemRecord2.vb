@@ -100,6 +100,18 @@ Partial Public Class ItemRecord2
         End Set
     End Property
 
+    ''' <summary>
+    ''' Creates the seven numeric cells at 0 with the given key. The text fields stay Nothing.
+    ''' </summary>
+    Private Sub fgb(ByRef key As String)
+        _weight = New Cell(key, 0L, "")
+        _price = New Cell(key, 0L, "")
+        _durability = New Cell(key, 0L, "")
+        _slots = New Cell(key, 0L, "")
+        _rarity = New Cell(key, 0L, "")
+        _tier = New Cell(key, 0L, "")
+        _quantity = New Cell(key, 0L, "")
+    End Sub
     Public Sub New(ByRef key As String)
         ' The same key goes to fgb in both constructors.
         fgb(key)

@@ -78,6 +78,33 @@ Module ControlCapture
     End Function
 
     ''' <summary>
+    ''' Drag cursor icon from a picture drawn at size x size. effect is 0 for copy, 1 for move and
+    ''' 2 where nothing can be dropped, which darkens the picture by half. cornerClear makes the
+    ''' top-left pixel's colour transparent. The caller frees the handle with DestroyIcon.
+    ''' </summary>
+    Function CreateDragIcon(ByVal bmp As Bitmap, ByVal effect As Integer, ByVal size As Integer, ByVal cornerClear As Boolean) As Icon
+        Dim iconBM As New Bitmap(size, size)
+        Using g As Graphics = Graphics.FromImage(iconBM)
+            g.DrawImage(bmp, 0, 0, size, size)
+        End Using
+        If cornerClear Then Helpers.MakeCornerColorTransparent(iconBM)
+        If effect = 2 Then
+            Dim dark As Bitmap = Helpers.BlendRegionToNewBitmap(iconBM, 0, 0, size, size, Color.Black, 50)
+            iconBM.Dispose()
+            iconBM = dark
+        End If
+        Dim ico As Icon = Icon.FromHandle(iconBM.GetHicon())
+        iconBM.Dispose()
+        Return ico
+    End Function
+    Function CreateCursorIcon(ByVal bmp As Bitmap, ByVal effect As Integer, ByVal size As Integer, ByVal cornerClear As Boolean) As Icon
+        Return CreateDragIcon(bmp, effect, size, cornerClear)
+    End Function
+    Function agb(ByVal bmp As Bitmap, ByVal effect As Integer, ByVal size As Integer, ByVal cornerClear As Boolean) As Icon
+        Return CreateDragIcon(bmp, effect, size, cornerClear)
+    End Function
+
+    ''' <summary>
     ''' One overlay PictureBox laid over the whole form, holding the message, the OK and Cancel
     ''' labels and at most one input kind; Closed fires on either button, then IsConfirmed and
     ''' GetResultText give the outcome.

@@ -717,7 +717,7 @@ Public Class PortScreen
     Private Sub CrewList_RowTargeted(ByVal inf2 As Integer, ByVal inf3 As PictureBox) Handles cList.RowTargeted
         Me.DragCrewId = CType(Me.cList.GetCellValueByHeader(inf2, "ID"), Integer)
         Dim wEf As DragDropEffects = inf3.DoDragDrop("航海士:" & Me.DragCrewId.ToString, DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link Or DragDropEffects.Scroll)
-        Dim wDATA As MixedRecord = Screens.ShipItems.GetItem(Me.DragCrewId)
+        Dim wDATA As MixedRecord = Screens.ShipItems.GetCrewInfo(Me.DragCrewId)
         Dim wIcon As Icon
         Dim wCursor As Bitmap = Screens.Ships.RenderCrewCard(Me.DragCrewId)
         wIcon = ControlCapture.CreateDragIcon(wCursor, 2, 56, False)

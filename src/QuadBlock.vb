@@ -38,6 +38,12 @@ Partial Public Class QuadBlock
             _fourth.ahb(value)
         End Set
     End Property
+    Private Sub ekt(ByRef owner As String)
+        _first = New Cell(owner, 0L, "")
+        _second = New Cell(owner, 0L, "")
+        _third = New Cell(owner, 0L, "")
+        _fourth = New Cell(owner, 0L, "")
+    End Sub
     Public Sub New(ByRef owner As String)
         ' ekt must have created _first to _fourth before any property is read.
         ekt(owner)

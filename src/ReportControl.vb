@@ -416,6 +416,32 @@ Public Class ReportControl
         myGraphic.Dispose()
     End Sub
 
+    ''' <summary>表示中の文字に追加してスクロールする</summary>
+    ''' <param name="str">文字列</param>
+    Private Sub InitScroll(ByRef str As String)
+        ' The new lines follow the kept ones and come in one per ScrollDelay, with the newest line
+        ' on the bottom row and the oldest scrolling out at the top.
+        Dim strTex() As String = str.Replace(vbCrLf, vbNullChar).Split(vbNullChar)
+        Dim oldCount As Integer = appArgs.LineCount
+        ReDim Preserve NewTexts(oldCount + strTex.Length - 1)
+        For i As Integer = 0 To strTex.Length - 1
+            NewTexts(oldCount + i) = strTex(i)
+        Next
+        appArgs.LineCount = oldCount + strTex.Length
+
+        Dim myGraphic As Graphics = Graphics.FromImage(DisplayBox.Image)
+        myGraphic.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
+        For shown As Integer = oldCount + 1 To appArgs.LineCount
+            If shown < appArgs.VisibleLines Then
+                TitleType(myGraphic, 0, appArgs.VisibleLines - shown)
+            Else
+                TitleType(myGraphic, shown - appArgs.VisibleLines)
+            End If
+            System.Threading.Thread.Sleep(appArgs.ScrollDelay)
+        Next
+        myGraphic.Dispose()
+    End Sub
+
     ''' <summary>文字を表示する関数</summary>
     ''' <param name="str">文字列</param>
     Private Sub LineType(ByRef str As String)

@@ -192,6 +192,9 @@ Partial Public Class SettingsMenu
         Screens.TradeRoutes!bgm = v
         Screens.Sounds.BgmVolume = v
     End Sub
+    Private Sub cAutoSave1_ActiveChanged(sender As Object, e As System.EventArgs)
+        Screens.TradeRoutes!autosave1 = cAutoSave1.Checked
+    End Sub
     Private Sub cAutoSave2_ActiveChanged(sender As Object, e As System.EventArgs) Handles cAutoSave2.ActiveChanged
         ' The value is still stored while the checkbox is hidden.
         Screens.TradeRoutes!autosave2 = cAutoSave2.Checked

@@ -133,9 +133,9 @@ Public Class ShipyardScreen
                     Dim itemCount As Integer = 0
                     If cList.Visible Then
                         For i = 0 To cList.LastRow
-                            If IsNumeric(cList.GetCellValueByHeader(i, "")) Then
-                                shipEquipmnet = CInt(cList.GetCellValueByHeader(i, ""))
-                                itemCount = CInt(cList.GetCellValueByHeader(i, ""))
+                            If IsNumeric(cList.GetCellValueByHeader(i, "売却数")) Then
+                                shipEquipmnet = CInt(cList.GetCellValueByHeader(i, "売値"))
+                                itemCount = CInt(cList.GetCellValueByHeader(i, "売却数"))
                                 sumPrice += shipEquipmnet * itemCount
                             End If
                         Next
@@ -151,9 +151,9 @@ Public Class ShipyardScreen
                     Dim itemPrice As Integer = 0
                     If cList.Visible Then
                         For i = 0 To cList.LastRow
-                            Dim iItem As String = cList.GetCellValueByHeader(i, "")
+                            Dim iItem As String = cList.GetCellValueByHeader(i, "売却数")
                             If IsNumeric(iItem) AndAlso CInt(iItem) > 0 Then
-                                itemPrice += CInt(cList.GetCellValueByHeader(i, "")) * CInt(iItem)
+                                itemPrice += CInt(cList.GetCellValueByHeader(i, "資材売却数")) * CInt(iItem)
                             End If
                         Next
                         Helpers.DrawAlignedText(g, "売却資材数 = ", Fnt, New RectangleF(2, 2, 240, picPrice.Height), Color.White, StringAlignment.Near, StringAlignment.Center, False)
@@ -1012,15 +1012,21 @@ Public Class ShipyardScreen
                                 End If
 
                             Case "新規造船"
+                                Dim NEW_TYPE As Integer = CInt(cList.GetCellValueByHeader(cList.CheckedRow, "ID"))
+                                Screens.Game.SpendGold(Screens.TradeGoods.GetShipPrice(NEW_TYPE))
+                                Screens.Game.UseSupplies(Screens.ShipItems.GetShipDefinition(NEW_TYPE).Speed)
+                                Screens.TradeGoods.StartShipBuild(NEW_TYPE, cList.GetCellValueByHeader(cList.CheckedRow, "船"))
+                                Screens.Sounds.PlaySound("お金")
                                 cnShowResult("", False)
+                                cnNewShipStockList()
                             Case "装備売却"
                                 Dim ShipBill As Integer = 0
                                 For i = 0 To cList.LastRow
-                                    Dim sCount As String = cList.GetCellValueByHeader(i, "")
+                                    Dim sCount As String = cList.GetCellValueByHeader(i, "売却数")
                                     If IsNumeric(sCount) AndAlso CDbl(sCount) > 0 Then
-                                        Dim SellShipID As Integer = CInt(cList.GetCellValueByHeader(i, ""))
+                                        Dim SellShipID As Integer = CInt(cList.GetCellValueByHeader(i, "ID"))
                                         If Screens.TradeGoods.HasEquipment(SellShipID, CInt(sCount)) Then
-                                            Dim SellShipEquip As ItemRecord = Screens.ShipItems.GetItem(SellShipID)
+                                            Dim SellShipEquip As ItemRecord = Screens.ShipItems.GetShipItem(SellShipID)
                                             ShipBill += SellShipEquip.Rank * CDbl(sCount)
                                             Screens.Game.AddGold(CInt(SellShipEquip.Rank * CDbl(sCount)))
                                             Screens.TradeGoods.RemoveEquipment(SellShipID, CInt(sCount))
@@ -1114,9 +1120,9 @@ Public Class ShipyardScreen
                                 Dim iM As Integer
                                 With cList
                                     For iM = 0 To .LastRow
-                                        Dim sItem As String = .GetCellValueByHeader(iM, "")
+                                        Dim sItem As String = .GetCellValueByHeader(iM, "売却数")
                                         If IsNumeric(sItem) = True AndAlso CInt(sItem) > 0 Then
-                                            itemSum += CInt(.GetCellValueByHeader(iM, "")) * CInt(sItem)
+                                            itemSum += CInt(.GetCellValueByHeader(iM, "資材売却数")) * CInt(sItem)
                                         End If
                                     Next
                                 End With
@@ -1178,7 +1184,7 @@ Public Class ShipyardScreen
                             End If
 
                         Else
-                            cnShowResult("ドックは" & Screens.Islands.GetIslandName(Screens.TradeGoods.DockIsland()) & "にあります", False)
+                            cnShowResult("ドックは" & Screens.Islands.GetPlaceName(Screens.TradeGoods.DockIsland()) & "にあります", False)
                         End If
                     End If
 
@@ -1529,8 +1535,8 @@ Public Class ShipyardScreen
         Select Case sMode
             Case "装備売却"
                 If iLoy = 4 OrElse iLoy = 5 Then
-                    Dim sSell As String = cList.GetCellValueByHeader(iLbx, "")
-                    Dim sStock As String = cList.GetCellValueByHeader(iLbx, "")
+                    Dim sSell As String = cList.GetCellValueByHeader(iLbx, "売却数")
+                    Dim sStock As String = cList.GetCellValueByHeader(iLbx, "所持数")
                     If IsNumeric(sSell) AndAlso IsNumeric(sStock) Then
                         If iLoy = 4 AndAlso CInt(sSell) > 0 Then
                             cList.SetCellValue(iLbx, 6, CInt(sSell) - 1)
@@ -1544,7 +1550,7 @@ Public Class ShipyardScreen
                 End If
             Case "資材売却"
                 If iLoy = 2 OrElse iLoy = 3 Then
-                    Dim SellItem As String = cList.GetCellValueByHeader(iLbx, "")
+                    Dim SellItem As String = cList.GetCellValueByHeader(iLbx, "売却数")
                     If IsNumeric(SellItem) Then
                         If iLoy = 2 AndAlso CInt(SellItem) > 0 Then
                             cList.SetCellValue(iLbx, 4, CInt(SellItem) - 1)

@@ -253,17 +253,17 @@ Public Class ShipyardScreen2
 					iLatestItemSlot(s).ahb(tar)
 
 					For i = 0 To cList.LastRow
-						v = CInt(cList.GetCellValueByHeader(i, ""))
+						v = CInt(cList.GetCellValueByHeader(i, "ID"))
 
 						If FromItemN = v Then
 							''対象を確認
-							FromNo = CInt(cList.GetCellValueByHeader(i, ""))
+							FromNo = CInt(cList.GetCellValueByHeader(i, "所持数"))
 							cList.SetCellValue(i, 2, CStr(FromNo + 1))
 						End If
 
 						If tar = v Then
 							''対象を確認
-							lin = CInt(cList.GetCellValueByHeader(i, ""))
+							lin = CInt(cList.GetCellValueByHeader(i, "所持数"))
 							''選択元の数値を減らす
 							cList.SetCellValue(i, 2, CStr(lin - 1))
 						End If
@@ -456,12 +456,12 @@ Public Class ShipyardScreen2
 				Dim bb As Integer
 				Dim ii As Integer
 				For ii = 0 To cList.LastRow
-					bb = CInt(cList.GetCellValueByHeader(ii, ""))
+					bb = CInt(cList.GetCellValueByHeader(ii, "ID"))
 
 					If bb = ba Then
 						''対象を確認
 						Dim bc As Integer
-						bc = CInt(cList.GetCellValueByHeader(ii, ""))
+						bc = CInt(cList.GetCellValueByHeader(ii, "所持数"))
 						cList.SetCellValue(ii, 2, CStr(bc + 1))
 						Exit For
 					End If
@@ -517,8 +517,8 @@ Public Class ShipyardScreen2
 	''一覧からドラッグ開始
 	Private Sub cList_RowTargeted(ByVal iRow As Integer, ByVal pic As PictureBox) Handles cList.RowTargeted
 		Dim cnt As Integer
-		Dim itm As Integer = CInt(cList.GetCellValueByHeader(iRow, ""))
-		cnt = CInt(cList.GetCellValueByHeader(iRow, ""))
+		Dim itm As Integer = CInt(cList.GetCellValueByHeader(iRow, "ID"))
+		cnt = CInt(cList.GetCellValueByHeader(iRow, "所持数"))
 
 		If cnt > 0 Then
 			iLatestName = Screens.TradeGoods.dwl(itm)
@@ -612,7 +612,7 @@ Public Class ShipyardScreen2
 	End Sub
 
 	Private Sub cList_CellHovered(ByVal iRow As Integer, ByVal iCol As Integer) Handles cList.CellHovered
-		Dim v As Integer = CInt(cList.GetCellValueByHeader(iRow, ""))
+		Dim v As Integer = CInt(cList.GetCellValueByHeader(iRow, "ID"))
 	End Sub
 
 

@@ -29,6 +29,11 @@ Partial Public Class TripleBlock
             _third.ahb(value)
         End Set
     End Property
+    Private Sub elu(ByRef owner As String)
+        _first = New Cell(owner, 0L, "")
+        _second = New Cell(owner, 0L, "")
+        _third = New Cell(owner, 0L, "")
+    End Sub
     Public Sub New(ByRef owner As String)
         ' elu must have created _first to _third before any property is read.
         elu(owner)

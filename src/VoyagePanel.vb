@@ -1416,6 +1416,10 @@ Partial Public Class VoyagePanel
         ControlCapture.DestroyIcon(myIcon.Handle)
 
     End Sub
+    Private Sub cListRowTargeted(ByVal x As Integer, ByVal target As PictureBox)
+        PbMove = CInt(cList.GetCellValueByHeader(x, "ID"))
+        target.DoDragDrop("航海士:" & CStr(PbMove), DragDropEffects.All)
+    End Sub
     Private Sub cProductListSelect(ByVal x As Integer, ByVal y As Integer) Handles cProductList.RowSelected
         PbMoveRank = CInt(cProductList.GetCellValueByHeader(x, "ID"))
         DispSaleStatus()

@@ -532,6 +532,15 @@ Public Class ProgressState
         End Set
     End Property
     Private mIsEnabled As Boolean
+    Public Property OwnerId() As Integer
+        Get
+            Return mOwnerId
+        End Get
+        Set(ByVal value As Integer)
+            mOwnerId = value
+        End Set
+    End Property
+    Private mOwnerId As Integer
 End Class
 
 Public Class StatBlock2

@@ -776,6 +776,12 @@ Partial Public Class AttributeSet
             _scale.代入(値)
         End Set
     End Property
+    Private Sub 初期化(ByRef 代入元1 As String)
+        _width = New Counter(代入元1, 0, "")
+        _height = New Counter(代入元1, 0, "")
+        _depth = New Counter(代入元1, 0, "")
+        _scale = New Counter(代入元1, 0, "")
+    End Sub
     Public Sub New(ByRef 代入元 As String)
         Me.初期化(代入元)
     End Sub
