@@ -1546,7 +1546,7 @@ Public Class BattleScreen
           Dim iconName As String = "", frameName As String = "", itemName As String = "", countText As String = ""
           Select Case kind
             Case CrewManager.Tier.ShipItem
-              Dim item As ItemRecord = Screens.ShipItems.GetItem(entry.Counter1)
+              Dim item As ItemRecord = Screens.ShipItems.GetShipItem(entry.Counter1)
               itemName = item.Name
               iconName = Screens.TradeGoods.GetItemImageName(entry.Counter1)
               frameName = "枠船アイテム"

@@ -1459,6 +1459,9 @@ Partial Public Class CrewManager
             AddItem(itemId)
         Next
     End Sub
+    Public Sub AddItem(ByVal kind As GameState.UpgradeKind, ByVal offset As Integer, ByVal count As Integer)
+        AddShipUnits(kind, offset, count)
+    End Sub
 
     Public Function GetItemQuantity(ByVal id As Integer) As Integer
         Dim quantity As Integer = 0

@@ -5,7 +5,7 @@ Partial Public Class ExcavationPanel
         cMap = MyBase.Map
         cExcute = MyBase.MenuButtons(1)
         cBase = MyBase.SidePanel
-        AddHandler cExcute.ButtonClick, AddressOf cExcute_ButtonClick
+        AddHandler cExcute.lClicked, AddressOf cExcute_ButtonClick
     End Sub
 
 #Region "ダンジョンマス 変更"

@@ -120,9 +120,9 @@ Partial Public Class ExpeditionView
                   ImgKey = "枠航海士アイテム"
                   ItmName = .Counter2 & "個"
 
-                  '所持数の減少
+                  '所持数の増加
                   For n As Integer = 1 To .Counter2
-                    Screens.Ships.lSub(.Counter1)
+                    Screens.Ships.AddItem(.Counter1)
                   Next n
                 Case 2
                   Dim WS As ItemRecord = Screens.ShipItems.GetShipItem(.Counter1)

@@ -2310,8 +2310,12 @@ Public Class FleetManager
     Public Function MooredCount() As Integer
         Return CountShipsInPort()
     End Function
-    Public Sub ExpandDock()
+    Public Sub AdvanceShipyardTurn()
         shipyard.AddProgress(1)
+    End Sub
+    '係留上限を1隻増やす
+    Public Sub ExpandDock()
+        shipyard.Siege += 1
     End Sub
     Public Function GetShipyardLevel() As Integer
         Dim level As Integer = shipyard.Cavalry

@@ -38,6 +38,9 @@ Public Class FleetRegistry
             End With
         Next
     End Sub
+    Public Sub CloseSeason()
+        AgeFleets()
+    End Sub
 
     ''' <summary>
     ''' Moves 15 to 30 fleets between guilds and returns a text report. The draws are seeded from
@@ -100,6 +103,9 @@ Public Class FleetRegistry
         Next
         Return report
     End Function
+    Public Function GetSeasonSummary() As String
+        Return GuildChangeReport()
+    End Function
 
     ''' <summary>
     ''' Adds up this turn's Harvest for the guild. The player's pending gold is included when the
@@ -121,6 +127,9 @@ Public Class FleetRegistry
         End If
         Return total
     End Function
+    Public Function GetRegularMaxStability(guild As Integer) As Integer
+        Return SumOfGuild(guild)
+    End Function
 
     ''' <summary>
     ''' Adds up last turn's values, which AgeFleets copies into Rebels. Unlike SumOfGuild, it has no
@@ -138,6 +147,9 @@ Public Class FleetRegistry
             End With
         Next
         Return total
+    End Function
+    Public Function GetRegularProfit(guild As Integer) As Integer
+        Return SumPreviousForGuild(guild)
     End Function
 
     ''' <summary>
@@ -182,6 +194,9 @@ Public Class FleetRegistry
         Next
         Return list
     End Function
+    Public Function GetRivalFleet(fleetId As Integer) As Collection
+        Return BuildShipList(fleetId)
+    End Function
 
     ''' <summary>
     ''' Counts the player as one member when the player's current region equals the guild.
@@ -202,6 +217,9 @@ Public Class FleetRegistry
         End If
         Return total
     End Function
+    Public Function GetRegularShipCount(guild As Integer) As Integer
+        Return CountInGuild(guild)
+    End Function
 
     ''' <summary>
     ''' Returns the player's 1-based rank: 1 plus the number of fleets whose Harvest is strictly
@@ -221,6 +239,9 @@ Public Class FleetRegistry
         Next
         Return rank
     End Function
+    Public Function GetTotalRank() As Integer
+        Return CountAboveThreshold()
+    End Function
 
     ''' <summary>
     ''' Works like CountAboveThreshold but ranks only against fleets in the player's current guild.
@@ -239,6 +260,9 @@ Public Class FleetRegistry
             End With
         Next
         Return rank
+    End Function
+    Public Function GetGuildRank() As Integer
+        Return CountInGuildAbove()
     End Function
 
     ''' <summary>
@@ -265,6 +289,9 @@ Public Class FleetRegistry
             End With
         Next
         Return rows
+    End Function
+    Public Function GetRivalRows() As ArrayList
+        Return BuildFleetRows()
     End Function
 
     ''' <summary>
@@ -301,6 +328,9 @@ Public Class FleetRegistry
         Next
         Return rows
     End Function
+    Public Function GetCargoRows() As ArrayList
+        Return BuildShipRows()
+    End Function
 
     ''' <summary>
     ''' Indexing a Collection with a missing key throws. That is caught here and a new Nation is
@@ -316,6 +346,9 @@ Public Class FleetRegistry
             result = New Nation("王国見聞録2")
         End Try
         Return result
+    End Function
+    Public Function GetNation(id As Integer) As Nation
+        Return FindById(id)
     End Function
 
     Private Sub Clear()
@@ -341,6 +374,9 @@ Public Class FleetRegistry
         result = Join(parts, "/")
         Return result
     End Function
+    Public Function drd() As String
+        Return Serialize()
+    End Function
 
     ''' <summary>
     ''' Replaces every fleet with those in data. Records are split on "/" and ":", so a record
@@ -363,6 +399,9 @@ Public Class FleetRegistry
                 fleets.Add(entry, "ID" & CStr(entry.Wealth))
             Next
         End If
+    End Sub
+    Public Sub dre(data As String)
+        Load(data)
     End Sub
 
     ''' <summary>

@@ -261,19 +261,19 @@ Partial Public Class GuildPanel
                         Case GuildManager.RequestKind.安売り
                             Helpers.DrawAlignedText(G, Screens.Islands.GetGoodsName(.Counter05) & "に安売りをしかけろ", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                         Case GuildManager.RequestKind.金貨納品
-                            Helpers.DrawAlignedText(G, Screens.Islands.GetIslandName(.Counter03) & "へ金貨" & .Counter08 & "を納入", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Helpers.DrawAlignedText(G, Screens.Islands.GetPlaceName(.Counter03) & "へ金貨" & .Counter08 & "を納入", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                         Case GuildManager.RequestKind.品物納品
-                            Helpers.DrawAlignedText(G, Screens.Islands.GetIslandName(.Counter03) & "へ" & Screens.Islands.GetGoodsName(.Counter05) & .Counter08 & "個納入", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Helpers.DrawAlignedText(G, Screens.Islands.GetPlaceName(.Counter03) & "へ" & Screens.Islands.GetGoodsName(.Counter05) & .Counter08 & "個納入", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                         Case GuildManager.RequestKind.危険度
                             Helpers.DrawAlignedText(G, "この島の危険度を" & .Counter08 & "以下にしろ", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                         Case GuildManager.RequestKind.流行
                             Helpers.DrawAlignedText(G, Screens.Islands.GetGoodsName(.Counter05) & "を流行させろ", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                         Case GuildManager.RequestKind.手紙
-                            Helpers.DrawAlignedText(G, Screens.Islands.GetIslandName(.Counter03) & "へ手紙を届ける", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Helpers.DrawAlignedText(G, Screens.Islands.GetPlaceName(.Counter03) & "へ手紙を届ける", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                         Case GuildManager.RequestKind.資材納品
-                            Helpers.DrawAlignedText(G, Screens.Islands.GetIslandName(.Counter03) & "へ資材" & .Counter08 & "を納入", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Helpers.DrawAlignedText(G, Screens.Islands.GetPlaceName(.Counter03) & "へ資材" & .Counter08 & "を納入", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                         Case GuildManager.RequestKind.売上
-                            Helpers.DrawAlignedText(G, Screens.Islands.GetIslandName(.Counter03) & "で金貨" & .Counter08 & "以上を" & vbCrLf & "売り上げろ", Fnt, New RectangleF(2, 70, 250, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Helpers.DrawAlignedText(G, Screens.Islands.GetPlaceName(.Counter03) & "で金貨" & .Counter08 & "以上を" & vbCrLf & "売り上げろ", Fnt, New RectangleF(2, 70, 250, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                         Case GuildManager.RequestKind.海賊
                             Helpers.DrawAlignedText(G, "この島にいる海賊を討伐するか、" & vbCrLf & "移動させろ", Fnt, New RectangleF(2, 70, 250, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                     End Select
@@ -315,23 +315,23 @@ Partial Public Class GuildPanel
                         Case GuildManager.RequestKind.安売り
                             Helpers.DrawAlignedText(G, Screens.Islands.GetGoodsName(.Counter05) & "を安売りをしかけろ", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                         Case GuildManager.RequestKind.金貨納品
-                            Helpers.DrawAlignedText(G, Screens.Islands.GetIslandName(.Counter03) & "へ金貨" & .Counter08 & "を納入", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Helpers.DrawAlignedText(G, Screens.Islands.GetPlaceName(.Counter03) & "へ金貨" & .Counter08 & "を納入", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                             NouhinsN(I).Visible = True
                         Case GuildManager.RequestKind.品物納品
-                            Helpers.DrawAlignedText(G, Screens.Islands.GetIslandName(.Counter03) & "へ" & Screens.Islands.GetGoodsName(.Counter05) & .Counter08 & "個納入" & vbCrLf & "現在" & .Counter07 & "個を納入", Fnt, New RectangleF(2, 70, 250, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Helpers.DrawAlignedText(G, Screens.Islands.GetPlaceName(.Counter03) & "へ" & Screens.Islands.GetGoodsName(.Counter05) & .Counter08 & "個納入" & vbCrLf & "現在" & .Counter07 & "個を納入", Fnt, New RectangleF(2, 70, 250, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                             NouhinsN(I).Visible = True
                         Case GuildManager.RequestKind.危険度
-                            Helpers.DrawAlignedText(G, Screens.Islands.GetIslandName(.Counter03) & "の危険度を" & .Counter08 & "以下にしろ" & vbCrLf & "現在の危険度" & Screens.Islands.GetDanger(.Counter03), Fnt, New RectangleF(2, 70, 250, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Helpers.DrawAlignedText(G, Screens.Islands.GetPlaceName(.Counter03) & "の危険度を" & .Counter08 & "以下にしろ" & vbCrLf & "現在の危険度" & Screens.Islands.GetDanger(.Counter03), Fnt, New RectangleF(2, 70, 250, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                         Case GuildManager.RequestKind.流行
                             Helpers.DrawAlignedText(G, Screens.Islands.GetGoodsName(.Counter05) & "を流行させろ", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                         Case GuildManager.RequestKind.手紙
-                            Helpers.DrawAlignedText(G, Screens.Islands.GetIslandName(.Counter03) & "へ手紙を届ける", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Helpers.DrawAlignedText(G, Screens.Islands.GetPlaceName(.Counter03) & "へ手紙を届ける", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                             NouhinsN(I).Visible = True
                         Case GuildManager.RequestKind.資材納品
-                            Helpers.DrawAlignedText(G, Screens.Islands.GetIslandName(.Counter03) & "へ資材" & .Counter08 & "を納入", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Helpers.DrawAlignedText(G, Screens.Islands.GetPlaceName(.Counter03) & "へ資材" & .Counter08 & "を納入", Fnt, New RectangleF(2, 70, 250, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                             NouhinsN(I).Visible = True
                         Case GuildManager.RequestKind.売上
-                            Helpers.DrawAlignedText(G, Screens.Islands.GetIslandName(.Counter03) & "で金貨" & .Counter08 & "以上を" & vbCrLf & "売り上げろ(現在の売り上げ " & .Counter07 & ")", Fnt, New RectangleF(2, 70, 250, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                            Helpers.DrawAlignedText(G, Screens.Islands.GetPlaceName(.Counter03) & "で金貨" & .Counter08 & "以上を" & vbCrLf & "売り上げろ(現在の売り上げ " & .Counter07 & ")", Fnt, New RectangleF(2, 70, 250, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                         Case GuildManager.RequestKind.海賊
                             Helpers.DrawAlignedText(G, "この島にいる海賊を討伐するか、" & vbCrLf & "移動させろ", Fnt, New RectangleF(2, 70, 250, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                     End Select

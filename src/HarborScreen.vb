@@ -231,7 +231,7 @@ Public Class HarborScreen
                                     Screens.Ships.AddItem(.Counter1)
                                 Next
                             Case CrewManager.Tier.Ship
-                                record = Screens.ShipItems.GetItem(.Counter1)
+                                record = Screens.ShipItems.GetShipItem(.Counter1)
                                 itemName = record.Name
                                 iconKey = Screens.TradeGoods.GetIconKey(.Counter1)
                                 frameKey = "枠船アイテム"
@@ -877,7 +877,7 @@ Public Class HarborScreen
                 proceed = True
             End If
 
-            pos = Screens.ShipItems.GetPosition(1)
+            pos = Screens.ShipItems.GetGridPosition(1)
             If pos.Y >= Screens.Game.VoyageCount Then
                 If proceed AndAlso autoSaveRequested Then
                     RaiseEvent AutoSaved()

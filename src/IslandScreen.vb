@@ -136,7 +136,7 @@ Public Class IslandScreen
             .Enabled = True
         End With
 
-        Dim sx As GridPosition = Screens.ShipItems.GetPosition(1)
+        Dim sx As GridPosition = Screens.ShipItems.GetGridPosition(1)
         If sx.Y < Screens.Game.LimitY Then
             showMessage("")
             RaiseEvent TurnEnded()

@@ -71,19 +71,19 @@ Partial Public Class SailingMap
                                     Case GuildManager.RequestKind.売る
                                         Helpers.DrawAlignedText(gp, Screens.Islands.GetGoodsName(.Counter05) & "に安売りをしかけろ", dft, New RectangleF(ptl + 2, tpt + 2, ptw, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                                     Case GuildManager.RequestKind.投資
-                                        Helpers.DrawAlignedText(gp, Screens.Islands.GetIslandName(.Counter03) & "へ金貨" & CStr(.Counter08) & "を納入", dft, New RectangleF(ptl + 2, tpt + 2, ptw, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                                        Helpers.DrawAlignedText(gp, Screens.Islands.GetPlaceName(.Counter03) & "へ金貨" & CStr(.Counter08) & "を納入", dft, New RectangleF(ptl + 2, tpt + 2, ptw, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                                     Case GuildManager.RequestKind.納品
-                                        Helpers.DrawAlignedText(gp, Screens.Islands.GetIslandName(.Counter03) & "へ" & Screens.Islands.GetGoodsName(.Counter05) & CStr(.Counter08) & "個納入" & vbCrLf & "現在" & CStr(.Counter07) & "個を納入", dft, New RectangleF(ptl + 2, tpt + 2, ptw, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                                        Helpers.DrawAlignedText(gp, Screens.Islands.GetPlaceName(.Counter03) & "へ" & Screens.Islands.GetGoodsName(.Counter05) & CStr(.Counter08) & "個納入" & vbCrLf & "現在" & CStr(.Counter07) & "個を納入", dft, New RectangleF(ptl + 2, tpt + 2, ptw, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                                     Case GuildManager.RequestKind.治安
                                         Helpers.DrawAlignedText(gp, "この島の危険度を" & CStr(.Counter08) & "以下にしろ" & vbCrLf & "現在の危険度" & Screens.Islands.GetDanger(.Counter03), dft, New RectangleF(ptl + 2, tpt + 2, ptw, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                                     Case GuildManager.RequestKind.流行
                                         Helpers.DrawAlignedText(gp, Screens.Islands.GetGoodsName(.Counter05) & "を流行させろ", dft, New RectangleF(ptl + 2, tpt + 2, ptw, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                                     Case GuildManager.RequestKind.伝達
-                                        Helpers.DrawAlignedText(gp, Screens.Islands.GetIslandName(.Counter03) & "へ手紙を届ける", dft, New RectangleF(ptl + 2, tpt + 2, ptw, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                                        Helpers.DrawAlignedText(gp, Screens.Islands.GetPlaceName(.Counter03) & "へ手紙を届ける", dft, New RectangleF(ptl + 2, tpt + 2, ptw, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                                     Case GuildManager.RequestKind.資材
-                                        Helpers.DrawAlignedText(gp, Screens.Islands.GetIslandName(.Counter03) & "へ資材" & CStr(.Counter08) & "を納入", dft, New RectangleF(ptl + 2, tpt + 2, ptw, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                                        Helpers.DrawAlignedText(gp, Screens.Islands.GetPlaceName(.Counter03) & "へ資材" & CStr(.Counter08) & "を納入", dft, New RectangleF(ptl + 2, tpt + 2, ptw, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                                     Case GuildManager.RequestKind.開拓
-                                        Helpers.DrawAlignedText(gp, Screens.Islands.GetIslandName(.Counter03) & "で金貨" & CStr(.Counter08) & "以上を" & vbCrLf & "売り上げろ(現在の売上 " & CStr(.Counter07) & ")", dft, New RectangleF(ptl + 2, tpt + 2, ptw, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
+                                        Helpers.DrawAlignedText(gp, Screens.Islands.GetPlaceName(.Counter03) & "で金貨" & CStr(.Counter08) & "以上を" & vbCrLf & "売り上げろ(現在の売上 " & CStr(.Counter07) & ")", dft, New RectangleF(ptl + 2, tpt + 2, ptw, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                                     Case GuildManager.RequestKind.討伐
                                         Helpers.DrawAlignedText(gp, "この島にいる海賊を討伐するか、" & vbCrLf & "移動させろ", dft, New RectangleF(ptl + 2, tpt + 2, ptw, 40), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                                 End Select
@@ -195,6 +195,19 @@ Partial Public Class SailingMap
                 gp.DrawImage(Screens.Images.GetImage("海図判定用"), 0, 0, New Rectangle(0, 0, 500, 300), GraphicsUnit.Pixel)
             End Using
         End With
+    End Sub
+
+    ''' <summary>
+    ''' 港に戻る returns to the port; 確定 stays on this island. Disp stays disabled until ShowMap.
+    ''' </summary>
+    Private Sub SubmenuClick(ByVal s As String)
+        Disp.Enabled = False
+        Select Case s
+            Case "港に戻る"
+                RaiseEvent SailStarted()
+            Case "確定"
+                RaiseEvent Ready()
+        End Select
     End Sub
 
     Private Sub drwMsgEnd() Handles cMSG.Closed

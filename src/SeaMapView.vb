@@ -1,3 +1,4 @@
+Imports CrewRole = Game.CrewManager.CrewRole
 Partial Public Class SeaMapView
     '航海処理（コンストラクタ含む）
     Private picture As System.Windows.Forms.PictureBox
@@ -40,6 +41,17 @@ Partial Public Class SeaMapView
         e.DrawImage(Screens.Images.GetImage("海"), 0, 0, New Rectangle(position.Amount - picture.ClientSize.Width \ 2, position.Count - picture.ClientSize.Height \ 2, picture.ClientSize.Width, picture.ClientSize.Height), GraphicsUnit.Pixel)
         Return
 
+    End Sub
+    ''' <summary>
+    ''' The log scrolls up: every entry moves one index down, the oldest (index 0) drops out and the
+    ''' new message takes the last index, which DrawMessages shows as the newest.
+    ''' </summary>
+    Private Sub AddMessage(ByVal message As String)
+        Dim i As Integer
+        For i = 0 To messages.Length - 2
+            messages(i) = messages(i + 1)
+        Next
+        messages(messages.Length - 1) = message
     End Sub
     Private Sub DrawMessages(ByRef e As Graphics)
         'メッセージログ描画
@@ -645,7 +657,7 @@ Partial Public Class SeaMapView
                         Dim item As TripleSettings
                         item = New TripleSettings("王国見聞録2")
                         With item
-                            .Counter1 = Screens.Islands.PickRecruitCandidate(tier, 1000, Helpers.NextRandom(1, 1000000), CandidateGroup.Item, RegisterIndex.None)
+                            .Counter1 = Screens.Islands.PickRecruitCandidate(tier, 1000, Helpers.NextRandom(1, 1000000), WorldManager.CandidateGroup.Item, DeviceRegisters.RegisterIndex.None)
                             .Counter0 = 1
                             .Counter2 = 1
                         End With

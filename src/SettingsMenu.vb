@@ -212,6 +212,9 @@ Partial Public Class SettingsMenu
     Private Sub cShowDropProduct_ActiveChanged(sender As Object, e As System.EventArgs) Handles cShowDropProduct.ActiveChanged
         Screens.TradeRoutes!showdropproduct = cShowDropProduct.Checked
     End Sub
+    Private Sub cAutoCoin_ActiveChanged(sender As Object, e As System.EventArgs) Handles cAutoCoin.ActiveChanged
+        Screens.TradeRoutes!autocoin = cAutoCoin.Checked
+    End Sub
     ''' <summary>
     ''' The handler takes no arguments. Listeners only learn that the player asked to return to
     ''' port.

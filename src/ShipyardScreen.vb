@@ -771,7 +771,7 @@ Public Class ShipyardScreen
         If iCol.Count > 0 Then
             For Each row As CaptainRecord In iCol
                 If row.Value(8) <> row.Value(9) Then
-                    shipPicsCell(iCell) = True
+                    shipPicsCell(CInt(row.Value(10))) = True
                 End If
                 iCell += 1
             Next

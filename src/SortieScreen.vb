@@ -418,6 +418,26 @@ Partial Public Class SortieScreen
     End Sub
 
 
+    ' 港に戻る、確定（行動力を払って選んだ海賊船団へ出撃する）
+    Private Sub srClick_MainMenu(ByVal strMenu As String)
+
+        Select Case strMenu
+            Case "港に戻る"
+                MainPicture.Enabled = False
+                RaiseEvent Confirmed()
+            Case "確定"
+                If _canSail Then
+                    MainPicture.Enabled = False
+                    Screens.Game.ConsumeActionPoints(Screens.Game.GetCapacityLevel(GameState.CapacityKind.Sortie), True)
+                    RaiseEvent Sortie(Screens.TradeGoods.GetShipInfoList(1), Screens.TradeGoods.GetPirate(_selectedSlot), Screens.TradeGoods.GetPirateShips(_selectedSlot))
+                Else
+                    ShowConfirm(_notice, False)
+                End If
+        End Select
+
+    End Sub
+
+
     Private Sub srEndMSG() Handles cMSG.Closed
         _waiting = False
     End Sub

@@ -412,10 +412,6 @@ Partial Public Class SurveyScreen
         If CanConfirm Then Excute()
     End Sub
 
-    Private Function AddText(ByVal Text As String, ByVal Line As String) As String
-        Return Helpers.AppendLine(Text, Line)
-    End Function
-
     '－－－－－－－－－－－－－－－－－－－－－－－－－－－－－－－－ 
     '　EventHandle_JobAction
     '－－－－－－－－－－－－－－－－－－－－－－－－－－－－－－－－ 

@@ -83,7 +83,7 @@ Public Class SaveLoadMenu
     ''' Indices 0 to 4 map to the five play-style labels. Any other number gets the invalid-data
     ''' label.
     ''' </summary>
-    Private Function GetPlayStyleName(ByVal e As Integer) As String
+    Public Shared Function GetPlayStyleName(ByVal e As Integer) As String
         Dim resudt As String = ""
         Select Case e
             Case 0

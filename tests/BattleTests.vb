@@ -1,0 +1,88 @@
+Imports System.Reflection
+Imports Xunit
+
+Public Class BattleTests
+    ' Clicks the shown drawn button with this caption on the screen's picture, as the player would.
+    Private Shared Sub Click(ByVal form As Form, ByVal caption As String)
+        For Each screen As Control In form.Controls
+            For Each c As Control In screen.Controls
+                Dim b As MenuButton = TryCast(c, MenuButton)
+                If b IsNot Nothing AndAlso b.Visible AndAlso b.Caption = caption Then
+                    GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(b, {EventArgs.Empty})
+                    Return
+                End If
+            Next
+        Next
+        Throw New InvalidOperationException(caption & " is not shown")
+    End Sub
+
+    <Fact>
+    Public Sub BoardingBeatsAWeakPirateAndTheVoyageGoesOnAsWon()
+        Screens.Game.StartNewGame(1)
+        Dim form As New Form With {.Size = New Size(1120, 630)}
+        form.Show()
+        Dim battle As New BattleScreen(form)
+        Dim ship As New PlayerProfile(Screens.GameTitle)
+        With ship
+            .Level = 1 : .Strength = 0 : .Deaths = 0 : .Agility = 50 : .Name = "小型船" : .Notes = "一番船"
+            .Luck = 300 : .Dexterity = 300 : .Mana = 500 : .Health = 500 : .Speed = 500 : .Focus = 10 : .Defense = 10
+        End With
+        Dim ships As New Collection
+        ships.Add(ship, "ID1")
+        Dim pirate As New StatBlock(Screens.GameTitle)
+        pirate.Stamina = 1 : pirate.Mana = 10
+        Dim raider As New EquipmentState(Screens.GameTitle)
+        With raider
+            .Bonus = 1 : .MaxDurability = 1 : .Durability = 1 : .Rarity = 100 : .Icon = "100" : .Weight = 1 : .Tier = 10 : .StackLimit = 50 : .Prefix = "小型船" : .Suffix = "海賊船1"
+        End With
+        Dim pirates As New Collection
+        pirates.Add(raider)
+        Dim won As Boolean? = Nothing
+        AddHandler battle.PlayerRetreated, Sub(r) won = r
+
+        battle.BeginEncounter(ships, pirate, pirates)
+        Click(form, "切込")
+        Assert.Equal(0, raider.Durability)
+        Click(form, "確認")
+        Assert.True(won)
+        Assert.Equal(1, ships.Count)
+        form.Dispose()
+    End Sub
+
+    ' A new game on the shipped data, set up as the title screen's new game does.
+    Private Shared Sub NewGame()
+        If Screens.ShipItems.dja().Count = 0 Then
+            Dim folder As String = IO.Path.Combine(Application.StartupPath, "Data")
+            IO.Directory.CreateDirectory(folder)
+            For attempt As Integer = 1 To 5
+                IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "krpe2gamedatatrial.yrt"), IO.Path.Combine(folder, "krpe2gamedatatrial.yrt"), True)
+                Dim data As New GameDataLoader
+                If data.LoadGameData(Screens.GameTitle) Then Screens.ShipItems = data : Exit For
+            Next
+        End If
+        Screens.Game.StartNewGame(7)
+        Screens.Game.Location = Screens.Calendar.GetBaseItemId(2)
+        Screens.Islands.GenerateWorld(7)
+        Screens.TradeGoods.InitializeMap(7)
+        Screens.Ships.CreateInitialState(7)
+        Screens.Crew.Generate(7, 2)
+        Screens.Calendar.StartNewGame(7, 2)
+    End Sub
+
+    <Fact>
+    Public Sub StayingReportsOnTheHarborAndConfirmingGoesOnToTheNextTurn()
+        NewGame()
+        Dim form As New Form With {.Size = New Size(1120, 630)}
+        form.Show()
+        Dim harbor As New HarborScreen(form)
+        Dim proceeded As Integer = 0
+        AddHandler harbor.Proceeded, Sub() proceeded += 1
+
+        harbor.ShowRewardResult(0, New Collection(), 0, 0, 0, "この島に滞在しました", False)
+        Assert.Equal(1, Screens.Game.VoyageCount)
+        Click(form, "確認")
+        Assert.Equal(1, proceeded)
+        Assert.Equal(2, Screens.Game.VoyageCount)
+        form.Dispose()
+    End Sub
+End Class

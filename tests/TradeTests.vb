@@ -1,0 +1,119 @@
+Imports System.Reflection
+Imports Xunit
+
+Public Class TradeTests
+    Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
+
+    Private Shared Function Member(target As Object, name As String) As Object
+        Dim field As FieldInfo = target.GetType().GetField(name, Flags)
+        If field IsNot Nothing Then Return field.GetValue(target)
+        Return target.GetType().GetProperty(name, Flags).GetValue(target)
+    End Function
+
+    Private Shared Sub Handle(target As Object, name As String, ParamArray args() As Object)
+        target.GetType().GetMethod(name, Flags).Invoke(target, args)
+    End Sub
+
+    ' Runs a screen action and answers every message box it opens, as the player's OK would.
+    Private Shared Sub Answering(target As Object, dialog As String, closed As String, action As Action)
+        Dim running As Boolean = True
+        Dim answerer As New Threading.Thread(Sub()
+                                                 While running
+                                                     If Member(target, dialog) IsNot Nothing Then Handle(target, closed)
+                                                     Threading.Thread.Sleep(20)
+                                                 End While
+                                             End Sub)
+        answerer.Start()
+        Try
+            action()
+        Finally
+            running = False
+            answerer.Join()
+        End Try
+    End Sub
+
+    ' A new game on the shipped game data at island 1: world, guild, crew and an empty fleet.
+    Private Shared Sub NewGame()
+        If Screens.ShipItems.dja().Count = 0 Then
+            Dim shipped As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "krpe2gamedatatrial.yrt")
+            Dim folder As String = IO.Path.Combine(Application.StartupPath, "Data")
+            IO.Directory.CreateDirectory(folder)
+            IO.File.Copy(shipped, IO.Path.Combine(folder, "krpe2gamedatatrial.yrt"), True)
+            Dim data As New GameDataLoader
+            Assert.True(data.LoadGameData(Screens.GameTitle))
+            Screens.ShipItems = data
+        End If
+        Screens.BuildTables()
+        Screens.MainForm = New Form With {.Width = 1120, .Height = 630}
+        Screens.MainForm.Show()
+        Screens.Game = New GameState
+        Screens.Game.StartNewGame(1)
+        Screens.Game.Location = 1
+        Screens.Islands = New WorldManager
+        Screens.Islands.GenerateWorld(7)
+        Screens.Calendar = New GuildManager
+        Screens.Calendar.StartNewGame(7, 0)
+        Screens.Ships = New CrewManager
+        Screens.Ships.CreateInitialState(7)
+        Screens.TradeGoods = New FleetManager
+        Screens.TradeGoods.InitializeMap(7)
+    End Sub
+
+    ' Picks a listed crew member whose skill leaves the sale price alone.
+    Private Shared Sub ChooseCrew(shop As PortShopForm)
+        Dim list As GraphicalGridControl = Member(shop, "cList")
+        Dim row As Integer = 0
+        While Screens.Ships.GetSpecialty(CInt(list.GetCellValueByHeader(row, "ID"))) = CrewManager.Specialty.吹っかけ名人
+            row += 1
+        End While
+        Handle(shop, "cList_RowSelected", row, 0)
+    End Sub
+
+    <Fact>
+    Public Sub BuyingGoodsMovesGoldIntoCargoAndSellingElsewhereReturnsThatIslandsPrice()
+        NewGame()
+        Screens.TradeGoods.AddShip(Screens.TradeGoods.CreateRecruit(1, 7))
+        Dim shop As New PortShopForm(Screens.MainForm)
+        shop.ShowTradeHome()
+        Handle(shop, "BulkButton_Click", "0")
+        Assert.Equal("売買をする航海士がいません", Member(shop, "errorMessage"))
+        ChooseCrew(shop)
+        Dim offer As TimedState = Screens.Islands.GetVillageOffers(1)("ID0")
+        Dim gold As Integer = Screens.Game.Gold
+        Answering(shop, "cMSG", "cMSG_Closed", Sub() Handle(shop, "MenuButton_Click", "確定"))
+        Dim ship As ItemRecord2 = Screens.TradeGoods.dxl()("ID0")
+        Assert.Equal(offer.Tag, ship.Tag)
+        Assert.True(ship.Rarity > 0)
+        Assert.Equal(gold - offer.Min * ship.Rarity, Screens.Game.Gold)
+
+        Screens.Game.Location = 2
+        shop.ShowTradeHome()
+        ChooseCrew(shop)
+        Handle(shop, "MenuButton_Click", "すべて売却")
+        ship = Screens.TradeGoods.dxl()("ID0")
+        Dim sale As Integer = Screens.Islands.GetGoodsPrice(ship.Slots, 2, False) * ship.Rarity
+        gold = Screens.Game.Gold
+        Answering(shop, "cMSG", "cMSG_Closed", Sub() Handle(shop, "MenuButton_Click", "確定"))
+        ' The guild takes a tenth of the sale as its fee.
+        Assert.Equal(gold + sale - sale \ 10, Screens.Game.Gold)
+        Assert.Equal(0, Screens.TradeGoods.dxl()("ID0").Rarity)
+    End Sub
+
+    <Fact>
+    Public Sub ConsumingARecoveryItemRaisesActionPointsAndLowersItsCount()
+        NewGame()
+        Screens.Ships.AddItem(160)
+        Screens.Ships.AddItem(160)
+        Screens.Game.AddFame(100000)             ' levels up, so the points are not held at the level's cap
+        Screens.Game.ConsumeActionPoints(30)
+        Dim menu As New TownMenu(Screens.MainForm)
+        menu.ShowMenu()
+        Assert.Equal("アイテムを選択してください", Member(menu, "statusMessage"))
+
+        Handle(menu, "OnItemGridRowSelected", 0, 5)
+        Dim points As Integer = Screens.Game.ActionPoints
+        Answering(menu, "MessageDialog", "OnMessageClosed", Sub() Handle(menu, "OnMenuButtonClicked", "確定"))
+        Assert.Equal(points + Screens.ShipItems.GetItem(160).Defense, Screens.Game.ActionPoints)
+        Assert.Equal(1, Screens.Ships.GetItemCount(160))
+    End Sub
+End Class
