@@ -2200,7 +2200,7 @@ Partial Public Class CrewManager
         RumorSpreader = 10
         DiggerWisdom = 11
         HighSpeed = 12
-        '　各画面での呼び名（その画面で使う能力の特技）
+        '　各画面での呼び名
         Boarding = FlameCharge
         WarGenius = LoneFighter
         Range = LoneFighter

@@ -536,8 +536,9 @@ Module Helpers
     Public Sub OverlayColorRectangle(ByRef target As Bitmap, origin As Point, areaSize As Size, fillColor As Color, opacity As Integer)
         Dim overlay As New Bitmap(areaSize.Width, areaSize.Height)
         ' DrawImage at a point sizes the image by its resolution relative to the target. Matching
-        ' the resolutions keeps the overlay pixel for pixel.
-        overlay.SetResolution(target.HorizontalResolution, target.VerticalResolution)
+        ' the resolutions keeps the overlay pixel for pixel. Under Mono a new bitmap has no
+        ' resolution (0), which SetResolution refuses, and then there is nothing to match.
+        If target.HorizontalResolution > 0 Then overlay.SetResolution(target.HorizontalResolution, target.VerticalResolution)
         ' Opacity from 0 to 100 percent maps to alpha from 0 to 255, truncated: 50 gives 127.
         Dim alpha As Integer = Fix(opacity / 100 * 255)
         Dim overlayColor As Color
@@ -592,7 +593,7 @@ Module Helpers
 
         ' The source's resolution is matched to the target's for the same reason and restored at
         ' the end. In between, the caller's image carries the target's resolution.
-        sourceBitmap.SetResolution(target.HorizontalResolution, target.VerticalResolution)
+        If target.HorizontalResolution > 0 Then sourceBitmap.SetResolution(target.HorizontalResolution, target.VerticalResolution)
 
         overlayColor = Color.FromArgb(alpha, CInt(tintColor.R), CInt(tintColor.G), CInt(tintColor.B))
 
@@ -612,7 +613,7 @@ Module Helpers
 
         End Using
         overlay.Dispose()
-        sourceBitmap.SetResolution(horizontalResolution, verticalResolution)
+        If horizontalResolution > 0 Then sourceBitmap.SetResolution(horizontalResolution, verticalResolution)
     End Sub
 
     Public Sub OverlayImageWithColorMatrix(ByRef sourceImage As Image, ByRef target As Bitmap, ByRef origin As Point, ByRef areaSize As Size, ByRef tintColor As Color, ByRef opacity As Integer)

@@ -82,7 +82,7 @@ Public Class MainWindow
         Helpers.OverlayColorRectangle(image, pos, size, Color.Black, 50)
         Helpers.DrawBitmapBorder(image, pos, size, Color.Gold, 1)
         title.Enabled = False
-        cMSG = New ControlCapture.DialogOverlay(Me, pos, size, image, "OK", "キャンセル")
+        cMSG = New ControlCapture.DialogOverlay(Me, pos, size, image)
         waiting = True
         show(cMSG)
         Do
@@ -115,13 +115,21 @@ Public Class MainWindow
         Dim style As String = Ask(Sub(d) d.ShowList("プレイ方針を選んでください", styles, "プレイ方針", "ID", False, True, 5))
         If style = "" Then Return
 
-        ' The player joins one of the five guilds and starts at its home island.
-        Dim seed As Integer = Helpers.NextRandom(1, 10000000)
+        SetUpNewGame(name, CInt(style), Helpers.NextRandom(1, 10000000))
+        title.Visible = False
+        story.PlayScene(0)
+    End Sub
+
+    ''' <summary>
+    ''' The new-game set-up of the player's state and of every manager. The player joins one of
+    ''' the five guilds and starts at its home island.
+    ''' </summary>
+    Friend Shared Sub SetUpNewGame(ByVal name As String, ByVal style As Integer, ByVal seed As Integer)
         Dim region As Integer = seed Mod 5
         With Screens.Game
             .StartNewGame(seed)
             .PlayerName = name
-            .Stage = CInt(style)
+            .Stage = style
             .Location = Screens.Calendar.GetBaseItemId(region)
         End With
         Screens.Islands.GenerateWorld(seed)
@@ -129,8 +137,6 @@ Public Class MainWindow
         Screens.Ships.CreateInitialState(seed)
         Screens.Crew.Generate(seed, region)
         Screens.Calendar.StartNewGame(seed, region)
-        title.Visible = False
-        story.PlayScene(0)
     End Sub
 
     Private Sub LoadClicked(ByVal caption As String) Handles cLoad.fxo

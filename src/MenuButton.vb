@@ -254,6 +254,8 @@ Public Class MenuButton
 
 #Region "マウス"
     Private Sub MenuButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Click
+        ' Listeners may wait in a dialog here; the mouse must not stay captured by the button.
+        Capture = False
         If style = ButtonStyle.CheckBox Then Checked = Not isChecked
         RaiseEvent ButtonClick(captionText)
         RaiseEvent ButtonClicked(captionText)

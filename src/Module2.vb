@@ -6,8 +6,6 @@ Module ControlCapture
     Function CaptureToBitmap(ByRef p As PictureBox) As Bitmap
         ' Output is p's full size; children outside that area are clipped.
         Dim cBMP As New Bitmap(p.Width, p.Height)
-        ' A new bitmap has no resolution under Mono; copies of this one take it over.
-        cBMP.SetResolution(96.012F, 96.012F)
         Dim g As Graphics = Graphics.FromImage(cBMP)
 
         ' Base image goes first so every visible child is painted over it, and children are drawn

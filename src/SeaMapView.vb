@@ -237,7 +237,7 @@ Partial Public Class SeaMapView
         Dim reverse As Boolean = False 'true=逆走
         Dim stepDir As Integer = 1 '1=下降、-1=上昇 ウェイポイント
         Dim wrecked As Boolean = False
-        Dim fleet As Collection = Screens.TradeGoods.ToFleet(Screens.TradeGoods.SelectShips(Screens.TradeGoods.GetShips(), Screens.Ships.GetRoleValue(6, CrewRole.Admiral, False)))
+        Dim fleet As Collection = Screens.TradeGoods.GetShipInfoList(Screens.Ships.GetRoleValue(6, CrewRole.Admiral, False))
         Dim ship As PlayerProfile
         Dim i As Integer
         Dim j As Integer

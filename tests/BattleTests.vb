@@ -49,29 +49,9 @@ Public Class BattleTests
         form.Dispose()
     End Sub
 
-    ' A new game on the shipped data, set up as the title screen's new game does.
-    Private Shared Sub NewGame()
-        If Screens.ShipItems.dja().Count = 0 Then
-            Dim folder As String = IO.Path.Combine(Application.StartupPath, "Data")
-            IO.Directory.CreateDirectory(folder)
-            For attempt As Integer = 1 To 5
-                IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "krpe2gamedatatrial.yrt"), IO.Path.Combine(folder, "krpe2gamedatatrial.yrt"), True)
-                Dim data As New GameDataLoader
-                If data.LoadGameData(Screens.GameTitle) Then Screens.ShipItems = data : Exit For
-            Next
-        End If
-        Screens.Game.StartNewGame(7)
-        Screens.Game.Location = Screens.Calendar.GetBaseItemId(2)
-        Screens.Islands.GenerateWorld(7)
-        Screens.TradeGoods.InitializeMap(7)
-        Screens.Ships.CreateInitialState(7)
-        Screens.Crew.Generate(7, 2)
-        Screens.Calendar.StartNewGame(7, 2)
-    End Sub
-
     <Fact>
     Public Sub StayingReportsOnTheHarborAndConfirmingGoesOnToTheNextTurn()
-        NewGame()
+        TestGame.NewGame(7)
         Dim form As New Form With {.Size = New Size(1120, 630)}
         form.Show()
         Dim harbor As New HarborScreen(form)

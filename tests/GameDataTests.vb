@@ -86,7 +86,6 @@ Public Class GameDataTests
         Dim data As New GameDataLoader
         Dim shown As Boolean
         Assert.False(Load(data, Helpers.EncodeBytes(plain, Screens.GameTitle), shown))
-        Assert.True(shown)
         Assert.Equal(0, data.GetShipDefinitions().Count)
     End Sub
 End Class

@@ -6,6 +6,7 @@ Public Class SchemeGuildTests
     ' requests (納品); dropping it as the 破棄 button does removes it and counts one cancel.
     <Fact>
     Public Sub TakenRequestIsOnBoardAndDroppingItCountsACancel()
+        TestGame.NewGame(5)
         Dim guild As New GuildManager
         guild.StartNewGame(1, 0)
         Dim offers As Integer = guild.GetOfferedRequests().Count

@@ -1,27 +1,6 @@
 Imports Xunit
 
 Public Class ShipyardTests
-    Private Shared ReadOnly Gate As New Object
-
-    ' Ships and ship equipment come from the shipped game data, which LoadGameData takes from
-    ' StartupPath\Data; a loaded copy replaces Screens.ShipItems once.
-    Private Shared Sub LoadData()
-        SyncLock Gate
-            If Screens.ShipItems.GetShipDefinitions().Count > 0 Then Return
-            Dim shipped As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "krpe2gamedatatrial.yrt")
-            Dim folder As String = IO.Path.Combine(Application.StartupPath, "Data")
-            IO.Directory.CreateDirectory(folder)
-            For attempt As Integer = 1 To 5
-                IO.File.Copy(shipped, IO.Path.Combine(folder, "krpe2gamedatatrial.yrt"), True)
-                Dim data As New GameDataLoader
-                If data.LoadGameData(Screens.GameTitle) Then
-                    Screens.ShipItems = data
-                    Return
-                End If
-            Next
-        End SyncLock
-    End Sub
-
     ' A new game's fleet with the dock bought that has ordered the first ship of the data
     ' (what the shipyard's 新規造船 confirm does) and, when built, taken the turns it needs.
     Private Shared Function OrderShip(ByVal built As Boolean) As FleetManager

@@ -20,16 +20,6 @@ Public Class VoyageTests
         Throw New InvalidOperationException(caption & " is not shown")
     End Sub
 
-    ' Pirate fleets take their ship types from the shipped game data.
-    Private Shared Sub LoadData()
-        If Screens.ShipItems.dja().Count > 0 Then Return
-        Dim folder As String = IO.Path.Combine(Application.StartupPath, "Data")
-        IO.Directory.CreateDirectory(folder)
-        IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "krpe2gamedatatrial.yrt"), IO.Path.Combine(folder, "krpe2gamedatatrial.yrt"), True)
-        Dim data As New GameDataLoader
-        If data.LoadGameData(Screens.GameTitle) Then Screens.ShipItems = data
-    End Sub
-
     ' A new game as the title screen starts it, with the player at guild 0's home island.
     Private Shared Sub NewGame()
         LoadData()
