@@ -7,12 +7,16 @@ Imports Xunit
 Module TestGame
     Private ReadOnly Gate As New Object
 
+    Sub CopyData()
+        Dim folder As String = IO.Path.Combine(Application.StartupPath, "Data")
+        IO.Directory.CreateDirectory(folder)
+        IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "krpe2gamedatatrial.yrt"), IO.Path.Combine(folder, "krpe2gamedatatrial.yrt"), True)
+    End Sub
+
     Sub LoadData()
         SyncLock Gate
             If Screens.ShipItems.dja().Count > 0 Then Return
-            Dim folder As String = IO.Path.Combine(Application.StartupPath, "Data")
-            IO.Directory.CreateDirectory(folder)
-            IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "krpe2gamedatatrial.yrt"), IO.Path.Combine(folder, "krpe2gamedatatrial.yrt"), True)
+            CopyData()
             Dim data As New GameDataLoader
             Assert.True(data.LoadGameData(Screens.GameTitle))
             Screens.ShipItems = data
