@@ -1,28 +1,8 @@
 ''' <summary>
-''' A drawn label. Its picture is kept in gBg, which it shows and which screen captures
-''' read.
+''' A drawn label: ControlCapture.CaptureToBitmap copies its picture, gBg, for a control named
+''' "ucGraphicalLabel". No screen creates one.
 ''' </summary>
 Public Class GraphicalLabel
     Inherits System.Windows.Forms.UserControl
-
-    Private bitmapValue As Bitmap
-
-    Public Sub New(ByVal pos As Point, ByVal sz As Size)
-        MyBase.New()
-        Me.Name = "ucGraphicalLabel"
-        Me.Location = pos
-        Me.Size = sz
-        bitmapValue = New Bitmap(sz.Width, sz.Height)
-    End Sub
-
-    Public ReadOnly Property gBg() As Bitmap
-        Get
-            Return bitmapValue
-        End Get
-    End Property
-
-    Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
-        e.Graphics.DrawImage(bitmapValue, 0, 0)
-        MyBase.OnPaint(e)
-    End Sub
+    Public ReadOnly Property gBg As New Bitmap(1, 1)
 End Class

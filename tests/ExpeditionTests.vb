@@ -42,14 +42,7 @@ Public Class ExpeditionTests
 
     ' A new game on the shipped game data, on a shown window.
     Private Shared Sub NewGame()
-        If Screens.ShipItems.dja().Count = 0 Then
-            Dim folder As String = IO.Path.Combine(Application.StartupPath, "Data")
-            IO.Directory.CreateDirectory(folder)
-            IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "krpe2gamedatatrial.yrt"), IO.Path.Combine(folder, "krpe2gamedatatrial.yrt"), True)
-            Dim data As New GameDataLoader
-            Assert.True(data.LoadGameData(Screens.GameTitle))
-            Screens.ShipItems = data
-        End If
+        LoadData()
         Screens.BuildTables()
         Screens.MainForm = New Form With {.Size = New Size(1120, 630)}
         Screens.MainForm.Show()

@@ -34,15 +34,7 @@ Public Class TradeTests
 
     ' A new game on the shipped game data at island 1: world, guild, crew and an empty fleet.
     Private Shared Sub NewGame()
-        If Screens.ShipItems.dja().Count = 0 Then
-            Dim shipped As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "krpe2gamedatatrial.yrt")
-            Dim folder As String = IO.Path.Combine(Application.StartupPath, "Data")
-            IO.Directory.CreateDirectory(folder)
-            IO.File.Copy(shipped, IO.Path.Combine(folder, "krpe2gamedatatrial.yrt"), True)
-            Dim data As New GameDataLoader
-            Assert.True(data.LoadGameData(Screens.GameTitle))
-            Screens.ShipItems = data
-        End If
+        LoadData()
         Screens.BuildTables()
         Screens.MainForm = New Form With {.Width = 1120, .Height = 630}
         Screens.MainForm.Show()

@@ -7,7 +7,7 @@ Namespace Global.Game
     
     <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "10.0.0.0"),  _
      Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
-    Friend Class TradeRouteList
+    Friend NotInheritable Class TradeRouteList
         Inherits Global.System.Configuration.ApplicationSettingsBase
         
         Private Shared defaultInstance As TradeRouteList = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New TradeRouteList()),TradeRouteList)
