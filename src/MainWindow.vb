@@ -134,6 +134,10 @@ Public Class MainWindow
         End With
         Screens.Islands.GenerateWorld(seed)
         Screens.TradeGoods.InitializeMap(seed)
+        ' The small ship of the prologue, found wrecked and repaired.
+        Dim ship As PlayerStats = Screens.TradeGoods.CreateRecruit(1, seed)
+        ship.Name = Screens.ShipItems.GetShipDefinition(1).Name
+        Screens.TradeGoods.AddShip(ship)
         Screens.Ships.CreateInitialState(seed)
         Screens.Crew.Generate(seed, region)
         Screens.Calendar.StartNewGame(seed, region)

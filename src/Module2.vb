@@ -170,6 +170,10 @@ Module ControlCapture
             End With
 
             f.Controls.Add(Disp)
+            ' The control whose mouse handler opens this dialog keeps the mouse captured under Mono
+            ' until that handler returns; taking the capture and letting it go frees the mouse.
+            Disp.Capture = True
+            Disp.Capture = False
 
             ' Clean copy taken before any text is drawn, so putPrice can restore the price area
             ' from it.

@@ -25,6 +25,7 @@ Public Class StartTests
         Dim port As Control = window.Controls(0)
         Assert.NotSame(title, port)
         Assert.Equal(3000, Screens.Game.Gold)
+        Assert.Equal(1, Screens.TradeGoods.GetShipInfoList(1).Count)
 
         Dim hub As IslandHub = CType(GetType(MainWindow).GetProperty("hub", Flags).GetValue(window), IslandHub)
         For Each caption As String In {"交易", "探検", "調査", "発掘", "計略", "訓練", "ギルド", "討伐", "酒場", "造船所", "編成", "出航", "行動力回復", "AP交換", "情報", "システム", "セーブ"}
