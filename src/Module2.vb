@@ -146,6 +146,8 @@ Module ControlCapture
         ''' </summary>
         Public Sub ReleaseBitmap()
             msBM1.Dispose()
+            ' Callers dispose the shown picture; hidden, the spent overlay is never painted again.
+            Disp.Visible = False
         End Sub
         ''' <summary>
         ''' pos and sz place the dialog frame inside baseBM; the overlay itself starts at the form
