@@ -16,11 +16,11 @@ Public Class GameDataTests
         Dim shown As Boolean = False
         Dim closer As New System.Windows.Forms.Timer With {.Interval = 300}
         AddHandler closer.Tick, Sub()
-                                    For Each f As Form In Application.OpenForms
+                                    ' The message is the newest form; forms other tests left open come before it.
+                                    If Application.OpenForms.Count > 0 Then
                                         shown = True
-                                        f.Close()
-                                        Exit For
-                                    Next
+                                        Application.OpenForms(Application.OpenForms.Count - 1).Close()
+                                    End If
                                 End Sub
         closer.Start()
         Try

@@ -1,6 +1,118 @@
+Imports System.Reflection
 Imports Xunit
 
 Public Class SchemeGuildTests
+    Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
+
+    Private Shared Function Member(target As Object, name As String) As Object
+        Dim field As FieldInfo = target.GetType().GetField(name, Flags)
+        If field IsNot Nothing Then Return field.GetValue(target)
+        Return target.GetType().GetProperty(name, Flags).GetValue(target)
+    End Function
+
+    Private Shared Sub Handle(target As Object, name As String, ParamArray args() As Object)
+        target.GetType().GetMethod(name, Flags).Invoke(target, args)
+    End Sub
+
+    ' Runs a screen action and answers every message box it opens, as the player's OK would.
+    Private Shared Sub Answering(target As Object, dialog As String, closed As String, action As Action)
+        Dim running As Boolean = True
+        Dim answerer As New Threading.Thread(Sub()
+                                                 While running
+                                                     If Member(target, dialog) IsNot Nothing Then Handle(target, closed)
+                                                     Threading.Thread.Sleep(20)
+                                                 End While
+                                             End Sub)
+        answerer.Start()
+        Try
+            action()
+        Finally
+            running = False
+            answerer.Join()
+        End Try
+    End Sub
+
+    ' A new game of the shipped data (as the title sets it up) on a shown main form.
+    Private Shared Sub NewGame()
+        TestGame.NewGame(5)
+        Screens.BuildTables()
+        Screens.MainForm = New Form With {.Width = 1120, .Height = 630}
+        Screens.MainForm.Show()
+    End Sub
+
+    ' Puts the first listed navigator and the listed good needing the most (or least) wit on the 安売り
+    ' scheme; returns that good.
+    Private Shared Function ChooseSale(panel As VoyagePanel, most As Boolean) As Integer
+        Dim goods As GraphicalGridControl = Member(panel, "cProductList")
+        Dim row As Integer = 0
+        For r As Integer = 1 To goods.LastRow
+            If Screens.Islands.CalcSaleIncome(CInt(goods.GetCellValueByHeader(r, "ID"))) > Screens.Islands.CalcSaleIncome(CInt(goods.GetCellValueByHeader(row, "ID"))) = most Then row = r
+        Next
+        Handle(panel, "cListSelect", 0, 0)
+        Handle(panel, "cProductListSelect", row, 0)
+        Return CInt(goods.GetCellValueByHeader(row, "ID"))
+    End Function
+
+    ' By the code's rule (keisan \ 5 * 4 is keisan \ 20 in VB), 安売り surely fails when the navigators'
+    ' wit is under a twentieth of what the good needs and surely succeeds when it is all of it even after
+    ' the mood's cut (to a fifth at most); only success starts the island's discount. The fee is paid
+    ' either way; without it, 確定 only tells お金が足りません。
+    <Fact>
+    Public Sub SaleSchemeSucceedsOrFailsByWitAndNeedsItsFee()
+        NewGame()
+        Screens.Game.AddActionPoints(100)
+        Dim panel As New VoyagePanel(Screens.MainForm)
+        panel.StartSale()
+        Dim crew As GraphicalGridControl = Member(panel, "cList")
+        Dim good As Integer = ChooseSale(panel, True)
+        Assert.True(Screens.Ships.GetAbilityValue(CInt(crew.GetCellValueByHeader(0, "ID")), DeviceRegisters.RegisterIndex.Intellect) < Screens.Islands.CalcSaleIncome(good) \ 20)
+        Dim gold As Integer = Screens.Game.Gold
+        Answering(panel, "cMSG", "cmsgDecision", Sub() Handle(panel, "ButtonClick", "確定"))
+        Assert.False(Screens.Islands.HasPromotion(WorldManager.PromotionKind.Sale, good))
+        Assert.Equal(gold - Screens.Islands.CalcSaleFee(good), Screens.Game.Gold)
+
+        Dim id As Integer = CInt(crew.GetCellValueByHeader(0, "ID"))
+        good = ChooseSale(panel, False)
+        Dim learned As Boolean
+        While Screens.Ships.GetAbilityValue(id, DeviceRegisters.RegisterIndex.Intellect) < Screens.Islands.CalcSaleIncome(good) * 5
+            Screens.Ships.TrainAbility(id, DeviceRegisters.RegisterIndex.Intellect, 1000, learned)
+        End While
+        Answering(panel, "cMSG", "cmsgDecision", Sub() Handle(panel, "ButtonClick", "確定"))
+        Assert.True(Screens.Islands.HasPromotion(WorldManager.PromotionKind.Sale, good))
+
+        Screens.Game.SpendGold(Screens.Game.Gold)
+        good = ChooseSale(panel, False)
+        Answering(panel, "cMSG", "cmsgDecision", Sub() Handle(panel, "ButtonClick", "確定"))
+        Assert.Contains("お金が足りません。", CStr(Member(panel, "msgtxt")))
+        Assert.False(Screens.Islands.HasPromotion(WorldManager.PromotionKind.Sale, good))
+    End Sub
+
+    ' A 金貨納品 request taken from the guild's board (確定) is on the 納品 board; delivering for it at
+    ' its island pays the gold and adds its GP reward.
+    <Fact>
+    Public Sub DeliveringGoldForATakenRequestAddsItsGuildPoints()
+        NewGame()
+        Dim guild As New GuildPanel(Screens.MainForm)
+        guild.ShowRequests()
+        Dim index As Integer = 0
+        Dim request As EightCounterStore = Nothing
+        For Each offer As EightCounterStore In Screens.Calendar.GetOfferedRequests()
+            If offer.Counter02 = GuildManager.RequestKind.金貨納品 Then request = offer : Exit For
+            index += 1
+        Next
+        Handle(guild, "OnMouseEvent", CType(Member(guild, "DispBMs"), PictureBox())(index), Nothing)
+        Answering(guild, "cMSG", "cMSG_はい", Sub() Handle(guild, "OnDispZentai", "確定"))
+        Assert.Same(request, Screens.Calendar.GetActiveRequests()(1))
+
+        Screens.Game.Location = request.Counter03
+        Dim gold As Integer = Screens.Game.Gold
+        Dim points As Integer = Screens.Calendar.GetCurrentGuildPoints()
+        Handle(guild, "OnDispZentai", "納品")
+        Answering(guild, "cMSG", "cMSG_はい", Sub() Handle(guild, "OnDispIraiKTI", "0"))
+        Assert.Equal(points + request.Counter04, Screens.Calendar.GetCurrentGuildPoints())
+        Assert.Equal(gold - request.Counter08, Screens.Game.Gold)
+        Assert.Equal(0, Screens.Calendar.GetActiveRequestCount())
+    End Sub
 
     ' A request taken from the guild's offers (確定) leaves the offers and is on the board of taken
     ' requests (納品); dropping it as the 破棄 button does removes it and counts one cancel.

@@ -1,0 +1,103 @@
+Imports System.Reflection
+Imports Xunit
+
+Public Class PubInfoTests
+    Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
+
+    Private Shared Function Member(target As Object, name As String) As Object
+        Dim field As FieldInfo = target.GetType().GetField(name, Flags)
+        If field IsNot Nothing Then Return field.GetValue(target)
+        Return target.GetType().GetProperty(name, Flags).GetValue(target)
+    End Function
+
+    Private Shared Sub Handle(target As Object, name As String, ParamArray args() As Object)
+        target.GetType().GetMethod(name, Flags).Invoke(target, args)
+    End Sub
+
+    ' Runs a screen action, presses OK once on every dialog it opens and returns how many opened.
+    Private Shared Function AnsweringOK(target As Object, action As Action) As Integer
+        Dim running As Boolean = True
+        Dim count As Integer = 0
+        Dim answerer As New Threading.Thread(Sub()
+                                                 Dim last As Object = Nothing
+                                                 While running
+                                                     Dim dialog As Object = Member(target, "cMSG")
+                                                     If dialog IsNot Nothing AndAlso dialog IsNot last Then
+                                                         last = dialog
+                                                         count += 1
+                                                         Handle(dialog, "lblOK_Click", Nothing, EventArgs.Empty)
+                                                     End If
+                                                     Threading.Thread.Sleep(20)
+                                                 End While
+                                             End Sub)
+        answerer.Start()
+        Try
+            action()
+        Finally
+            running = False
+            answerer.Join()
+        End Try
+        Return count
+    End Function
+
+    Private Shared Sub NewGameOnForm()
+        TestGame.NewGame(3)
+        Screens.BuildTables()
+        Screens.MainForm = New Form With {.Width = 1120, .Height = 630}
+        Screens.MainForm.Show()
+    End Sub
+
+    <Fact>
+    Public Sub TreatingTakesGoldOnceAndTheDrawnLineRevealsAPirateFleet()
+        NewGameOnForm()
+        Dim island As Integer = Screens.Game.CurrentIsland
+        Dim pirates As Func(Of Integer) = Function() CType(Member(Screens.TradeGoods, "pirates"), IEnumerable).Cast(Of StatBlock)().Count(Function(p) p.IsEnabled AndAlso p.Score >= Screens.TradeGoods.GetPirateMaxHp(p.Health))
+        ' Steers the draw (reputation after the treat + days + turns) to 5 mod 20: the full pirate report.
+        Dim lot As Integer = Screens.Islands.GetReputation(island) + 1 + Screens.Game.Days + Screens.Game.Turns
+        Screens.Game.ConsumeActionPoints(((lot - 5) Mod 20 + 20) Mod 20, False)
+        Dim revealed As Integer = pirates()
+        Dim gold As Integer = Screens.Game.Gold
+        Dim cost As Integer = Screens.Islands.GetPriceLevel(island) * 100
+        Assert.True(cost > 0)
+        Dim pub As New BartenderPanel(Screens.MainForm)
+        pub.RefreshSlots()
+        Dim click As New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)
+
+        ' The question, then the bartender's line.
+        Assert.Equal(2, AnsweringOK(pub, Sub() Handle(pub, "Bartender_MouseUp", Nothing, click)))
+        Assert.Equal(gold - cost, Screens.Game.Gold)
+        Assert.True(Screens.Islands.TreatedToday)
+        Assert.Equal(revealed + 1, pirates())
+
+        ' Again in the same turn: only the "already treated" line, no gold.
+        Assert.Equal(1, AnsweringOK(pub, Sub() Handle(pub, "Bartender_MouseUp", Nothing, click)))
+        Assert.Equal(gold - cost, Screens.Game.Gold)
+    End Sub
+
+    <Fact>
+    Public Sub IslandPageListsEveryShippedIslandWithItsVisitsAndBackReturnsToPort()
+        NewGameOnForm()
+        Screens.Islands.IncrementVillageCounter(3)
+        Dim info As New PortMapPanel(Screens.MainForm)
+        Dim returned As Boolean = False
+        AddHandler info.ReturnToPort, Sub() returned = True
+        info.ShowProfilePage()
+        Handle(info, "p_Click", "島")
+
+        Dim list As GraphicalGridControl = Member(info, "cList")
+        Assert.True(list.Visible)
+        Dim ids As New List(Of Integer)
+        For row As Integer = 0 To 19
+            Dim id As Integer = CInt(list.GetCellValueByHeader(row, "ID"))
+            ids.Add(id)
+            Assert.Equal(Screens.Islands.GetPlaceName(id), list.GetCellValueByHeader(row, "島名"))
+            Assert.Equal(CStr(Screens.Islands.GetPortSeed(id)), list.GetCellValueByHeader(row, "訪問回数"))
+        Next
+        Assert.Equal("", list.GetCellValue(20, 0))
+        Assert.Equal(Enumerable.Range(1, 20), ids.OrderBy(Function(i) i))
+        Assert.True(Screens.Islands.GetPortSeed(3) > 0)
+
+        Handle(info, "CloseCheck", "港に戻る")
+        Assert.True(returned)
+    End Sub
+End Class
