@@ -194,8 +194,8 @@ Partial Public Class GuildPanel
                 Case "GP交換"
                     Dim Maxs As Integer = 0
                     For I As Integer = 0 To cList.LastRow
-                        Dim G1 As Integer = CInt(cList.GetCellValueByHeader(I, ""))
-                        Dim G3 As Integer = CInt(cList.GetCellValueByHeader(I, ""))
+                        Dim G1 As Integer = CInt(cList.GetCellValueByHeader(I, "交換数"))
+                        Dim G3 As Integer = CInt(cList.GetCellValueByHeader(I, "必要GP"))
                         If G1 > 0 Then
                             Maxs += G3 * G1
                         End If
@@ -740,10 +740,10 @@ Partial Public Class GuildPanel
                         StrA = ""
                         Val1 = Screens.TradeGoods.GetShipLevel()
                         For I = 0 To cList.LastRow
-                            Changs = CInt(cList.GetCellValueByHeader(I, "")) '選択数
+                            Changs = CInt(cList.GetCellValueByHeader(I, "交換数")) '選択数
                             If Changs > 0 Then
-                                DecCan = CInt(cList.GetCellValueByHeader(I, ""))
-                                AllHPSpdB = CType(CInt(cList.GetCellValueByHeader(I, "")), GuildManager.ExchangeKind)
+                                DecCan = CInt(cList.GetCellValueByHeader(I, "ID"))
+                                AllHPSpdB = CType(CInt(cList.GetCellValueByHeader(I, "GuildItemType")), GuildManager.ExchangeKind)
                                 StrA = Helpers.JoinLines(StrA, Screens.Calendar.Exchange(AllHPSpdB, DecCan, Changs))
                             End If
 
@@ -811,9 +811,9 @@ Partial Public Class GuildPanel
         Kettei = False
     End Sub
     Private Sub On_KomokuC(ByVal index As Integer, ByVal Col As Integer) Handles cList.RowSelected
-        Dim ID As GuildManager.ExchangeKind = CType(CInt(cList.GetCellValueByHeader(index, "")), GuildManager.ExchangeKind)
-        Dim SLD As Integer = CInt(cList.GetCellValueByHeader(index, ""))
-        Dim SLT As Integer = CInt(cList.GetCellValueByHeader(index, ""))
+        Dim ID As GuildManager.ExchangeKind = CType(CInt(cList.GetCellValueByHeader(index, "GuildItemType")), GuildManager.ExchangeKind)
+        Dim SLD As Integer = CInt(cList.GetCellValueByHeader(index, "ID"))
+        Dim SLT As Integer = CInt(cList.GetCellValueByHeader(index, "交換数"))
         If Col = 4 Then
             Select Case ID
                 Case GuildManager.ExchangeKind.造船木製, GuildManager.ExchangeKind.造船金属

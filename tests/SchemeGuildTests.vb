@@ -132,4 +132,28 @@ Public Class SchemeGuildTests
         Assert.Equal(0, guild.GetActiveRequestCount())
         Assert.Equal(1, guild.SumFirstBonus())
     End Sub
+
+    ' GP交換: marking gold exchanges (交換) past the GP held only tells GPが足りません, and 確定 exchanges nothing.
+    <Fact>
+    Public Sub ExchangingWithTooFewGuildPointsIsRefused()
+        NewGame()
+        Dim guild As New GuildPanel(Screens.MainForm)
+        guild.ShowRequests()
+        Handle(guild, "OnDispZentai", "GP交換")
+        Dim list As GraphicalGridControl = Member(guild, "cList")
+        Dim row As Integer = 0
+        While CInt(list.GetCellValueByHeader(row, "GuildItemType")) <> GuildManager.ExchangeKind.Gold
+            row += 1
+        End While
+        Dim gold As Integer = Screens.Game.Gold
+        Dim count As Integer = 0
+        While count * CInt(list.GetCellValueByHeader(row, "必要GP")) <= Screens.Calendar.GetCurrentGuildPoints()
+            Handle(guild, "On_KomokuC", row, 4)
+            count += 1
+        End While
+        Assert.Equal(CStr(count), list.GetCellValueByHeader(row, "交換数"))
+        Assert.Equal("GPが足りません", CStr(Member(guild, "CMSGstr")))
+        Handle(guild, "OnDispZentai", "確定")
+        Assert.Equal(gold, Screens.Game.Gold)
+    End Sub
 End Class
