@@ -2,26 +2,6 @@ Imports System.Reflection
 Imports Xunit
 
 Public Class ExpeditionTests
-    Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
-
-    ' The screens' fields and handlers, also those their base class declares.
-    Private Shared Function Member(target As Object, name As String) As Object
-        Dim t As Type = target.GetType()
-        Do
-            If t.GetField(name, Flags) IsNot Nothing Then Return t.GetField(name, Flags).GetValue(target)
-            If t.GetProperty(name, Flags) IsNot Nothing Then Return t.GetProperty(name, Flags).GetValue(target)
-            t = t.BaseType
-        Loop
-    End Function
-
-    Private Shared Sub Handle(target As Object, name As String, ParamArray args() As Object)
-        Dim t As Type = target.GetType()
-        While t.GetMethod(name, Flags) Is Nothing
-            t = t.BaseType
-        End While
-        t.GetMethod(name, Flags).Invoke(target, args)
-    End Sub
-
     ' Clicks the drawn button as the player would, and answers every dialog it opens with OK.
     Private Shared Sub Click(screen As Object, button As MenuButton, closed As String)
         Dim running As Boolean = True

@@ -2,18 +2,6 @@ Imports System.Reflection
 Imports Xunit
 
 Public Class PubInfoTests
-    Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
-
-    Private Shared Function Member(target As Object, name As String) As Object
-        Dim field As FieldInfo = target.GetType().GetField(name, Flags)
-        If field IsNot Nothing Then Return field.GetValue(target)
-        Return target.GetType().GetProperty(name, Flags).GetValue(target)
-    End Function
-
-    Private Shared Sub Handle(target As Object, name As String, ParamArray args() As Object)
-        target.GetType().GetMethod(name, Flags).Invoke(target, args)
-    End Sub
-
     ' Runs a screen action, presses OK once on every dialog it opens and returns how many opened.
     Private Shared Function AnsweringOK(target As Object, action As Action) As Integer
         Dim running As Boolean = True

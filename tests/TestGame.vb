@@ -1,3 +1,4 @@
+Imports System.Reflection
 Imports Xunit
 
 ''' <summary>
@@ -21,6 +22,44 @@ Module TestGame
             Assert.True(data.LoadGameData(Screens.GameTitle))
             Screens.ShipItems = data
         End SyncLock
+    End Sub
+
+    Friend Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
+
+    ' A screen's field or handler, also one its base class declares.
+    Function Member(target As Object, name As String) As Object
+        Dim t As Type = target.GetType()
+        Do
+            If t.GetField(name, Flags) IsNot Nothing Then Return t.GetField(name, Flags).GetValue(target)
+            If t.GetProperty(name, Flags) IsNot Nothing Then Return t.GetProperty(name, Flags).GetValue(target)
+            t = t.BaseType
+        Loop
+    End Function
+
+    Sub Handle(target As Object, name As String, ParamArray args() As Object)
+        Dim t As Type = target.GetType()
+        While t.GetMethod(name, Flags) Is Nothing
+            t = t.BaseType
+        End While
+        t.GetMethod(name, Flags).Invoke(target, args)
+    End Sub
+
+    ' Runs a screen action and answers every message box it opens, as the player's OK would.
+    Sub Answering(target As Object, dialog As String, closed As String, action As Action)
+        Dim running As Boolean = True
+        Dim answerer As New Threading.Thread(Sub()
+                                                 While running
+                                                     If Member(target, dialog) IsNot Nothing Then Handle(target, closed)
+                                                     Threading.Thread.Sleep(20)
+                                                 End While
+                                             End Sub)
+        answerer.Start()
+        Try
+            action()
+        Finally
+            running = False
+            answerer.Join()
+        End Try
     End Sub
 
     Sub NewGame(ByVal seed As Integer)

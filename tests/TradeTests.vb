@@ -2,36 +2,6 @@ Imports System.Reflection
 Imports Xunit
 
 Public Class TradeTests
-    Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
-
-    Private Shared Function Member(target As Object, name As String) As Object
-        Dim field As FieldInfo = target.GetType().GetField(name, Flags)
-        If field IsNot Nothing Then Return field.GetValue(target)
-        Return target.GetType().GetProperty(name, Flags).GetValue(target)
-    End Function
-
-    Private Shared Sub Handle(target As Object, name As String, ParamArray args() As Object)
-        target.GetType().GetMethod(name, Flags).Invoke(target, args)
-    End Sub
-
-    ' Runs a screen action and answers every message box it opens, as the player's OK would.
-    Private Shared Sub Answering(target As Object, dialog As String, closed As String, action As Action)
-        Dim running As Boolean = True
-        Dim answerer As New Threading.Thread(Sub()
-                                                 While running
-                                                     If Member(target, dialog) IsNot Nothing Then Handle(target, closed)
-                                                     Threading.Thread.Sleep(20)
-                                                 End While
-                                             End Sub)
-        answerer.Start()
-        Try
-            action()
-        Finally
-            running = False
-            answerer.Join()
-        End Try
-    End Sub
-
     ' A new game on the shipped game data at island 1: world, guild, crew and an empty fleet.
     Private Shared Sub NewGame()
         LoadData()
