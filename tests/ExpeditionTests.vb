@@ -20,33 +20,13 @@ Public Class ExpeditionTests
         End Try
     End Sub
 
-    ' A new game on the shipped game data, on a shown window.
-    Private Shared Sub NewGame()
-        LoadData()
-        Screens.BuildTables()
-        Screens.MainForm = New Form With {.Size = New Size(1120, 630)}
-        Screens.MainForm.Show()
-        Screens.Game = New GameState
-        Screens.Game.StartNewGame(1)
-        Screens.Game.Location = 1
-        Screens.Islands = New WorldManager
-        Screens.Islands.GenerateWorld(7)
-        Screens.Calendar = New GuildManager
-        Screens.Calendar.StartNewGame(7, 0)
-        Screens.TradeGoods = New FleetManager
-        Screens.TradeGoods.InitializeMap(7)
-        Screens.Crew = New FleetRegistry
-        Screens.Crew.Generate(7, 0)
-        Screens.Ships = New CrewManager
-        Screens.Ships.CreateInitialState(7)
-    End Sub
-
     ' 訓練: with nobody placed 確定 shows the code's message and takes nothing. The first two listed
     ' crew dropped on the slots and trained in 統率 three times (action points refilled) have
     ' grown in it, and each run took the fee.
     <Fact>
     Public Sub TrainingTwoCrewRaisesTheirAbilityAndTakesTheFee()
-        NewGame()
+        NewGameOnForm(7)
+        Screens.Game.Location = 1
         Screens.Game.IncrementUpgrade(GameState.UpgradeKind.Training)
         Dim training As New ExpeditionScreen(Screens.MainForm)
         training.Begin()
@@ -78,7 +58,8 @@ Public Class ExpeditionTests
     ' pay its cost, are marked as used and the result is shown.
     <Fact>
     Public Sub ExplorationWithTwoCrewWorksTheAreaAndReportsIt()
-        NewGame()
+        NewGameOnForm(7)
+        Screens.Game.Location = 1
         Screens.Game.IncrementUpgrade(GameState.UpgradeKind.Expedition)
         Dim exploration As New ExplorationPanel(Screens.MainForm)
         Dim dialogs As Integer = 0
@@ -107,7 +88,8 @@ Public Class ExpeditionTests
     ' it the next turn. Each run advances the ruin and shows its result.
     <Fact>
     Public Sub SurveyAndExcavationWithTwoCrewWorkTheRuin()
-        NewGame()
+        NewGameOnForm(7)
+        Screens.Game.Location = 1
         Screens.Game.IncrementUpgrade(GameState.UpgradeKind.Survey)
         Screens.Game.IncrementUpgrade(GameState.UpgradeKind.Excavation)
         For a As Integer = 1 To 9

@@ -28,16 +28,9 @@ Public Class PubInfoTests
         Return count
     End Function
 
-    Private Shared Sub NewGameOnForm()
-        TestGame.NewGame(3)
-        Screens.BuildTables()
-        Screens.MainForm = New Form With {.Width = 1120, .Height = 630}
-        Screens.MainForm.Show()
-    End Sub
-
     <Fact>
     Public Sub TreatingTakesGoldOnceAndTheDrawnLineRevealsAPirateFleet()
-        NewGameOnForm()
+        NewGameOnForm(3)
         Dim island As Integer = Screens.Game.CurrentIsland
         Dim pirates As Func(Of Integer) = Function() CType(Member(Screens.TradeGoods, "pirates"), IEnumerable).Cast(Of StatBlock)().Count(Function(p) p.IsEnabled AndAlso p.Score >= Screens.TradeGoods.GetPirateMaxHp(p.Health))
         ' Steers the draw (reputation after the treat + days + turns) to 5 mod 20: the full pirate report.
@@ -64,7 +57,7 @@ Public Class PubInfoTests
 
     <Fact>
     Public Sub IslandPageListsEveryShippedIslandWithItsVisitsAndBackReturnsToPort()
-        NewGameOnForm()
+        NewGameOnForm(3)
         Screens.Islands.IncrementVillageCounter(3)
         Dim info As New PortMapPanel(Screens.MainForm)
         Dim returned As Boolean = False

@@ -2,14 +2,6 @@ Imports System.Reflection
 Imports Xunit
 
 Public Class SchemeGuildTests
-    ' A new game of the shipped data (as the title sets it up) on a shown main form.
-    Private Shared Sub NewGame()
-        TestGame.NewGame(5)
-        Screens.BuildTables()
-        Screens.MainForm = New Form With {.Width = 1120, .Height = 630}
-        Screens.MainForm.Show()
-    End Sub
-
     ' Puts the first listed navigator and the listed good needing the most (or least) wit on the 安売り
     ' scheme; returns that good.
     Private Shared Function ChooseSale(panel As VoyagePanel, most As Boolean) As Integer
@@ -29,7 +21,7 @@ Public Class SchemeGuildTests
     ' either way; without it, 確定 only tells お金が足りません。
     <Fact>
     Public Sub SaleSchemeSucceedsOrFailsByWitAndNeedsItsFee()
-        NewGame()
+        NewGameOnForm(5)
         Screens.Game.AddActionPoints(100)
         Dim panel As New VoyagePanel(Screens.MainForm)
         panel.StartSale()
@@ -61,7 +53,7 @@ Public Class SchemeGuildTests
     ' its island pays the gold and adds its GP reward.
     <Fact>
     Public Sub DeliveringGoldForATakenRequestAddsItsGuildPoints()
-        NewGame()
+        NewGameOnForm(5)
         Dim guild As New GuildPanel(Screens.MainForm)
         guild.ShowRequests()
         Dim index As Integer = 0
@@ -106,7 +98,7 @@ Public Class SchemeGuildTests
     ' GP交換: marking gold exchanges (交換) past the GP held only tells GPが足りません, and 確定 exchanges nothing.
     <Fact>
     Public Sub ExchangingWithTooFewGuildPointsIsRefused()
-        NewGame()
+        NewGameOnForm(5)
         Dim guild As New GuildPanel(Screens.MainForm)
         guild.ShowRequests()
         Handle(guild, "OnDispZentai", "GP交換")

@@ -66,4 +66,12 @@ Module TestGame
         LoadData()
         MainWindow.SetUpNewGame("テスト", 2, seed)
     End Sub
+
+    ' A new game on a shown main form with the tables built, as the screens need.
+    Sub NewGameOnForm(ByVal seed As Integer)
+        NewGame(seed)
+        Screens.BuildTables()
+        Screens.MainForm = New Form With {.Width = 1120, .Height = 630}
+        Screens.MainForm.Show()
+    End Sub
 End Module

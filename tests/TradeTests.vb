@@ -2,25 +2,6 @@ Imports System.Reflection
 Imports Xunit
 
 Public Class TradeTests
-    ' A new game on the shipped game data at island 1: world, guild, crew and an empty fleet.
-    Private Shared Sub NewGame()
-        LoadData()
-        Screens.BuildTables()
-        Screens.MainForm = New Form With {.Width = 1120, .Height = 630}
-        Screens.MainForm.Show()
-        Screens.Game = New GameState
-        Screens.Game.StartNewGame(1)
-        Screens.Game.Location = 1
-        Screens.Islands = New WorldManager
-        Screens.Islands.GenerateWorld(7)
-        Screens.Calendar = New GuildManager
-        Screens.Calendar.StartNewGame(7, 0)
-        Screens.Ships = New CrewManager
-        Screens.Ships.CreateInitialState(7)
-        Screens.TradeGoods = New FleetManager
-        Screens.TradeGoods.InitializeMap(7)
-    End Sub
-
     ' Picks a listed crew member whose skill leaves the sale price alone.
     Private Shared Sub ChooseCrew(shop As PortShopForm)
         Dim list As GraphicalGridControl = Member(shop, "cList")
@@ -33,7 +14,8 @@ Public Class TradeTests
 
     <Fact>
     Public Sub BuyingGoodsMovesGoldIntoCargoAndSellingElsewhereReturnsThatIslandsPrice()
-        NewGame()
+        NewGameOnForm(7)
+        Screens.Game.Location = 1
         Screens.TradeGoods.AddShip(Screens.TradeGoods.CreateRecruit(1, 7))
         Dim shop As New PortShopForm(Screens.MainForm)
         shop.ShowTradeHome()
@@ -63,7 +45,8 @@ Public Class TradeTests
 
     <Fact>
     Public Sub ConsumingARecoveryItemRaisesActionPointsAndLowersItsCount()
-        NewGame()
+        NewGameOnForm(7)
+        Screens.Game.Location = 1
         Screens.Ships.AddItem(160)
         Screens.Ships.AddItem(160)
         Screens.Game.AddFame(100000)             ' levels up, so the points are not held at the level's cap
