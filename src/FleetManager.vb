@@ -2475,7 +2475,7 @@ Public Class FleetManager
             Dim location As PairRecord = Screens.ShipItems.GetPortLocation(portId)
             Dim distance As Integer = Fix(Math.Sqrt(Math.Abs(location.Width - 2700) ^ 2 + Math.Abs(location.Height - 1600) ^ 2))
             cost = Fix((Math.Sqrt(2500 - distance)) ^ 2) * 20
-            cost = cost \ 1000 * 1000
+            cost = (cost \ 1000) * 1000
         Catch ex As Exception
 
         End Try

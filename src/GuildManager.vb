@@ -1306,7 +1306,5 @@ Partial Public Class GuildManager
         Unused = 7
         造船木製 = Blueprint
         造船金属 = Blueprint
-        造船速度 = Gold
-        造船耐久 = Materials
     End Enum
 End Class

@@ -821,7 +821,7 @@ Partial Public Class GuildPanel
                         cList.SetCellValue(index, 5, CType(1, String))
                         DispKettei()
                     End If
-                Case GuildManager.ExchangeKind.造船速度, GuildManager.ExchangeKind.造船耐久
+                Case Else
                     cList.SetCellValue(index, 5, CType(SLT + 1, String))
                     DispKettei()
 

@@ -83,7 +83,7 @@ Public Class ExpeditionTests
         Assert.True(crew.All(Function(id) id > 0 AndAlso Screens.Ships.IsMoodFlagged(id)))
     End Sub
 
-    ' 調査 and 発掘 on the region's explored areas: an area without a ruin is not taken for 調査
+    ' 調査 and 発掘 on the region's explored areas: an area whose ruin is not found is not taken for 調査
     ' (the code's message); two crew survey the ruin, and once a floor is surveyed two crew dig
     ' it the next turn. Each run advances the ruin and shows its result.
     <Fact>
@@ -92,10 +92,11 @@ Public Class ExpeditionTests
         Screens.Game.Location = 1
         Screens.Game.IncrementUpgrade(GameState.UpgradeKind.Survey)
         Screens.Game.IncrementUpgrade(GameState.UpgradeKind.Excavation)
-        For a As Integer = 1 To 9
+        For a As Integer = 1 To 8
             Screens.Islands.GetSpot(1, a).Counter3 = 10
         Next
-        Dim area As Integer = Enumerable.Range(1, 9).First(Function(a) Screens.Islands.HasRuinAt(1, a))
+        ' The found ruin of the fewest stars, whose dig a new game's gold pays.
+        Dim area As Integer = Enumerable.Range(1, 9).Where(Function(a) Screens.Islands.HasRuinAt(1, a)).OrderBy(Function(a) Screens.ShipItems.djq(Screens.Islands.FindRuinIdAt(1, a)).Length).First()
         Dim bare As Integer = Enumerable.Range(1, 9).First(Function(a) Not Screens.Islands.HasRuinAt(1, a))
         Dim ruin As ExtendedSettings = Screens.Islands.GetRuin(Screens.Islands.FindRuinIdAt(1, area))
         Dim dialogs As Integer = 0

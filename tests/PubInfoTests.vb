@@ -2,32 +2,6 @@ Imports System.Reflection
 Imports Xunit
 
 Public Class PubInfoTests
-    ' Runs a screen action, presses OK once on every dialog it opens and returns how many opened.
-    Private Shared Function AnsweringOK(target As Object, action As Action) As Integer
-        Dim running As Boolean = True
-        Dim count As Integer = 0
-        Dim answerer As New Threading.Thread(Sub()
-                                                 Dim last As Object = Nothing
-                                                 While running
-                                                     Dim dialog As Object = Member(target, "cMSG")
-                                                     If dialog IsNot Nothing AndAlso dialog IsNot last Then
-                                                         last = dialog
-                                                         count += 1
-                                                         Handle(dialog, "lblOK_Click", Nothing, EventArgs.Empty)
-                                                     End If
-                                                     Threading.Thread.Sleep(20)
-                                                 End While
-                                             End Sub)
-        answerer.Start()
-        Try
-            action()
-        Finally
-            running = False
-            answerer.Join()
-        End Try
-        Return count
-    End Function
-
     <Fact>
     Public Sub TreatingTakesGoldOnceAndTheDrawnLineRevealsAPirateFleet()
         NewGameOnForm(3)
@@ -80,5 +54,35 @@ Public Class PubInfoTests
 
         Handle(info, "CloseCheck", "港に戻る")
         Assert.True(returned)
+    End Sub
+
+    ' 酒場: a new game's start island has captains in its pub, whatever the seed. The one captain
+    ' whose condition is a dock (拠点) refuses while there is none and joins once one is bought;
+    ' 編成 then lists the captain.
+    <Fact>
+    Public Sub ACaptainJoinsThroughThePubOnlyOnceTheConditionIsMet()
+        For Each seed As Integer In {3, 8, 21}
+            NewGameOnForm(seed)
+            Dim startPub As New BartenderPanel(Screens.MainForm)
+            startPub.RefreshSlots()
+            Assert.True(CType(Member(startPub, "captainIds"), Integer())(0) > 0, "seed " & seed)
+        Next
+        Dim captain As DeviceRegisters = CType(Member(Screens.Ships, "crews"), Collection).Cast(Of DeviceRegisters)().Single(Function(c) c.Timeout = CrewManager.ConditionKind.HasDock)
+        Screens.Game.Location = captain.Threshold
+        Dim pub As New BartenderPanel(Screens.MainForm)
+        pub.RefreshSlots()
+        Dim slot As Integer = Array.IndexOf(CType(Member(pub, "captainIds"), Integer()), captain.Offset)
+        Dim portrait As PictureBox = CType(Member(pub, "pbCaptains"), PictureBox())(slot)
+        Dim click As New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)
+        Assert.Equal(2, AnsweringOK(pub, Sub() Handle(pub, "Captain_MouseUp", portrait, click)))
+        Assert.False(captain.Active)
+
+        Screens.TradeGoods.BuyDock(captain.Threshold)
+        Assert.Equal(2, AnsweringOK(pub, Sub() Handle(pub, "Captain_MouseUp", portrait, click)))
+        Assert.True(captain.Active)
+        Dim formation As New PortScreen(Screens.MainForm)
+        formation.BeginRoleChange()
+        Dim list As GraphicalGridControl = Member(formation, "cList")
+        Assert.Contains(CStr(captain.Offset), Enumerable.Range(0, list.LastRow + 1).Select(Function(r) list.GetCellValueByHeader(r, "ID")))
     End Sub
 End Class

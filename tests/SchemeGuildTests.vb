@@ -95,9 +95,11 @@ Public Class SchemeGuildTests
         Assert.Equal(1, guild.SumFirstBonus())
     End Sub
 
-    ' GP交換: marking gold exchanges (交換) past the GP held only tells GPが足りません, and 確定 exchanges nothing.
+    ' GP交換: marking gold exchanges (交換) past the GP held only tells GPが足りません, and 確定 exchanges
+    ' nothing. With the points, a goods row and an equipment row each count up with 交換, and 確定
+    ' exchanges both, taking the GP of both rows.
     <Fact>
-    Public Sub ExchangingWithTooFewGuildPointsIsRefused()
+    Public Sub ExchangingCountedRowsOfEveryKindTakesTheirPointsAndRefusesPastThePointsHeld()
         NewGameOnForm(5)
         Dim guild As New GuildPanel(Screens.MainForm)
         guild.ShowRequests()
@@ -117,5 +119,25 @@ Public Class SchemeGuildTests
         Assert.Equal("GPが足りません", CStr(Member(guild, "CMSGstr")))
         Handle(guild, "OnDispZentai", "確定")
         Assert.Equal(gold, Screens.Game.Gold)
+
+        Screens.Calendar.UpdateCurrentTerritory(100000)
+        Handle(guild, "OnDispZentai", "GP交換")
+        Dim points As Integer = Screens.Calendar.GetCurrentGuildPoints()
+        Dim ids As New Dictionary(Of GuildManager.ExchangeKind, Integer)
+        For row = 0 To list.LastRow
+            Dim kind As GuildManager.ExchangeKind = CInt(list.GetCellValueByHeader(row, "GuildItemType"))
+            If (kind = GuildManager.ExchangeKind.Goods OrElse kind = GuildManager.ExchangeKind.Equipment) AndAlso Not ids.ContainsKey(kind) Then
+                ids(kind) = CInt(list.GetCellValueByHeader(row, "ID"))
+                Handle(guild, "On_KomokuC", row, 4)
+                Handle(guild, "On_KomokuC", row, 4)
+                Assert.Equal("2", list.GetCellValueByHeader(row, "交換数"))
+                points -= 2 * CInt(list.GetCellValueByHeader(row, "必要GP"))
+            End If
+        Next
+        Assert.Equal(2, ids.Count)
+        Answering(guild, "cMSG", "cMSG_はい", Sub() Handle(guild, "OnDispZentai", "確定"))
+        Assert.Equal(2, Screens.Ships.GetItemQuantity(ids(GuildManager.ExchangeKind.Goods)))
+        Assert.True(Screens.TradeGoods.HasEquipment(ids(GuildManager.ExchangeKind.Equipment), 2))
+        Assert.Equal(points, Screens.Calendar.GetCurrentGuildPoints())
     End Sub
 End Class

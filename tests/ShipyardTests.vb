@@ -69,4 +69,32 @@ Public Class ShipyardTests
             Assert.Equal(kind = 1 OrElse kind = size + 1, offered.Contains(CStr(stocked(kind))))
         Next
     End Sub
+
+    ' 買収 prices the dock by the island's distance from the chart's centre, in whole thousands; with
+    ' a gold short of it only the refusal shows, with it はい takes exactly that price. The
+    ' mooring expansion is then priced from the dock's island.
+    <Fact>
+    Public Sub BuyingTheDockTakesItsPriceInThousands()
+        NewGameOnForm(5)
+        Dim prices As New List(Of Integer)
+        For island As Integer = 1 To 20
+            prices.Add(Screens.TradeGoods.GetDockPrice(island))
+        Next
+        Assert.All(prices, Sub(p) Assert.True(p > 0 AndAlso p Mod 1000 = 0))
+        Assert.True(prices.Distinct().Count() > 1)
+        Dim price As Integer = Screens.TradeGoods.GetDockPrice(Screens.Game.ShipCount)
+        Dim yard As New ShipyardScreen(Screens.MainForm)
+        yard.OpenRepair()
+        Screens.Game.SpendGold(Screens.Game.Gold)
+        Screens.Game.AddGold(price - 1)
+        Assert.Equal(1, AnsweringOK(yard, Sub() Handle(yard, "cnButtonClick", "買収")))
+        Assert.False(Screens.TradeGoods.HasDock())
+        Assert.Equal(price - 1, Screens.Game.Gold)
+
+        Screens.Game.AddGold(1)
+        Assert.Equal(1, AnsweringOK(yard, Sub() Handle(yard, "cnButtonClick", "買収")))
+        Assert.Equal(Screens.Game.ShipCount, Screens.TradeGoods.DockIsland())
+        Assert.Equal(0, Screens.Game.Gold)
+        Assert.True(Screens.TradeGoods.GetExpansionPrice() > 0)
+    End Sub
 End Class

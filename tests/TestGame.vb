@@ -62,6 +62,32 @@ Module TestGame
         End Try
     End Sub
 
+    ' Runs a screen action, presses OK once on every dialog it opens and returns how many opened.
+    Function AnsweringOK(target As Object, action As Action) As Integer
+        Dim running As Boolean = True
+        Dim count As Integer = 0
+        Dim answerer As New Threading.Thread(Sub()
+                                                 Dim last As Object = Nothing
+                                                 While running
+                                                     Dim dialog As Object = Member(target, "cMSG")
+                                                     If dialog IsNot Nothing AndAlso dialog IsNot last Then
+                                                         last = dialog
+                                                         count += 1
+                                                         Handle(dialog, "lblOK_Click", Nothing, EventArgs.Empty)
+                                                     End If
+                                                     Threading.Thread.Sleep(20)
+                                                 End While
+                                             End Sub)
+        answerer.Start()
+        Try
+            action()
+        Finally
+            running = False
+            answerer.Join()
+        End Try
+        Return count
+    End Function
+
     Sub NewGame(ByVal seed As Integer)
         LoadData()
         MainWindow.SetUpNewGame("テスト", 2, seed)
