@@ -112,7 +112,7 @@ Public Class MainWindow
             row.ahp(2, i)
             styles.Add(row)
         Next
-        Dim style As String = Ask(Sub(d) d.ShowList("プレイ方針を選んでください", styles, "プレイ方針", "ID", False, True, 5))
+        Dim style As String = Ask(Sub(d) d.ShowList("プレイ方針を選んでください", styles, "プレイ方針", "ID", False, True, 6))
         If style = "" Then Return
 
         SetUpNewGame(name, CInt(style), Helpers.NextRandom(1, 10000000))
