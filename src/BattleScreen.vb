@@ -1449,7 +1449,7 @@ Public Class BattleScreen
           For shiftSlot As Integer = position To 4
             For Each ship As PlayerProfile In playerShips
               With ship
-                If .Strength = shiftSlot Then
+                If .Strength = shiftSlot + 1 Then
                   .Strength = .Strength - 1
                   .Deaths = .Deaths - 1
                 End If

@@ -65,4 +65,42 @@ Public Class BattleTests
         Assert.Equal(2, Screens.Game.VoyageCount)
         form.Dispose()
     End Sub
+
+    <Fact>
+    Public Sub AShipSunkInAFullFleetClosesUpTheSlotsBehindIt()
+        Screens.Game.StartNewGame(1)
+        Dim form As New Form With {.Size = New Size(1120, 630)}
+        form.Show()
+        Dim battle As New BattleScreen(form)
+        Dim ships As New Collection
+        For slot As Integer = 0 To 5
+            Dim owned As PlayerStats = Screens.TradeGoods.CreateRecruit(1, slot)
+            Screens.TradeGoods.AddShip(owned)
+            owned.Mana = slot
+            Dim ship As New PlayerProfile(Screens.GameTitle)
+            With ship
+                .Level = owned.Strength : .Strength = slot : .Deaths = slot : .Agility = 50 : .Name = "小型船" : .Notes = slot + 1 & "番船"
+                .Luck = 300 : .Dexterity = 300 : .Mana = If(slot = 2, 0, 500) : .Health = 500 : .Speed = 500 : .Focus = 10 : .Defense = 10
+            End With
+            ships.Add(ship, "ID" & ship.Level)
+        Next
+        Dim pirate As New StatBlock(Screens.GameTitle)
+        pirate.Stamina = 1 : pirate.Mana = 10
+        Dim raider As New EquipmentState(Screens.GameTitle)
+        With raider
+            .Bonus = 1 : .MaxDurability = 1 : .Durability = 1 : .Rarity = 100 : .Icon = "100" : .Weight = 1 : .Tier = 10 : .StackLimit = 50 : .Prefix = "小型船" : .Suffix = "海賊船1"
+        End With
+        Dim pirates As New Collection
+        pirates.Add(raider)
+
+        battle.BeginEncounter(ships, pirate, pirates)
+        Click(form, "切込")
+        Dim slots As New List(Of Integer)
+        For Each ship As PlayerProfile In ships
+            slots.Add(ship.Strength)
+        Next
+        slots.Sort()
+        Assert.Equal({0, 1, 2, 3, 4}, slots)
+        form.Dispose()
+    End Sub
 End Class
