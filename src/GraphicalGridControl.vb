@@ -170,7 +170,7 @@ Public Class GraphicalGridControl
 
             Try
                 gp.DrawImage(DisplayBox.Image, 0, 0, New Rectangle(0, 0, bmp.Width, bmp.Height), GraphicsUnit.Pixel)         'Point(0,0)がbmp.Top,Leftに当たる
-                If ScrollBarBox.Visible = True Then
+                If ScrollBarBox.Visible = True AndAlso ScrollBarBox.Image IsNot Nothing Then
                     ' The thumb is drawn at its Location, which is already in DisplayBox
                     ' coordinates because it is a child of DisplayBox.
                     gp.DrawImage(ScrollBarBox.Image, ScrollBarBox.Location.X, ScrollBarBox.Location.Y, New Rectangle(0, 0, ScrollBarBox.ClientSize.Width, Me.ScrollBarBox.ClientSize.Height), GraphicsUnit.Pixel)
@@ -429,13 +429,15 @@ Public Class GraphicalGridControl
 #End Region
 #Region "コンストラクタ"
     ''' <summary>
-    ''' This constructor skips InitializeDefaults and leaves BaseImage as Nothing, so every setting
-    ''' stays at its zero value until it is assigned.
+    ''' This constructor applies InitializeDefaults and leaves BaseImage as Nothing until it is
+    ''' assigned.
     ''' </summary>
     Public Sub New()
 
         ' この呼び出しは、Windows フォーム デザイナで必要です。
         InitializeComponent()
+        Me.DisplayBox.Controls.Add(ScrollBarBox) 'スクロール用パネルを親paneに
+        Call InitializeDefaults()      '初期化処理
 
     End Sub
     ''' <summary>
@@ -553,7 +555,11 @@ Public Class GraphicalGridControl
         End If
         ' The control size must be final before this line, because DisplayBox.Image, BaseBitmap
         ' and GraphBitmap are all sized from it.
+        Dim oldDisplay As Image = DisplayBox.Image
         DisplayBox.Image = New Bitmap(Me.Size.Width, Me.Size.Height)                                                   '大きさに依拠した枠
+        If oldDisplay IsNot Nothing Then
+            oldDisplay.Dispose()
+        End If
         If state.BaseImageStyle.BaseBitmap IsNot Nothing Then
             state.BaseImageStyle.BaseBitmap.Dispose()
         End If
@@ -578,7 +584,7 @@ Public Class GraphicalGridControl
         If state.CheckEnabledValue = False AndAlso state.HasCheckColumn Then
             Dim index As Integer = 0
             For Each rowItem As CaptainRecord In dataRows
-                If rowItem.aho(0) = "1" Then
+                If rowItem.aho(state.CheckColumn) = "1" Then
                     state.CheckedRowIndex = index
                     Exit For
                 End If
@@ -632,9 +638,9 @@ Public Class GraphicalGridControl
     ''' <param name="color"></param>
     ''' <param name="Align"></param>
     Private Sub DrawCellText(ByRef G As Graphics, ByRef areaF As RectangleF, ByVal Drow As String, ByVal color As Color, ByRef Align As StringAlignment)
-        ' Cell text size is taken from HeaderFontSizeValue. DrawHeader uses ValueFontSizeValue for
+        ' Cell text size is taken from ValueFontSizeValue. DrawHeader uses HeaderFontSizeValue for
         ' the header.
-        Dim FT As New Font(Me.Font.Name, CSng(state.HeaderFontSizeValue))
+        Dim FT As New Font(Me.Font.Name, CSng(state.ValueFontSizeValue))
         Dim brash As New SolidBrush(color)
         Dim SF As New StringFormat()
         SF.Alignment = Align
@@ -642,6 +648,7 @@ Public Class GraphicalGridControl
         G.DrawString(Drow, FT, brash, areaF, SF)
         FT.Dispose()
         brash.Dispose()
+        SF.Dispose()
     End Sub
     ''' <summary>
     ''' 対象列をチェック状態で描く
@@ -688,9 +695,11 @@ Public Class GraphicalGridControl
         Dim G As Graphics = Graphics.FromImage(Me.DisplayBox.Image)             '表示対象に作成
         Dim basePrint As Rectangle
         If NextRowHigh < 0 Then
+            G.Dispose()
             Exit Sub
         End If
         If NextRowLow > state.VisibleRowCount Then
+            G.Dispose()
             Exit Sub
         End If
         ' The band copied from BaseBitmap spans display rows NextRowHigh to NextRowLow inclusive,
@@ -878,7 +887,11 @@ Public Class GraphicalGridControl
             ' The thumb image is rebuilt at the current thumb size on each call, taking the
             ' top-left part of ScrollBarImage without scaling it.
             Dim bmp As New Bitmap(ScrollBarBox.Width, ScrollBarBox.Height)    '画像サイズを作る準備
+            Dim oldThumb As Image = ScrollBarBox.Image
             ScrollBarBox.Image = bmp                                 '画像をセット
+            If oldThumb IsNot Nothing Then
+                oldThumb.Dispose()
+            End If
             Dim G2 As Graphics = Graphics.FromImage(ScrollBarBox.Image)
             Dim range As New Rectangle(0, 0, ScrollBarBox.Width, ScrollBarBox.Height)
             G2.DrawImage(state.ScrollBarState.ScrollBarImage, 0, 0, range, GraphicsUnit.Pixel)
@@ -902,7 +915,7 @@ Public Class GraphicalGridControl
         End If
         GPen = New Pen(state.GridLineStyle.LineColor, CSng(state.GridLineStyle.LineWidth))
         BPen = New Pen(state.GridLineStyle.BorderColorValue, CSng(state.GridLineStyle.LineWidth))
-        itFT = New Font(Me.Font.Name, CSng(state.ValueFontSizeValue))
+        itFT = New Font(Me.Font.Name, CSng(state.HeaderFontSizeValue))
         alBrush = New SolidBrush(state.HeaderTextColorValue)
         FF = New StringFormat
         FF.Alignment = StringAlignment.Center
@@ -1096,7 +1109,7 @@ Public Class GraphicalGridControl
         If state.CheckEnabledValue = False Then          '一つだけ選択する場合
             '先頭にチェックがある場合はそれを外してあげる
             If state.CheckedRowIndex <> -1 Then
-                record.ahp(state.CheckColumn, "0")
+                SetCheckValue(state.CheckedRowIndex, False)
             End If
             ' The old mark is repainted only when the previously checked row is on the current
             ' page.
@@ -1108,6 +1121,7 @@ Public Class GraphicalGridControl
                 state.CheckedRowIndex = -1
             Else
                 record.ahp(state.CheckColumn, "1")
+                state.CheckedRowIndex = row
             End If
         Else                                'チェックボックス形式の場合
             If value = True Then
@@ -1170,10 +1184,10 @@ Public Class GraphicalGridControl
         g.DrawRectangle(pen, state.GridLineStyle.LineWidth, ByRow * state.RowPixelHeight + state.GridLineStyle.LineWidth, state.GridWidth - 2, state.RowPixelHeight - 2)
         pen.Dispose()
         g.Dispose()
-        ' HighlightedRow is stored as a data index from HoverRow, not from ByRow, so it can be
-        ' mapped back to the screen after scrolling. Example: HoverRow 3, ScrollPosition 10 and 1
+        ' HighlightedRow is stored as a data index from ByRow, so it can be
+        ' mapped back to the screen after scrolling. Example: ByRow 3, ScrollPosition 10 and 1
         ' header row give 12.
-        state.HighlightedRow = state.HoverRow + state.ScrollPosition - state.HeaderRows
+        state.HighlightedRow = ByRow + state.ScrollPosition - state.HeaderRows
         DisplayBox.Refresh()
     End Sub
     ''' <summary>
@@ -1412,7 +1426,7 @@ Public Class GraphicalGridControl
                     ScrollBarBox.Location = New Point(ScrollBarBox.Left, state.ScrollBarStyle.TrackHeight - ScrollBarBox.Height + state.ScrollBarStyle.ScrollOffset)        '最下段に移設
                 Else
                     state.ScrollPosition += state.ScrollBarStyle.ScrollStepValue
-                    ScrollBarBox.Location = New Point(ScrollBarBox.Left, state.ScrollBarStyle.ScrollOffset + Fix(state.ScrollRatio * (state.ScrollPosition + state.HeaderRows)))
+                    ScrollBarBox.Location = New Point(ScrollBarBox.Left, state.ScrollBarStyle.ScrollOffset + Fix(state.ScrollRatio * state.ScrollPosition))
                 End If
             Else
                 'スクロールバー上昇
@@ -1425,7 +1439,7 @@ Public Class GraphicalGridControl
                     ScrollBarBox.Location = New Point(ScrollBarBox.Left, state.ScrollBarStyle.ScrollOffset)
                 Else
                     state.ScrollPosition -= state.ScrollBarStyle.ScrollStepValue
-                    ScrollBarBox.Location = New Point(ScrollBarBox.Left, state.ScrollBarStyle.ScrollOffset + Fix(state.ScrollRatio * (state.ScrollPosition + state.HeaderRows)))
+                    ScrollBarBox.Location = New Point(ScrollBarBox.Left, state.ScrollBarStyle.ScrollOffset + Fix(state.ScrollRatio * state.ScrollPosition))
                 End If
             End If
             ' After a scroll the rows under the cursor hold different data, so the page is redrawn

@@ -43,4 +43,19 @@ Public Class GridTests
         Assert.Equal("B,A,C", names())
         Assert.Equal(0, grid.CheckedRow)
     End Sub
+
+    <Fact>
+    Public Sub ALongListIsCapturedWithItsScrollbarUnderADialog()
+        Screens.BuildTables()
+        Dim rows As New ArrayList
+        For i As Integer = 1 To 30
+            rows.Add(GuildRow("G" & i, CStr(i), CStr(i)))
+        Next
+        Dim screen As New PictureBox With {.Size = New Size(800, 600), .Image = New Bitmap(800, 600)}
+        Dim grid As New GraphicalGridControl(New Point(0, 0), screen.Image)
+        screen.Controls.Add(grid)
+        grid.LoadGrid(Screens.Tables.GetTable("ギルドリスト"), rows)
+        Assert.Equal(New Size(440, 21 * 20), grid.Size)
+        ControlCapture.CaptureToBitmap(screen).Dispose()
+    End Sub
 End Class
