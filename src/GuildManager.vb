@@ -944,7 +944,7 @@ Partial Public Class GuildManager
                                 Exit For
                             End If
                         Case RequestKind.SpecialtySales
-                            If .Counter08 <= 値 AndAlso 地域 = Screens.Game.CurrentRegion Then
+                            If .Counter08 <= 値 AndAlso .Counter03 = 地域 AndAlso 地域 = Screens.Game.CurrentRegion Then
                                 存在する = True
                                 Exit For
                             End If
