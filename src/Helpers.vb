@@ -338,7 +338,7 @@ Module Helpers
             If characters <> "" Then
                 For textIndex As Integer = 0 To text.Length - 1
                     For charIndex = 0 To characters.Length - 1
-                        If text.Substring(textIndex) = characters.Substring(charIndex) Then
+                        If text.Chars(textIndex) = characters.Chars(charIndex) Then
                             result = False
                             Exit For
                         End If
@@ -663,6 +663,7 @@ Module Helpers
         targetGraphics.Dispose()
         overlay.Dispose()
         sourceCopy.Dispose()
+        attributes.Dispose()
     End Sub
 
     ''' <summary>
@@ -704,6 +705,7 @@ Module Helpers
             End If
         End Try
         overlay.Dispose()
+        attributes.Dispose()
     End Sub
 
     Public Sub MakeCornerColorTransparent(ByRef target As Bitmap)
@@ -859,7 +861,7 @@ Module Helpers
         Dim capture As Bitmap
         Dim screenRect As Rectangle
 
-        screenRect = target.RectangleToScreen(target.Bounds)
+        screenRect = If(target.Parent IsNot Nothing, target.Parent.RectangleToScreen(target.Bounds), target.Bounds)
 
         capture = New Bitmap(screenRect.Width, screenRect.Height)
 
@@ -977,6 +979,7 @@ Module Helpers
                 DrawAlignedText(target, part, textFont, bounds, textColor)
             End If
         Next
+        measureFormat.Dispose()
     End Sub
     Public Function BytesToBitmap(ByRef data As Byte()) As Bitmap
         Dim stream As System.IO.MemoryStream
@@ -984,9 +987,8 @@ Module Helpers
 
         stream = New System.IO.MemoryStream(data)
 
+        ' The stream stays open for the bitmap's lifetime, as GDI+ reads from it on demand.
         result = New Bitmap(stream)
-        stream.Close()
-        stream.Dispose()
 
         Return result
     End Function
@@ -1012,6 +1014,10 @@ Module Helpers
         '測定して、描画範囲の取得
         regions = target.MeasureCharacterRanges(text, textFont, layout, measureFormat)
         measured = regions(0).GetBounds(target)
+        For Each measuredRegion As Region In regions
+            measuredRegion.Dispose()
+        Next
+        measureFormat.Dispose()
 
         width = measured.Width
 
@@ -1048,10 +1054,11 @@ Module Helpers
         Dim hash() As Byte
         ' The file is opened read-only, and a missing file throws. The result is the 32-byte
         ' SHA-256 digest.
-        Dim stream As New IO.FileStream(filePath, IO.FileMode.Open, IO.FileAccess.Read)
-        Dim hasher As New System.Security.Cryptography.SHA256CryptoServiceProvider
-        hash = hasher.ComputeHash(stream)
-        stream.Close()
+        Using stream As New IO.FileStream(filePath, IO.FileMode.Open, IO.FileAccess.Read)
+            Using hasher As New System.Security.Cryptography.SHA256CryptoServiceProvider
+                hash = hasher.ComputeHash(stream)
+            End Using
+        End Using
         Return hash
     End Function
 
