@@ -357,13 +357,14 @@ Public Class MapPanel
     Private Sub Disp_MouseMove(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Disp.MouseMove
 
         'カラーマップから色を検索する。
-        Dim bc As Bitmap = Disp.Image
+        Dim bc As Bitmap = Screens.Images.GetPicture(ColorMapFileName)
+        If e.X < 0 OrElse e.Y < 0 OrElse e.X >= bc.Width OrElse e.Y >= bc.Height Then Exit Sub
         Dim pixel As Color = bc.GetPixel(e.X, e.Y)
         Dim H As String
         Dim mapColor As Color
         Dim A As AreaEntry
 
-        ' A pure black pixel on the displayed image is treated as being outside every area.
+        ' A pure black pixel on the colour map is treated as being outside every area.
         If pixel.R = 0 AndAlso pixel.G = 0 AndAlso pixel.B = 0 Then
 
             '前回とエリアが異なる場合書き直す
