@@ -67,6 +67,7 @@ Module ControlCapture
                                 .DrawToBitmap(childBitMap, New Rectangle(0, 0, .Width, .Height))
                                 g.DrawImage(childBitMap, .Left, .Top, _
                                     New Rectangle(0, 0, .Width, .Height), GraphicsUnit.Pixel)
+                                childBitMap.Dispose()
                             End With
                         End If
                 End Select
@@ -295,7 +296,7 @@ Module ControlCapture
             Dim oFont As New Font("MS UI Gothic", 14)
 
             Dim tdr As Drawing.Graphics = Graphics.FromImage(Disp.Image)
-            Helpers.DrawColorTaggedText(tdr, msg, oFont, Color.White, 20, 20)
+            Helpers.DrawColorTaggedText(tdr, msg, oFont, Color.White, 20 + orgX, 20 + orgY)
 
             cSlider = New SliderControl(New Point(50 + orgX, orgY + orgSize.Height - 100), New Size(orgSize.Width - 100, 20))
             With cSlider
