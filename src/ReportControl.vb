@@ -184,6 +184,7 @@ Public Class ReportControl
         ' 18 px font gets 150 \ 20 = 7 rows. This is computed only here, so SetImage must run
         ' before SetText and again after FontSize changes.
         appArgs.VisibleLines = Me.Size.Height \ (myFont.Height + 2)
+        myFont.Dispose()
         ' The tinted background is rendered into Buffer once; every redraw copies Buffer instead
         ' of reprocessing SourceImage.
         Helpers.OverlayImageWithColorMatrix(appArgs.SourceImage, appArgs.Style.Buffer, Me.Location, Me.Size, appArgs.Style.InkColor, appArgs.Style.Margin)
@@ -231,6 +232,7 @@ Public Class ReportControl
         myGraphic.DrawString(str, myFont, mySolidBrush, rect, stringFormat)
         myFont.Dispose()
         mySolidBrush.Dispose()
+        stringFormat.Dispose()
     End Sub
 
     ''' <summary>文字を１行ずつ表示します。引数で指定された行だけ出力を行います。</summary>
@@ -357,6 +359,9 @@ Public Class ReportControl
             End If
         Next
 
+        myFont.Dispose()
+        strFormat.Dispose()
+
         ' Refresh paints at once, so each step of the reveal in WorkType shows even though that
         ' loop sleeps without handling messages.
         DisplayBox.Refresh()
@@ -383,7 +388,7 @@ Public Class ReportControl
 
         ' Text that fits in half the rows is drawn once, pushed toward the bottom, with no delay.
         If appArgs.VisibleLines \ 2 > strTex.Length - 1 Then
-            TitleType(myGraphic, 0, appArgs.VisibleLines - (strTex.Length - 1))
+            TitleType(myGraphic, 0, appArgs.VisibleLines - strTex.Length)
         Else
             TitleType(myGraphic, 0, appArgs.VisibleLines \ 2)
 
@@ -463,6 +468,8 @@ Public Class ReportControl
 
         If appArgs.VisibleLines < appArgs.LineCount Then
             appArgs.IsScrollable = True
+            appArgs.Scroll.Position = 0
+            appArgs.Scroll.LastPosition = 0
             Dim Sizes As Single
             Sizes = CSng(appArgs.VisibleLines / appArgs.LineCount)
             ScrollBar.Location = New Point(Me.Size.Width - appArgs.ScrollbarWidth - 1, appArgs.Accent.AccentWidth)
@@ -521,6 +528,8 @@ Public Class ReportControl
         ' WorkType.
         appArgs.Cursor = 0
         appArgs.LineCount = 0
+        appArgs.IsScrollable = False
+        appArgs.IsHovered = False
         InitialDrawing()
         ScrollBar.Visible = False
         DisplayBox.Refresh()
