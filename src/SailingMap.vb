@@ -264,6 +264,7 @@ Partial Public Class SailingMap
     Private Sub pbMap_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles pbMap.MouseMove
         ' pbMapbuf is a hit-test copy of the chart, the same 500x300 size as pbMap, so mouse
         ' coordinates index it directly and each island is painted in its own colour.
+        If e.X < 0 OrElse e.Y < 0 OrElse e.X >= pbMapbuf.Width OrElse e.Y >= pbMapbuf.Height Then Exit Sub
         Dim gbx As Color = pbMapbuf.GetPixel(e.X, e.Y)
         Dim btd As Collection = Screens.ShipItems.GetIslandKeys()
         ' The colour becomes a six-digit uppercase RRGGBB key that is matched against each

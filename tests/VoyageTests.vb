@@ -44,6 +44,8 @@ Public Class VoyageTests
         AddHandler chart.IslandChosen, Sub(i) got.Add("sail " & i)
 
         chart.ShowMap()
+        ' A drag that leaves the chart goes on sending moves past its edge.
+        Send(DirectCast(Member(chart, "pbMap"), Control), "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, 520, 150, 0))
         Click(form, "確定")
         chart.ShowMap()
         Click(form, "港に戻る")
