@@ -727,6 +727,8 @@ Module Screens
             smallFont.Dispose()
         Else
             overlay.Visible = False
+            largeFont.Dispose()
+            smallFont.Dispose()
         End If
     End Sub
 
