@@ -1256,7 +1256,7 @@ Partial Public Class SeaMapView
             ' Example: distance 1250 with three ships gives (750 \ 15) = 50, 50^1.2 ≈ 109.3, times
             ' 1.2 ≈ 131.2, so exp = 50 + 131 = 181. Each ship after the first adds 10% to the
             ' distance part.
-            exp = 50 + Fix((((distance - 500) \ 15) ^ 1.2) * (1 + ((fleet.Count - 1) / 10)))
+            exp = 50 + Fix(((Math.Max(0, (distance - 500) \ 15)) ^ 1.2) * (1 + ((fleet.Count - 1) / 10)))
             If exp < 5 Then exp = 5
             ' Total distance grows by the sailed route length (the sum of waypoint segments), not
             ' by the place distance used for experience.
