@@ -139,7 +139,7 @@ Public Class TurnManager
                 For i As Integer = 1 To 6
                     ' 能力値で装備する
                     If .GetSecondaryStat(i) = 0 Then
-                        If (MaxItU = 0 AndAlso .GetTertiaryStat(i) = 0) OrElse (.GetTertiaryStat(i) = 0 AndAlso .GetTertiaryStat(i) > MaxItU) Then
+                        If (MaxItU = 0 AndAlso .GetTertiaryStat(i) = 0) OrElse (.GetTertiaryStat(i) = 0 AndAlso .GetQuaternaryStat(i) > MaxItU) Then
                             MaxItID = i
                             MaxItU = .GetQuaternaryStat(i)
                         End If
