@@ -1,7 +1,7 @@
 ''' <summary>
 ''' One saved whole number. The key given at construction masks the value while it is held in
-''' memory; GetValue always returns the plain number. No value, set or added, goes past MaxValue. Cell is the same
-''' class under another name (a project-wide import alias), and the short and Japanese names
+''' memory; GetValue always returns the plain number. No value, set or added, goes past MaxValue.
+''' Cell is the same class under another name (a project-wide import alias), and the other names
 ''' below are the names its callers use for the same few operations.
 ''' </summary>
 Public Class Counter
@@ -50,25 +50,10 @@ Public Class Counter
         End Set
     End Property
 
-    Public Property gaa As Long
-        Get
-            Return MaxValue
-        End Get
-        Set(ByVal value As Long)
-            MaxValue = value
-        End Set
-    End Property
-
     Public Function 取得() As Long
         Return GetValue()
     End Function
-    Public Function aha() As Long
-        Return GetValue()
-    End Function
     Public Sub 代入(ByVal value As Long)
-        SetValue(value)
-    End Sub
-    Public Sub ahb(ByVal value As Long)
         SetValue(value)
     End Sub
     Public Sub Increase(ByVal amount As Long)
@@ -83,9 +68,6 @@ Public Class Counter
     Public Sub 加算(ByVal amount As Long)
         Add(amount)
     End Sub
-    Public Sub agy(ByVal amount As Long)
-        Add(amount)
-    End Sub
     Public Sub Decrease(ByVal amount As Long)
         Change(amount)
     End Sub
@@ -96,9 +78,6 @@ Public Class Counter
         Change(amount)
     End Sub
     Public Sub 減算(ByVal amount As Long)
-        Change(amount)
-    End Sub
-    Public Sub agz(ByVal amount As Long)
         Change(amount)
     End Sub
 End Class

@@ -25,47 +25,47 @@ Public Class DeviceRegisters
     ''' </summary>
     Public Property Offset As Integer
         Get
-            Return CInt(_offset.aha())
+            Return CInt(_offset.GetValue())
         End Get
         Set(value As Integer)
-            _offset.ahb(value)
+            _offset.SetValue(value)
         End Set
     End Property
     Public Property Scale As Integer
         Get
-            Return CInt(_scale.aha())
+            Return CInt(_scale.GetValue())
         End Get
         Set(value As Integer)
-            _scale.ahb(value)
+            _scale.SetValue(value)
         End Set
     End Property
     Public ReadOnly Property Limit As Integer
         Get
-            Return CInt(_limit.aha())
+            Return CInt(_limit.GetValue())
         End Get
     End Property
     Public Property Mode As Integer
         Get
-            Return CInt(_mode.aha())
+            Return CInt(_mode.GetValue())
         End Get
         Set(value As Integer)
-            _mode.ahb(value)
+            _mode.SetValue(value)
         End Set
     End Property
     Public Property Speed As Integer
         Get
-            Return CInt(_speed.aha())
+            Return CInt(_speed.GetValue())
         End Get
         Set(value As Integer)
-            _speed.ahb(value)
+            _speed.SetValue(value)
         End Set
     End Property
     Public Property Range As Integer
         Get
-            Return CInt(_range.aha())
+            Return CInt(_range.GetValue())
         End Get
         Set(value As Integer)
-            _range.ahb(value)
+            _range.SetValue(value)
         End Set
     End Property
     ''' <summary>
@@ -73,7 +73,7 @@ Public Class DeviceRegisters
     ''' </summary>
     Public Property Enabled As Boolean
         Get
-            If _enabled.aha() = 1L Then
+            If _enabled.GetValue() = 1L Then
                 Return True
             Else
                 Return False
@@ -81,9 +81,9 @@ Public Class DeviceRegisters
         End Get
         Set(value As Boolean)
             If value Then
-                _enabled.ahb(1L)
+                _enabled.SetValue(1L)
             Else
-                _enabled.ahb(0L)
+                _enabled.SetValue(0L)
             End If
         End Set
     End Property
@@ -92,7 +92,7 @@ Public Class DeviceRegisters
     ''' </summary>
     Public Property Active As Boolean
         Get
-            If _active.aha() = 1L Then
+            If _active.GetValue() = 1L Then
                 Return True
             Else
                 Return False
@@ -100,42 +100,42 @@ Public Class DeviceRegisters
         End Get
         Set(value As Boolean)
             If value Then
-                _active.ahb(1L)
+                _active.SetValue(1L)
             Else
-                _active.ahb(0L)
+                _active.SetValue(0L)
             End If
         End Set
     End Property
     Public Property Threshold As Integer
         Get
-            Return CInt(_threshold.aha())
+            Return CInt(_threshold.GetValue())
         End Get
         Set(value As Integer)
-            _threshold.ahb(value)
+            _threshold.SetValue(value)
         End Set
     End Property
     Public Property Timeout As Integer
         Get
-            Return CInt(_timeout.aha())
+            Return CInt(_timeout.GetValue())
         End Get
         Set(value As Integer)
-            _timeout.ahb(value)
+            _timeout.SetValue(value)
         End Set
     End Property
     Public Property Retries As Integer
         Get
-            Return CInt(_retries.aha())
+            Return CInt(_retries.GetValue())
         End Get
         Set(value As Integer)
-            _retries.ahb(value)
+            _retries.SetValue(value)
         End Set
     End Property
     Public Property Delay As Integer
         Get
-            Return CInt(_delay.aha())
+            Return CInt(_delay.GetValue())
         End Get
         Set(value As Integer)
-            _delay.ahb(value)
+            _delay.SetValue(value)
         End Set
     End Property
     ''' <summary>
@@ -143,43 +143,43 @@ Public Class DeviceRegisters
     ''' </summary>
     Default Public Property Item(index As RegisterIndex) As Integer
         Get
-            Return CInt(_values(index).aha())
+            Return CInt(_values(index).GetValue())
         End Get
         Set(value As Integer)
-            _values(index).ahb(value)
+            _values(index).SetValue(value)
         End Set
     End Property
     Public Sub Pulse(index As RegisterIndex)
-        _primary(index).agy(1L)
+        _primary(index).Add(1L)
     End Sub
     Public Function ReadPrimary(index As RegisterIndex) As Integer
-        Return CInt(_primary(index).aha())
+        Return CInt(_primary(index).GetValue())
     End Function
     Public Sub WriteSecondary(index As RegisterIndex, value As Integer)
-        _secondary(index).ahb(value)
+        _secondary(index).SetValue(value)
     End Sub
     Public Function ReadSecondary(index As RegisterIndex) As Integer
-        Return CInt(_secondary(index).aha())
+        Return CInt(_secondary(index).GetValue())
     End Function
     Public Property Marker As Integer
         Get
-            Return CInt(_marker.aha())
+            Return CInt(_marker.GetValue())
         End Get
         Set(value As Integer)
-            _marker.ahb(value)
+            _marker.SetValue(value)
         End Set
     End Property
     Public Sub ForceMarker(amount As Integer)
-        _marker.agz(amount)
+        _marker.Change(amount)
     End Sub
     Public Sub AddMarker(amount As Integer)
-        _marker.agy(amount)
+        _marker.Add(amount)
     End Sub
     Public Sub PreloadLimit(amount As Integer)
-        _limit.agy(amount)
+        _limit.Add(amount)
     End Sub
     Public Sub ForceLimit(amount As Integer)
-        _limit.agz(amount)
+        _limit.Change(amount)
     End Sub
     ''' <summary>
     ''' Every cell, including each array slot, starts at 0 with the same owner.
@@ -211,7 +211,7 @@ Public Class DeviceRegisters
         _marker = New Cell(owner, 0L, "")
         ' This is set only after _limit exists. In the restore constructor it runs before the
         ' saved limit is written.
-        _limit.gaa = 100L
+        _limit.MaxValue = 100L
     End Sub
     Public Sub New(ByRef owner As String)
         ' The arrays must be sized before Init fills indices 0 to 5, or Init throws
@@ -227,28 +227,28 @@ Public Class DeviceRegisters
     ''' </summary>
     Public Function Serialize() As String
         Dim parts(31) As String
-        parts(0) = CStr(_offset.aha())
-        parts(1) = CStr(_scale.aha())
-        parts(2) = CStr(_limit.aha())
-        parts(3) = CStr(_mode.aha())
-        parts(4) = CStr(_speed.aha())
-        parts(5) = CStr(_range.aha())
-        parts(6) = CStr(_enabled.aha())
-        parts(7) = CStr(_timeout.aha())
-        parts(8) = CStr(_retries.aha())
-        parts(9) = CStr(_delay.aha())
+        parts(0) = CStr(_offset.GetValue())
+        parts(1) = CStr(_scale.GetValue())
+        parts(2) = CStr(_limit.GetValue())
+        parts(3) = CStr(_mode.GetValue())
+        parts(4) = CStr(_speed.GetValue())
+        parts(5) = CStr(_range.GetValue())
+        parts(6) = CStr(_enabled.GetValue())
+        parts(7) = CStr(_timeout.GetValue())
+        parts(8) = CStr(_retries.GetValue())
+        parts(9) = CStr(_delay.GetValue())
         Dim i As Integer = 0
         ' Slot i uses fields 10+3i for primary, 11+3i for secondary and 12+3i for values. Slot 2
         ' uses 16, 17 and 18; slot 5 uses 25, 26 and 27.
         Do While i <= 5
-            parts(10 + i * 3) = CStr(_primary(i).aha())
-            parts(11 + i * 3) = CStr(_secondary(i).aha())
-            parts(12 + i * 3) = CStr(_values(i).aha())
+            parts(10 + i * 3) = CStr(_primary(i).GetValue())
+            parts(11 + i * 3) = CStr(_secondary(i).GetValue())
+            parts(12 + i * 3) = CStr(_values(i).GetValue())
             i += 1
         Loop
-        parts(28) = CStr(_active.aha())
-        parts(29) = CStr(_threshold.aha())
-        parts(30) = CStr(_marker.aha())
+        parts(28) = CStr(_active.GetValue())
+        parts(29) = CStr(_threshold.GetValue())
+        parts(30) = CStr(_marker.GetValue())
         Dim result As String = Join(parts, ";")
         Return result
     End Function
@@ -263,39 +263,39 @@ Public Class DeviceRegisters
         ' Init runs before any write, so every cell exists and holds its defaults first.
         Dim parts = data.Split(New Char() {";"c})
         Init(owner)
-        _offset.ahb(CInt(parts(0)))
-        _scale.ahb(CInt(parts(1)))
-        _limit.ahb(CInt(parts(2)))
-        _mode.ahb(CInt(parts(3)))
-        _speed.ahb(CInt(parts(4)))
-        _range.ahb(CInt(parts(5)))
-        _enabled.ahb(CInt(parts(6)))
-        _timeout.ahb(CInt(parts(7)))
-        _retries.ahb(CInt(parts(8)))
-        _delay.ahb(CInt(parts(9)))
+        _offset.SetValue(CInt(parts(0)))
+        _scale.SetValue(CInt(parts(1)))
+        _limit.SetValue(CInt(parts(2)))
+        _mode.SetValue(CInt(parts(3)))
+        _speed.SetValue(CInt(parts(4)))
+        _range.SetValue(CInt(parts(5)))
+        _enabled.SetValue(CInt(parts(6)))
+        _timeout.SetValue(CInt(parts(7)))
+        _retries.SetValue(CInt(parts(8)))
+        _delay.SetValue(CInt(parts(9)))
         Dim i As Integer = 0
         ' These reads use the same 10+3i offsets that Serialize writes, so both loops must change
         ' together.
         Do While i <= 5
-            _primary(i).ahb(CInt(parts(10 + i * 3)))
-            _secondary(i).ahb(CInt(parts(11 + i * 3)))
-            _values(i).ahb(CInt(parts(12 + i * 3)))
+            _primary(i).SetValue(CInt(parts(10 + i * 3)))
+            _secondary(i).SetValue(CInt(parts(11 + i * 3)))
+            _values(i).SetValue(CInt(parts(12 + i * 3)))
             i += 1
         Loop
-        _active.ahb(CInt(parts(28)))
-        _threshold.ahb(CInt(parts(29)))
-        _marker.ahb(CInt(parts(30)))
+        _active.SetValue(CInt(parts(28)))
+        _threshold.SetValue(CInt(parts(29)))
+        _marker.SetValue(CInt(parts(30)))
     End Sub
     ''' <summary>
     ''' Only the primary slots are written. Secondary and values keep their contents.
     ''' </summary>
     Public Sub LoadSlots(value0 As Integer, value1 As Integer, value2 As Integer, value3 As Integer, value4 As Integer, value5 As Integer)
-        _primary(0).ahb(value0)
-        _primary(1).ahb(value1)
-        _primary(2).ahb(value2)
-        _primary(3).ahb(value3)
-        _primary(4).ahb(value4)
-        _primary(5).ahb(value5)
+        _primary(0).SetValue(value0)
+        _primary(1).SetValue(value1)
+        _primary(2).SetValue(value2)
+        _primary(3).SetValue(value3)
+        _primary(4).SetValue(value4)
+        _primary(5).SetValue(value5)
     End Sub
     Public Enum RegisterIndex
         None = -1

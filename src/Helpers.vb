@@ -1070,7 +1070,7 @@ Module Helpers
         Dim result As String = ""
 
         For index As Integer = 0 To values.Count - 1
-            result &= values(index).aha()
+            result &= values(index).GetValue()
             If index < values.Count - 1 Then result += separator
         Next
         Return result

@@ -23,30 +23,30 @@ Partial Public Class ItemRecord2
     Private _weight As Cell
     Public Property Weight() As Integer
         Get
-            Return _weight.aha
+            Return _weight.GetValue
         End Get
         Set(ByVal value As Integer)
-            _weight.ahb(value)
+            _weight.SetValue(value)
         End Set
     End Property
 
     Private _price As Cell
     Public Property Price() As Integer
         Get
-            Return _price.aha
+            Return _price.GetValue
         End Get
         Set(ByVal value As Integer)
-            _price.ahb(value)
+            _price.SetValue(value)
         End Set
     End Property
 
     Private _durability As Cell
     Public Property Durability() As Integer
         Get
-            Return _durability.aha
+            Return _durability.GetValue
         End Get
         Set(ByVal value As Integer)
-            _durability.ahb(value)
+            _durability.SetValue(value)
         End Set
     End Property
 
@@ -63,40 +63,40 @@ Partial Public Class ItemRecord2
     Private _slots As Cell
     Public Property Slots() As Integer
         Get
-            Return _slots.aha
+            Return _slots.GetValue
         End Get
         Set(ByVal value As Integer)
-            _slots.ahb(value)
+            _slots.SetValue(value)
         End Set
     End Property
 
     Private _rarity As Cell
     Public Property Rarity() As Integer
         Get
-            Return _rarity.aha
+            Return _rarity.GetValue
         End Get
         Set(ByVal value As Integer)
-            _rarity.ahb(value)
+            _rarity.SetValue(value)
         End Set
     End Property
 
     Private _tier As Cell
     Public Property Tier() As Integer
         Get
-            Return _tier.aha
+            Return _tier.GetValue
         End Get
         Set(ByVal value As Integer)
-            _tier.ahb(value)
+            _tier.SetValue(value)
         End Set
     End Property
 
     Private _quantity As Cell
     Public Property Quantity() As Integer
         Get
-            Return _quantity.aha
+            Return _quantity.GetValue
         End Get
         Set(ByVal value As Integer)
-            _quantity.ahb(value)
+            _quantity.SetValue(value)
         End Set
     End Property
 
@@ -125,14 +125,14 @@ Partial Public Class ItemRecord2
         Dim parts(9) As String
         parts(0) = _label
         parts(1) = _description
-        parts(2) = _weight.aha
-        parts(3) = _price.aha
-        parts(4) = _durability.aha
+        parts(2) = _weight.GetValue
+        parts(3) = _price.GetValue
+        parts(4) = _durability.GetValue
         parts(5) = _tag
-        parts(6) = _slots.aha
-        parts(7) = _rarity.aha
-        parts(8) = _tier.aha
-        parts(9) = _quantity.aha
+        parts(6) = _slots.GetValue
+        parts(7) = _rarity.GetValue
+        parts(8) = _tier.GetValue
+        parts(9) = _quantity.GetValue
         Dim line As String = Join(parts, ";")
         Return line
     End Function
@@ -142,17 +142,17 @@ Partial Public Class ItemRecord2
         ' is read. By then fgb and the earlier assignments have already run. Extra fields are
         ' ignored.
         Dim parts As String() = data.Split(";")
-        ' fgb(key) runs before any ahb call, as in the one-argument constructor.
+        ' fgb(key) runs before any SetValue call, as in the one-argument constructor.
         fgb(key)
         _label = parts(0)
         _description = parts(1)
-        _weight.ahb(parts(2))
-        _price.ahb(parts(3))
-        _durability.ahb(parts(4))
+        _weight.SetValue(parts(2))
+        _price.SetValue(parts(3))
+        _durability.SetValue(parts(4))
         _tag = parts(5)
-        _slots.ahb(parts(6))
-        _rarity.ahb(parts(7))
-        _tier.ahb(parts(8))
-        _quantity.ahb(parts(9))
+        _slots.SetValue(parts(6))
+        _rarity.SetValue(parts(7))
+        _tier.SetValue(parts(8))
+        _quantity.SetValue(parts(9))
     End Sub
 End Class

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Holds one player's profile and stats. Level, Experience, Strength and Agility are plain
 ''' Integers. The other numeric stats live in Cell fields and are read and written here only through
-''' aha and ahb.
+''' GetValue and SetValue.
 ''' </summary>
 Public Class PlayerProfile
 
@@ -48,27 +48,27 @@ Public Class PlayerProfile
     Private _health As Cell
     Public Property Health() As Integer
         Get
-            Return _health.aha
+            Return _health.GetValue
         End Get
         Set(ByVal value As Integer)
-            _health.ahb(value)
+            _health.SetValue(value)
         End Set
     End Property
 
     Private _mana As Cell
     Public Property Mana() As Integer
         Get
-            Return _mana.aha
+            Return _mana.GetValue
         End Get
         Set(ByVal value As Integer)
-            _mana.ahb(value)
+            _mana.SetValue(value)
         End Set
     End Property
     Public Sub AddMana(ByVal amount As Integer)
-        _mana.agy(amount)
+        _mana.Add(amount)
     End Sub
     Public Sub ReduceMana(ByVal amount As Integer)
-        _mana.agz(amount)
+        _mana.Change(amount)
     End Sub
 
     Private _strength As Integer
@@ -94,109 +94,109 @@ Public Class PlayerProfile
     Private _stamina As Cell
     Public Property Stamina() As Integer
         Get
-            Return _stamina.aha
+            Return _stamina.GetValue
         End Get
         Set(ByVal value As Integer)
-            _stamina.ahb(value)
+            _stamina.SetValue(value)
         End Set
     End Property
 
     Private _wisdom As Cell
     Public Property Wisdom() As Integer
         Get
-            Return _wisdom.aha
+            Return _wisdom.GetValue
         End Get
         Set(ByVal value As Integer)
-            _wisdom.ahb(value)
+            _wisdom.SetValue(value)
         End Set
     End Property
 
     Private _armor As Cell
     Public Property Armor() As Integer
         Get
-            Return _armor.aha
+            Return _armor.GetValue
         End Get
         Set(ByVal value As Integer)
-            _armor.ahb(value)
+            _armor.SetValue(value)
         End Set
     End Property
     Public Sub AddArmor(ByVal amount As Integer)
-        _armor.agy(amount)
+        _armor.Add(amount)
     End Sub
     Public Sub ReduceArmor(ByVal amount As Integer)
-        _armor.agz(amount)
+        _armor.Change(amount)
     End Sub
 
     Private _dexterity As Cell
     Public Property Dexterity() As Integer
         Get
-            Return _dexterity.aha
+            Return _dexterity.GetValue
         End Get
         Set(ByVal value As Integer)
-            _dexterity.ahb(value)
+            _dexterity.SetValue(value)
         End Set
     End Property
 
     Private _luck As Cell
     Public Property Luck() As Integer
         Get
-            Return _luck.aha
+            Return _luck.GetValue
         End Get
         Set(ByVal value As Integer)
-            _luck.ahb(value)
+            _luck.SetValue(value)
         End Set
     End Property
     Public Sub ReduceLuck(ByVal amount As Integer)
-        _luck.agz(amount)
+        _luck.Change(amount)
     End Sub
 
     Private _charm As Cell
     Public Property Charm() As Integer
         Get
-            Return _charm.aha
+            Return _charm.GetValue
         End Get
         Set(ByVal value As Integer)
-            _charm.ahb(value)
+            _charm.SetValue(value)
         End Set
     End Property
 
     Private _speed As Cell
     Public Property Speed() As Integer
         Get
-            Return _speed.aha
+            Return _speed.GetValue
         End Get
         Set(ByVal value As Integer)
-            _speed.ahb(value)
+            _speed.SetValue(value)
         End Set
     End Property
 
     Private _focus As Cell
     Public Property Focus() As Integer
         Get
-            Return _focus.aha
+            Return _focus.GetValue
         End Get
         Set(ByVal value As Integer)
-            _focus.ahb(value)
+            _focus.SetValue(value)
         End Set
     End Property
 
     Private _defense As Cell
     Public Property Defense() As Integer
         Get
-            Return _defense.aha
+            Return _defense.GetValue
         End Get
         Set(ByVal value As Integer)
-            _defense.ahb(value)
+            _defense.SetValue(value)
         End Set
     End Property
 
     Private _spirit As Cell
     Public Property Spirit() As Integer
         Get
-            Return _spirit.aha
+            Return _spirit.GetValue
         End Get
         Set(ByVal value As Integer)
-            _spirit.ahb(value)
+            _spirit.SetValue(value)
         End Set
     End Property
 
@@ -213,66 +213,66 @@ Public Class PlayerProfile
     Private _gold As Cell
     Public Property Gold() As Integer
         Get
-            Return _gold.aha
+            Return _gold.GetValue
         End Get
         Set(ByVal value As Integer)
-            _gold.ahb(value)
+            _gold.SetValue(value)
         End Set
     End Property
     Public Sub AddGold(ByVal amount As Integer)
-        _gold.agy(amount)
+        _gold.Add(amount)
     End Sub
     Public Sub ReduceGold(ByVal amount As Integer)
-        _gold.agz(amount)
+        _gold.Change(amount)
     End Sub
 
     Private _bank As Cell
     Public Property Bank() As Integer
         Get
-            Return _bank.aha
+            Return _bank.GetValue
         End Get
         Set(ByVal value As Integer)
-            _bank.ahb(value)
+            _bank.SetValue(value)
         End Set
     End Property
 
     Private _rank As Cell
     Public Property Rank() As Integer
         Get
-            Return _rank.aha
+            Return _rank.GetValue
         End Get
         Set(ByVal value As Integer)
-            _rank.ahb(value)
+            _rank.SetValue(value)
         End Set
     End Property
 
     Private _kills As Cell
     Public Property Kills() As Integer
         Get
-            Return _kills.aha
+            Return _kills.GetValue
         End Get
         Set(ByVal value As Integer)
-            _kills.ahb(value)
+            _kills.SetValue(value)
         End Set
     End Property
 
     Private _deaths As Cell
     Public Property Deaths() As Integer
         Get
-            Return _deaths.aha
+            Return _deaths.GetValue
         End Get
         Set(ByVal value As Integer)
-            _deaths.ahb(value)
+            _deaths.SetValue(value)
         End Set
     End Property
 
     Private _wins As Cell
     Public Property Wins() As Integer
         Get
-            Return _wins.aha
+            Return _wins.GetValue
         End Get
         Set(ByVal value As Integer)
-            _wins.ahb(value)
+            _wins.SetValue(value)
         End Set
     End Property
 
@@ -318,27 +318,27 @@ Public Class PlayerProfile
         parts(1) = _name
         parts(2) = _title
         parts(3) = _experience
-        parts(4) = _health.aha
-        parts(5) = _mana.aha
+        parts(4) = _health.GetValue
+        parts(5) = _mana.GetValue
         parts(6) = _strength
         parts(7) = _agility
-        parts(8) = _stamina.aha
-        parts(9) = _wisdom.aha
-        parts(10) = _armor.aha
-        parts(11) = _dexterity.aha
-        parts(12) = _luck.aha
-        parts(13) = _charm.aha
-        parts(14) = _speed.aha
-        parts(15) = _focus.aha
-        parts(16) = _defense.aha
-        parts(17) = _spirit.aha
+        parts(8) = _stamina.GetValue
+        parts(9) = _wisdom.GetValue
+        parts(10) = _armor.GetValue
+        parts(11) = _dexterity.GetValue
+        parts(12) = _luck.GetValue
+        parts(13) = _charm.GetValue
+        parts(14) = _speed.GetValue
+        parts(15) = _focus.GetValue
+        parts(16) = _defense.GetValue
+        parts(17) = _spirit.GetValue
         parts(18) = _notes
-        parts(19) = _gold.aha
-        parts(20) = _bank.aha
-        parts(21) = _rank.aha
-        parts(22) = _kills.aha
-        parts(23) = _deaths.aha
-        parts(24) = _wins.aha
+        parts(19) = _gold.GetValue
+        parts(20) = _bank.GetValue
+        parts(21) = _rank.GetValue
+        parts(22) = _kills.GetValue
+        parts(23) = _deaths.GetValue
+        parts(24) = _wins.GetValue
         ' Join writes a Nothing string as empty, so a Name of Nothing reloads as "". For example,
         ' level 3, name Hero, an empty title and 120 experience start the line as "3;Hero;;120;".
         Dim line As String = Join(parts, ";")
@@ -350,7 +350,7 @@ Public Class PlayerProfile
         ' fields throws IndexOutOfRangeException partway through, and fields past index 24 are
         ' ignored.
         Dim parts As String() = data.Split(";")
-        ' Cells are created after the split and before the first ahb call below, so each loaded
+        ' Cells are created after the split and before the first SetValue call below, so each loaded
         ' value goes into a freshly built Cell.
         Call InitializeCells(key)
         ' Integer fields convert from text implicitly, and non-numeric text throws
@@ -359,27 +359,27 @@ Public Class PlayerProfile
         _name = parts(1)
         _title = parts(2)
         _experience = parts(3)
-        _health.ahb(parts(4))
-        _mana.ahb(parts(5))
+        _health.SetValue(parts(4))
+        _mana.SetValue(parts(5))
         _strength = parts(6)
         _agility = parts(7)
-        _stamina.ahb(parts(8))
-        _wisdom.ahb(parts(9))
-        _armor.ahb(parts(10))
-        _dexterity.ahb(parts(11))
-        _luck.ahb(parts(12))
-        _charm.ahb(parts(13))
-        _speed.ahb(parts(14))
-        _focus.ahb(parts(15))
-        _defense.ahb(parts(16))
-        _spirit.ahb(parts(17))
+        _stamina.SetValue(parts(8))
+        _wisdom.SetValue(parts(9))
+        _armor.SetValue(parts(10))
+        _dexterity.SetValue(parts(11))
+        _luck.SetValue(parts(12))
+        _charm.SetValue(parts(13))
+        _speed.SetValue(parts(14))
+        _focus.SetValue(parts(15))
+        _defense.SetValue(parts(16))
+        _spirit.SetValue(parts(17))
         _notes = parts(18)
-        _gold.ahb(parts(19))
-        _bank.ahb(parts(20))
-        _rank.ahb(parts(21))
-        _kills.ahb(parts(22))
-        _deaths.ahb(parts(23))
-        _wins.ahb(parts(24))
+        _gold.SetValue(parts(19))
+        _bank.SetValue(parts(20))
+        _rank.SetValue(parts(21))
+        _kills.SetValue(parts(22))
+        _deaths.SetValue(parts(23))
+        _wins.SetValue(parts(24))
     End Sub
 
 End Class

@@ -6,37 +6,37 @@ Public Class QuadStore
     Private _first As Cell
     Public Property First As Integer
         Get
-            Return CInt(_first.aha())
+            Return CInt(_first.GetValue())
         End Get
         Set(value As Integer)
-            _first.ahb(value)
+            _first.SetValue(value)
         End Set
     End Property
     Private _second As Cell
     Public Property Second As Integer
         Get
-            Return CInt(_second.aha())
+            Return CInt(_second.GetValue())
         End Get
         Set(value As Integer)
-            _second.ahb(value)
+            _second.SetValue(value)
         End Set
     End Property
     Private _third As Cell
     Public Property Third As Integer
         Get
-            Return CInt(_third.aha())
+            Return CInt(_third.GetValue())
         End Get
         Set(value As Integer)
-            _third.ahb(value)
+            _third.SetValue(value)
         End Set
     End Property
     Private _fourth As Cell
     Public Property Fourth As Integer
         Get
-            Return CInt(_fourth.aha())
+            Return CInt(_fourth.GetValue())
         End Get
         Set(value As Integer)
-            _fourth.ahb(value)
+            _fourth.SetValue(value)
         End Set
     End Property
     ''' <summary>
@@ -56,10 +56,10 @@ Public Class QuadStore
     ''' </summary>
     Public Function Serialize() As String
         Dim parts(3) As String
-        parts(0) = CStr(_first.aha())
-        parts(1) = CStr(_second.aha())
-        parts(2) = CStr(_third.aha())
-        parts(3) = CStr(_fourth.aha())
+        parts(0) = CStr(_first.GetValue())
+        parts(1) = CStr(_second.GetValue())
+        parts(2) = CStr(_third.GetValue())
+        parts(3) = CStr(_fourth.GetValue())
         Dim result As String = Join(parts, ";")
         Return result
     End Function
@@ -70,9 +70,9 @@ Public Class QuadStore
     Public Sub New(ByRef owner As String, data As String)
         Dim parts = data.Split(New Char() {";"c})
         Init(owner)
-        _first.ahb(CInt(parts(0)))
-        _second.ahb(CInt(parts(1)))
-        _third.ahb(CInt(parts(2)))
-        _fourth.ahb(CInt(parts(3)))
+        _first.SetValue(CInt(parts(0)))
+        _second.SetValue(CInt(parts(1)))
+        _third.SetValue(CInt(parts(2)))
+        _fourth.SetValue(CInt(parts(3)))
     End Sub
 End Class

@@ -204,7 +204,7 @@ Public Class ShipyardScreen2
 
 					''船を再保存
 					For i = 0 To ship_width - 1
-						Call Screens.TradeGoods.dwj(sendNo, i + 1, CInt(iLatestItemSlot(i).aha()))
+						Call Screens.TradeGoods.dwj(sendNo, i + 1, CInt(iLatestItemSlot(i).GetValue()))
 					Next
 
 					pDisp.Enabled = False
@@ -232,9 +232,9 @@ Public Class ShipyardScreen2
 
 				If IsNumeric(va(1)) Then
 					Dim work As Integer
-					work = CInt(iLatestItemSlot(s).aha())
-					iLatestItemSlot(s).ahb(iLatestItemSlot(CType(va(1), Integer)).aha())
-					iLatestItemSlot(CType(va(1), Integer)).ahb(work)
+					work = CInt(iLatestItemSlot(s).GetValue())
+					iLatestItemSlot(s).SetValue(iLatestItemSlot(CType(va(1), Integer)).GetValue())
+					iLatestItemSlot(CType(va(1), Integer)).SetValue(work)
 				End If
 
 			ElseIf str.StartsWith("船装備:") Then
@@ -247,10 +247,10 @@ Public Class ShipyardScreen2
 					Dim i As Integer, v As Integer, lin As Integer
 					Dim tar As Integer
 
-					FromItemN = CInt(iLatestItemSlot(s).aha())
+					FromItemN = CInt(iLatestItemSlot(s).GetValue())
 					tar = CType(va(1), Integer)
 
-					iLatestItemSlot(s).ahb(tar)
+					iLatestItemSlot(s).SetValue(tar)
 
 					For i = 0 To cList.LastRow
 						v = CInt(cList.GetCellValueByHeader(i, "ID"))
@@ -307,8 +307,8 @@ Public Class ShipyardScreen2
 
 						''船の中にスターターがあった場合ペケ
 						For ii = 0 To (ship_width - 1)
-							If iLatestItemSlot(ii).aha() > 0 Then
-								Dim tar As ItemRecord = Screens.ShipItems.djn(CInt(iLatestItemSlot(ii).aha()))
+							If iLatestItemSlot(ii).GetValue() > 0 Then
+								Dim tar As ItemRecord = Screens.ShipItems.djn(CInt(iLatestItemSlot(ii).GetValue()))
 
 								If tar.Cost = 1 Then
 
@@ -398,10 +398,10 @@ Public Class ShipyardScreen2
 		Dim s As Integer = CType(CType(sender, PictureBox).Tag, Integer)
 
 		If e.Button = MouseButtons.Left Then
-			If iLatestItemSlot(s).aha() > 0 Then
+			If iLatestItemSlot(s).GetValue() > 0 Then
 
 				''装備中のアイテムの情報を登録
-				iLatestName = Screens.TradeGoods.dwl(CInt(iLatestItemSlot(s).aha()))
+				iLatestName = Screens.TradeGoods.dwl(CInt(iLatestItemSlot(s).GetValue()))
 
 				''ドラッグ開始
 				Dim DE As System.Windows.Forms.DragDropEffects
@@ -448,10 +448,10 @@ Public Class ShipyardScreen2
 
 
 		If e.Button = MouseButtons.Right Then
-			If iLatestItemSlot(s).aha() > 0 Then
+			If iLatestItemSlot(s).GetValue() > 0 Then
 
-				Dim ba As Integer = CInt(iLatestItemSlot(s).aha())
-				iLatestItemSlot(s).ahb(0)
+				Dim ba As Integer = CInt(iLatestItemSlot(s).GetValue())
+				iLatestItemSlot(s).SetValue(0)
 
 				Dim bb As Integer
 				Dim ii As Integer
@@ -478,7 +478,7 @@ Public Class ShipyardScreen2
 	Private Sub [ME](ByVal sender As Object, ByVal e As EventArgs)
 		Dim s As Integer = CType(CType(sender, PictureBox).Tag, Integer)
 
-		If iLatestItemSlot(s).aha() > 0 Then
+		If iLatestItemSlot(s).GetValue() > 0 Then
 			Using gr As Graphics = Graphics.FromImage(iIconFrame.Image)
 
 				gr.DrawImage(
@@ -492,7 +492,7 @@ Public Class ShipyardScreen2
 				Helpers.DrawRectangleBorder(gr, New Rectangle(0, 0, iIconFrame.Width, iIconFrame.Height), 1, Color.Gold)
 
 				Dim s1 As String
-				s1 = Screens.TradeGoods.dwm(CInt(iLatestItemSlot(s).aha())) & vbCrLf & Screens.TradeGoods.dwv(CInt(iLatestItemSlot(s).aha()), False)
+				s1 = Screens.TradeGoods.dwm(CInt(iLatestItemSlot(s).GetValue())) & vbCrLf & Screens.TradeGoods.dwv(CInt(iLatestItemSlot(s).GetValue()), False)
 
 				Dim ft As New Font("MS UI Gothic", 12)
 				Helpers.DrawAlignedText(gr, s1, ft, New RectangleF(0, 0, iIconFrame.Width, iIconFrame.Height), Color.White, StringAlignment.Center, StringAlignment.Center, False)
@@ -629,9 +629,9 @@ Public Class ShipyardScreen2
 				GraphicsUnit.Pixel
 				)
 
-				If iLatestItemSlot(i).aha() > 0 Then
+				If iLatestItemSlot(i).GetValue() > 0 Then
 					gr.DrawImage(
-					Screens.Images.pf(Screens.TradeGoods.dwl(CInt(iLatestItemSlot(i).aha()))),
+					Screens.Images.pf(Screens.TradeGoods.dwl(CInt(iLatestItemSlot(i).GetValue()))),
 					3,
 					3,
 					New Rectangle(0, 0, 50, 50),
@@ -691,7 +691,7 @@ Public Class ShipyardScreen2
 		For i = 0 To lItemMini.Count - 1
 			If i <= ship_width - 1 Then
 				lItemMini(i).Visible = True
-				iLatestItemSlot(i).ahb(Screens.TradeGoods.dwi(sendNo, i + 1))
+				iLatestItemSlot(i).SetValue(Screens.TradeGoods.dwi(sendNo, i + 1))
 			Else
 				lItemMini(i).Visible = False
 			End If
@@ -741,8 +741,8 @@ Public Class ShipyardScreen2
 
 		''船の装備を確認
 		For ii = 0 To ship_width - 1
-			If iLatestItemSlot(ii).aha() > 0 Then
-				dbItem = Screens.ShipItems.djn(CInt(iLatestItemSlot(ii).aha()))
+			If iLatestItemSlot(ii).GetValue() > 0 Then
+				dbItem = Screens.ShipItems.djn(CInt(iLatestItemSlot(ii).GetValue()))
 				Select Case dbItem.Cost
 					Case 1
 					Case 2, 3, 4

@@ -5,26 +5,26 @@ Public Class TimedState
     Private _primary As Cell
     Public Property Primary As Integer
         Get
-            Return CInt(_primary.aha())
+            Return CInt(_primary.GetValue())
         End Get
         Set(value As Integer)
-            _primary.ahb(value)
+            _primary.SetValue(value)
         End Set
     End Property
     Private _secondary As Cell
     Public Property Secondary As Integer
         Get
-            Return CInt(_secondary.aha())
+            Return CInt(_secondary.GetValue())
         End Get
         Set(value As Integer)
-            _secondary.ahb(value)
+            _secondary.SetValue(value)
         End Set
     End Property
     ''' <summary>
-    ''' This goes through agz, while the Secondary setter uses ahb.
+    ''' This goes through Change, while the Secondary setter uses SetValue.
     ''' </summary>
     Public Sub ForceSecondary(amount As Integer)
-        _secondary.agz(amount)
+        _secondary.Change(amount)
     End Sub
     ''' <summary>
     ''' Tag is a plain field, not a Cell.
@@ -41,19 +41,19 @@ Public Class TimedState
     Private _min As Cell
     Public Property Min As Integer
         Get
-            Return CInt(_min.aha())
+            Return CInt(_min.GetValue())
         End Get
         Set(value As Integer)
-            _min.ahb(value)
+            _min.SetValue(value)
         End Set
     End Property
     Private _max As Cell
     Public Property Max As Integer
         Get
-            Return CInt(_max.aha())
+            Return CInt(_max.GetValue())
         End Get
         Set(value As Integer)
-            _max.ahb(value)
+            _max.SetValue(value)
         End Set
     End Property
     ''' <summary>

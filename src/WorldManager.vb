@@ -839,12 +839,12 @@ Public Class WorldManager
     End Function
 
     Public Sub SetDayCounter(ByVal value As Integer)
-        dayCounter.agy(value)
+        dayCounter.Add(value)
     End Sub
 
     Public Function GetDayCounter() As Integer
         Dim day As Integer
-        day = dayCounter.aha()
+        day = dayCounter.GetValue()
         Return day
     End Function
 
@@ -1782,14 +1782,14 @@ Public Class WorldManager
     Public Property IsCompleted() As Boolean
         Set(ByVal value As Boolean)
             If value = True Then
-                completedFlag.ahb(1)
+                completedFlag.SetValue(1)
             Else
-                completedFlag.ahb(0)
+                completedFlag.SetValue(0)
             End If
         End Set
         Get
             Dim completed As Boolean
-            If completedFlag.aha() = 1 Then
+            If completedFlag.GetValue() = 1 Then
                 completed = True
             Else
                 completed = False
@@ -2235,7 +2235,7 @@ Public Class WorldManager
         ruins.Clear()
         promotions.Clear()
         voyages.Clear()
-        dayCounter.ahb(0)
+        dayCounter.SetValue(0)
         IsCompleted = False
     End Sub
 
@@ -2243,8 +2243,8 @@ Public Class WorldManager
         Dim result As String
         Dim sections() As String
         ReDim sections(8)
-        sections(0) = dayCounter.aha()
-        sections(1) = completedFlag.aha()
+        sections(0) = dayCounter.GetValue()
+        sections(1) = completedFlag.GetValue()
         Dim village As EightSettingStore
         For Each village In villages
             With village
@@ -2309,8 +2309,8 @@ Public Class WorldManager
         sections = data.Split("/"c)
         Dim index As Integer
         ClearAll()
-        dayCounter.ahb(CInt(sections(0)))
-        completedFlag.ahb(CInt(sections(1)))
+        dayCounter.SetValue(CInt(sections(0)))
+        completedFlag.SetValue(CInt(sections(1)))
         If sections(2) <> "" Then
             Dim villageParts() As String
             villageParts = sections(2).Split(":"c)
@@ -3070,7 +3070,7 @@ Public Class WorldManager
 
     Public Sub New()
         dayCounter = New Cell("王国見聞録2", 0, "")
-        dayCounter.gaa = 99999999
+        dayCounter.MaxValue = 99999999
         completedFlag = New Cell("王国見聞録2", 0, "")
     End Sub
 
