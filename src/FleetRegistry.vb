@@ -279,12 +279,12 @@ Public Class FleetRegistry
             With entry
                 row = New CaptainRecord(5)
                 pairInfo = Screens.ShipItems.djp(.Wealth)
-                row.ahp(0, pairInfo.Label)
-                row.ahp(1, Screens.Calendar.GetRegionName(CType(.Province, GuildManager.RegionId)))
-                row.ahp(2, Screens.Islands.dge(.NationId))
-                row.ahp(3, CStr(.Harvest))
-                row.ahp(4, CStr(.Tactics))
-                row.ahp(5, CStr(.Wealth))
+                row.SetText(0, pairInfo.Label)
+                row.SetText(1, Screens.Calendar.GetRegionName(CType(.Province, GuildManager.RegionId)))
+                row.SetText(2, Screens.Islands.dge(.NationId))
+                row.SetText(3, CStr(.Harvest))
+                row.SetText(4, CStr(.Tactics))
+                row.SetText(5, CStr(.Wealth))
                 rows.Add(row)
             End With
         Next
@@ -315,12 +315,12 @@ Public Class FleetRegistry
                     If .GetSecondaryStat(slot) > 0 Then
                         segment = Screens.ShipItems.djv(.GetSecondaryStat(slot))
                         row = New CaptainRecord(5)
-                        row.ahp(0, Screens.Islands.dfg(.GetSecondaryStat(slot)))
-                        row.ahp(1, Screens.Islands.dfq(segment.Depth))
-                        row.ahp(2, CStr(.GetTertiaryStat(slot)))
-                        row.ahp(3, pairInfo.Label)
-                        row.ahp(4, islandName)
-                        row.ahp(5, CStr(.GetSecondaryStat(slot)))
+                        row.SetText(0, Screens.Islands.dfg(.GetSecondaryStat(slot)))
+                        row.SetText(1, Screens.Islands.dfq(segment.Depth))
+                        row.SetText(2, CStr(.GetTertiaryStat(slot)))
+                        row.SetText(3, pairInfo.Label)
+                        row.SetText(4, islandName)
+                        row.SetText(5, CStr(.GetSecondaryStat(slot)))
                         rows.Add(row)
                     End If
                 Next

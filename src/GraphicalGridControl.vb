@@ -480,7 +480,7 @@ Public Class GraphicalGridControl
         ' Header keys are 1-based ("header1" is column 0), so every lookup adds 1 to the column
         ' index.
         header = headerItems.Item("header" & CStr(Col + 1))
-        rect.Size = New Size(header.gal - 2, state.RowPixelHeight - 2)
+        rect.Size = New Size(header.Width - 2, state.RowPixelHeight - 2)
         Return (rect)
     End Function
     Public Sub LoadGrid(ByRef Item As Collection, ByRef Data As ArrayList, Optional ByVal ResetRow As Boolean = True)
@@ -530,15 +530,15 @@ Public Class GraphicalGridControl
             header = headerItems.Item("header" & CStr(col))
             ' Columns from the first Memo column onward are never counted or drawn, even if more
             ' columns follow it.
-            If header.gaf = ColumnHeader.aq.Memo Then            'メモ欄はID検索するので表示しない
+            If header.Kind = ColumnHeader.ColumnKind.Memo Then            'メモ欄はID検索するので表示しない
                 Exit For
             End If
             state.ColumnCount += 1      '使用列数を計算する
-            state.GridWidth += header.gal      '横幅を加算する
+            state.GridWidth += header.Width      '横幅を加算する
             ' ColumnEdges(i) is the left edge of column i, and ColumnEdges(0) is 0. Example:
             ' widths 100 and 60 give edges 0, 100, 160 and GridWidth 160.
             state.ColumnEdges(col) = state.GridWidth
-            If header.gaf = ColumnHeader.aq.Check Then
+            If header.Kind = ColumnHeader.ColumnKind.Check Then
                 state.HasCheckColumn = True
                 ' Only the last Check column counted here is the one the check logic uses.
                 state.CheckColumn = state.ColumnCount
@@ -584,7 +584,7 @@ Public Class GraphicalGridControl
         If state.CheckEnabledValue = False AndAlso state.HasCheckColumn Then
             Dim index As Integer = 0
             For Each rowItem As CaptainRecord In dataRows
-                If rowItem.aho(state.CheckColumn) = "1" Then
+                If rowItem.GetText(state.CheckColumn) = "1" Then
                     state.CheckedRowIndex = index
                     Exit For
                 End If
@@ -596,7 +596,7 @@ Public Class GraphicalGridControl
         End If
         'データのソートを行う（先頭行のみ変化がないため
         If ResetRow Then
-            sortState.agm()
+            sortState.ClearSortColumns()
         End If
         '枠の描画
         G = Graphics.FromImage(state.BaseImageStyle.BaseBitmap)   '描画元をdataImageに設置
@@ -719,18 +719,18 @@ Public Class GraphicalGridControl
                 For col As Integer = 0 To state.ColumnCount
                     header = headerItems("header" & CStr(col + 1))        'Typeはこれに依存
                     basePrint = GetCellRect(NextRowHigh + R1 - state.HeaderRows, col)
-                    Select Case header.gaf
+                    Select Case header.Kind
                         '各列ごと
-                        Case ColumnHeader.aq.Check            'チェック
+                        Case ColumnHeader.ColumnKind.Check            'チェック
                             If logEnabled Then
                                 Screens.Archive.om(logPath, "GridCheck")
                             End If
-                            If record.aho(col) = "0" Then
-                                Call DrawCheckOff(G, header.aic(), basePrint)
+                            If record.GetText(col) = "0" Then
+                                Call DrawCheckOff(G, header.GetPicture(), basePrint)
                             Else
-                                Call DrawCheckOn(G, header.aic(), basePrint)
+                                Call DrawCheckOn(G, header.GetPicture(), basePrint)
                             End If
-                        Case ColumnHeader.aq.Image  '画像
+                        Case ColumnHeader.ColumnKind.Image  '画像
                             If logEnabled Then
                                 Screens.Archive.om(logPath, "GridImage")
                             End If
@@ -739,13 +739,13 @@ Public Class GraphicalGridControl
                             Dim loo As Size
                             Dim xx As Integer
                             Dim posX As Integer
-                            ' The column image is a vertical strip of gan equal frames, and the
-                            ' cell value picks the frame. Example: a 160 px strip with gan 10
+                            ' The column image is a vertical strip of Frames equal frames, and the
+                            ' cell value picks the frame. Example: a 160 px strip with Frames 10
                             ' gives 16 px frames, so value 3 starts at y 48.
-                            Sizefix = header.aic().Height / header.gan
+                            Sizefix = header.GetPicture().Height / header.Frames
                             pointFix = New Point(0, Sizefix * record(col))
                             range.Location = pointFix
-                            loo = New Size(header.aic().Width, Sizefix)
+                            loo = New Size(header.GetPicture().Width, Sizefix)
                             range.Size = loo
                             ' Centres the frame vertically in the cell. A frame taller than the
                             ' cell is clamped to the cell top instead of getting a negative
@@ -753,25 +753,25 @@ Public Class GraphicalGridControl
                             xx = (basePrint.Height - Sizefix) / 2           '指定高さより出ている場合はそのまま
                             If xx < 0 Then xx = 0
                             '位置設定
-                            If header.gag = StringAlignment.Near Then
+                            If header.ImageAlign = StringAlignment.Near Then
                                 posX = basePrint.Left
-                            ElseIf header.gag = StringAlignment.Center Then
-                                posX = basePrint.Left + (basePrint.Width - header.aic().Width) / 2
+                            ElseIf header.ImageAlign = StringAlignment.Center Then
+                                posX = basePrint.Left + (basePrint.Width - header.GetPicture().Width) / 2
                                 If posX < basePrint.Left Then
                                     posX = basePrint.Left
                                 End If
                             Else
-                                posX = basePrint.Left + basePrint.Width - header.aic().Width
+                                posX = basePrint.Left + basePrint.Width - header.GetPicture().Width
                             End If
-                            G.DrawImage(header.aic(), posX, basePrint.Top + xx, range, GraphicsUnit.Pixel)
-                        Case ColumnHeader.aq.Graph      'ゲージ
+                            G.DrawImage(header.GetPicture(), posX, basePrint.Top + xx, range, GraphicsUnit.Pixel)
+                        Case ColumnHeader.ColumnKind.Graph      'ゲージ
                             If logEnabled Then
                                 Screens.Archive.om(logPath, "GridGraph")
                             End If
                             '位置情報
                             rangeX.Location = basePrint.Location
                             '幅は全長に対する%
-                            barWidth = basePrint.Width * record(col) / (header.gan - header.gam)
+                            barWidth = basePrint.Width * record(col) / (header.Frames - header.GaugeMin)
                             If barWidth > basePrint.Width Then
                                 barWidth = basePrint.Width
                             ElseIf barWidth < 0 Then
@@ -784,41 +784,41 @@ Public Class GraphicalGridControl
                             G.DrawImage(state.GraphStyle.GraphBitmap, rangeX.Left, rangeX.Top, rangeX, GraphicsUnit.Pixel)
                     End Select
 
-                    Select Case header.gaf
-                        Case ColumnHeader.aq.Text, ColumnHeader.aq.Graph
+                    Select Case header.Kind
+                        Case ColumnHeader.ColumnKind.Text, ColumnHeader.ColumnKind.Graph
                             If logEnabled Then
-                                Screens.Archive.om(logPath, "GridText=" & record.aho(col))
+                                Screens.Archive.om(logPath, "GridText=" & record.GetText(col))
                             End If
                             ' Continue For moves on to the next column, so an empty value skips
                             ' only this cell's text.
-                            If record.aho(col) = "" Then Continue For
+                            If record.GetText(col) = "" Then Continue For
                             'テキストを入れる時は文字列の位置に依存
                             'カラーの設定
                             Dim IM As RectangleF = basePrint
                             Dim calc As Color
                             ' A colour value of "0" means the default CellBackColor. Any other
                             ' value is read as hex without the leading "#", so "FF0000" draws red.
-                            If record.ahq(col) = "0" Then
+                            If record.GetColor(col) = "0" Then
                                 calc = state.CellBackColorValue
                             Else
                                 If logEnabled Then
-                                    Screens.Archive.om(logPath, "ColorTranslator=" & record.ahq(col))
+                                    Screens.Archive.om(logPath, "ColorTranslator=" & record.GetColor(col))
                                 End If
-                                calc = ColorTranslator.FromHtml("#" & record.ahq(col))
+                                calc = ColorTranslator.FromHtml("#" & record.GetColor(col))
                             End If
-                            DrawCellText(G, IM, record.aho(col), calc, header.gah)
-                        Case ColumnHeader.aq.Image
-                            If record.aho(col) <> "" Then
+                            DrawCellText(G, IM, record.GetText(col), calc, header.TextAlign)
+                        Case ColumnHeader.ColumnKind.Image
+                            If record.GetText(col) <> "" Then
                                 Dim IM As RectangleF
                                 '位置の移設
-                                If header.gag = StringAlignment.Center Then
+                                If header.ImageAlign = StringAlignment.Center Then
                                     IM = basePrint
-                                ElseIf header.gag = StringAlignment.Near Then        '左
+                                ElseIf header.ImageAlign = StringAlignment.Near Then        '左
                                     Dim PP As New Point(basePrint.Left + range.Width, basePrint.Top)
                                     Dim SS As New Size(basePrint.Width - range.Width, basePrint.Height)
                                     IM.Location = PP
                                     IM.Size = SS
-                                ElseIf header.gag = StringAlignment.Far Then
+                                ElseIf header.ImageAlign = StringAlignment.Far Then
                                     Dim PP As New Point(basePrint.Left, basePrint.Top)
                                     Dim SS As New Size(basePrint.Width - range.Width, basePrint.Height)
                                     IM.Location = PP
@@ -826,12 +826,12 @@ Public Class GraphicalGridControl
 
                                 End If
                                 Dim calc As Color
-                                If record.ahq(col) = "0" Then
+                                If record.GetColor(col) = "0" Then
                                     calc = state.CellBackColorValue
                                 Else
-                                    calc = ColorTranslator.FromHtml("#" & record.ahq(col))
+                                    calc = ColorTranslator.FromHtml("#" & record.GetColor(col))
                                 End If
-                                DrawCellText(G, IM, record.aho(col), calc, header.gah)
+                                DrawCellText(G, IM, record.GetText(col), calc, header.TextAlign)
                             End If
                     End Select
 
@@ -930,13 +930,13 @@ Public Class GraphicalGridControl
             Dim header As ColumnHeader
             header = headerItems.Item("header" & CStr(zs + 1))
             '影付き枠境
-            G.DrawLine(BPen, state.ColumnEdges(zs) + 1, state.RowPixelHeight - 1, state.ColumnEdges(zs) + header.gal - 1, state.RowPixelHeight - 1)
-            G.DrawLine(BPen, state.ColumnEdges(zs) + header.gal - 1, 0, state.ColumnEdges(zs) + header.gal - 1, state.RowPixelHeight - 1)
+            G.DrawLine(BPen, state.ColumnEdges(zs) + 1, state.RowPixelHeight - 1, state.ColumnEdges(zs) + header.Width - 1, state.RowPixelHeight - 1)
+            G.DrawLine(BPen, state.ColumnEdges(zs) + header.Width - 1, 0, state.ColumnEdges(zs) + header.Width - 1, state.RowPixelHeight - 1)
             '文字列描画
             rang.Location = New Point(state.ColumnEdges(zs) + 1, 1)              'X/Y
-            rang.Size = New Size(header.gal - 1, state.RowPixelHeight - 1)           'W/H
+            rang.Size = New Size(header.Width - 1, state.RowPixelHeight - 1)           'W/H
             'センタリングが一方向にしかできないため描画可能範囲をその列にして文字列は中央にくるようにする
-            G.DrawString(header.gaj, itFT, alBrush, rang, FF)
+            G.DrawString(header.Caption, itFT, alBrush, rang, FF)
         Next
         'ペンの破棄が必要
         itFT.Dispose()              'Font
@@ -970,8 +970,8 @@ Public Class GraphicalGridControl
                 header = headerItems.Item("header" & CStr(zs2 + 1))
                 ' A shadow line is drawn 1 px inside the bottom and right edges of each cell for
                 ' the same raised look as the header.
-                G.DrawLine(BPen, state.ColumnEdges(zs2) + 1, (zs + 1) * state.RowPixelHeight - 1, state.ColumnEdges(zs2) + header.gal - 1, (zs + 1) * state.RowPixelHeight - 1)
-                G.DrawLine(BPen, state.ColumnEdges(zs2) + header.gal - 1, zs * state.RowPixelHeight, state.ColumnEdges(zs2) + header.gal - 1, (zs + 1) * state.RowPixelHeight - 1)
+                G.DrawLine(BPen, state.ColumnEdges(zs2) + 1, (zs + 1) * state.RowPixelHeight - 1, state.ColumnEdges(zs2) + header.Width - 1, (zs + 1) * state.RowPixelHeight - 1)
+                G.DrawLine(BPen, state.ColumnEdges(zs2) + header.Width - 1, zs * state.RowPixelHeight, state.ColumnEdges(zs2) + header.Width - 1, (zs + 1) * state.RowPixelHeight - 1)
             Next
         Next
         GPen.Dispose()
@@ -1002,8 +1002,8 @@ Public Class GraphicalGridControl
                     ' Adds value to column col and subtracts it from column pnt. Both cells must
                     ' hold integer text. Any exception is swallowed, and if the second update
                     ' throws, the first stays applied.
-                    .ahp(col, CStr(CInt(.aho(col)) + value))
-                    .ahp(pnt, CStr(CInt(.aho(pnt)) - value))
+                    .SetText(col, CStr(CInt(.GetText(col)) + value))
+                    .SetText(pnt, CStr(CInt(.GetText(pnt)) - value))
                 End With
                 ' Rows outside the visible page are updated in data only. The test is inclusive at
                 ' the lower end.
@@ -1030,7 +1030,7 @@ Public Class GraphicalGridControl
         Try
             Dim record As CaptainRecord
             record = dataRows(row)
-            record.ahp(col, Datas)
+            record.SetText(col, Datas)
             ' The data is always updated, but only a row on the current page is repainted and
             ' highlighted.
             If row < state.ScrollPosition OrElse row > state.ScrollPosition + (state.VisibleRowCount - state.HeaderRows) Then
@@ -1054,7 +1054,7 @@ Public Class GraphicalGridControl
             record = dataRows(row)
             ' A failed lookup, such as a row or column out of range, returns "" instead of
             ' throwing.
-            Return (record.aho(col))
+            Return (record.GetText(col))
         Catch ex As Exception
             Return ("")
         End Try
@@ -1063,17 +1063,17 @@ Public Class GraphicalGridControl
         Dim xx As Integer
         Dim header As ColumnHeader
         For Each header In headerItems
-            If header.gaj = pnt Then
-                ' gak is 1-based, so it is turned into a 0-based column. If no header text
+            If header.Caption = pnt Then
+                ' Number is 1-based, so it is turned into a 0-based column. If no header text
                 ' matches, xx stays 0 and the first column's value is returned.
-                xx = header.gak - 1
+                xx = header.Number - 1
                 Exit For
             End If
         Next
         Try
             Dim record As CaptainRecord
             record = dataRows(row)
-            Return (record.aho(xx))
+            Return (record.GetText(xx))
         Catch ex As Exception
             Return ("")
         End Try
@@ -1086,7 +1086,7 @@ Public Class GraphicalGridControl
                 record = dataRows(row)
                 ' Any value other than "0" counts as checked. A negative row, or one that fails to
                 ' read, counts as unchecked.
-                If record.aho(state.CheckColumn) = "0" Then
+                If record.GetText(state.CheckColumn) = "0" Then
                     Return (False)
                 Else
                     Return (True)
@@ -1115,28 +1115,28 @@ Public Class GraphicalGridControl
             ' page.
             If state.CheckedRowIndex >= state.ScrollPosition AndAlso state.CheckedRowIndex <= state.ScrollPosition + (state.VisibleRowCount - state.HeaderRows) Then
                 Dim bp As Rectangle = GetCellRect(state.CheckedRowIndex - state.ScrollPosition, state.CheckColumn)        'fixされたデータの位置に移動して表示
-                DrawCheckOff(g, header.aic(), bp)
+                DrawCheckOff(g, header.GetPicture(), bp)
             End If
             If state.CheckedRowIndex = row Then
                 state.CheckedRowIndex = -1
             Else
-                record.ahp(state.CheckColumn, "1")
+                record.SetText(state.CheckColumn, "1")
                 state.CheckedRowIndex = row
             End If
         Else                                'チェックボックス形式の場合
             If value = True Then
-                record.ahp(state.CheckColumn, "1")
+                record.SetText(state.CheckColumn, "1")
             Else
-                record.ahp(state.CheckColumn, "0")
+                record.SetText(state.CheckColumn, "0")
             End If
         End If
         ' Only a row on the current page gets its mark repainted.
         If row >= state.ScrollPosition AndAlso row <= state.ScrollPosition + (state.VisibleRowCount - state.HeaderRows - 1) Then   '最下位行と一致する形である
             Dim bp As Rectangle = GetCellRect(row - state.ScrollPosition + state.HeaderRows - 1, state.CheckColumn)  'データのセット
             If value = False Then               '選択解除する場合
-                DrawCheckOff(g, header.aic(), bp)
+                DrawCheckOff(g, header.GetPicture(), bp)
             Else
-                DrawCheckOn(g, header.aic(), bp)
+                DrawCheckOn(g, header.GetPicture(), bp)
             End If
         End If
         g.Dispose()
@@ -1153,7 +1153,7 @@ Public Class GraphicalGridControl
             Dim record As CaptainRecord
             record = dataRows(row)
             ' Check marks are stored as the text "1" or "0". A failed write is ignored.
-            record.ahp(state.CheckColumn, CStr(Con))
+            record.SetText(state.CheckColumn, CStr(Con))
         Catch ex As Exception
         End Try
     End Sub
@@ -1162,7 +1162,7 @@ Public Class GraphicalGridControl
         Try
             Dim record As CaptainRecord
             record = dataRows(row)
-            If record.aho(state.CheckColumn) = "0" Then
+            If record.GetText(state.CheckColumn) = "0" Then
                 Return (False)
             Else
                 Return (True)
@@ -1210,7 +1210,7 @@ Public Class GraphicalGridControl
                     Exit Sub
                 End If
                 Flg = True
-                sortState.agl(state.SelectedColumn)              'sortはマウスのタップによる変更の場合(項目列アクティヴ時)にのみ行う
+                sortState.AddSortColumn(state.SelectedColumn)              'sortはマウスのタップによる変更の場合(項目列アクティヴ時)にのみ行う
                 Dim Srt As RankComparer
                 Srt = New RankComparer(sortState)
                 dataRows.Sort(Srt)
@@ -1220,7 +1220,7 @@ Public Class GraphicalGridControl
                     If state.CheckedRowIndex <> -1 Then
                         xx = 0
                         For Each record As CaptainRecord In dataRows
-                            If record.aho(state.CheckColumn) = "1" Then
+                            If record.GetText(state.CheckColumn) = "1" Then
                                 '先頭列の色をおく
                                 RaiseEvent RowChecked(xx)
                                 state.CheckedRowIndex = xx
@@ -1250,7 +1250,7 @@ Public Class GraphicalGridControl
                     ' The previous mark is erased only when that row is on the current page.
                     If state.CheckedRowIndex >= state.ScrollPosition AndAlso state.CheckedRowIndex <= state.ScrollPosition + (state.VisibleRowCount - state.HeaderRows) Then
                         bp = GetCellRect(state.CheckedRowIndex - state.ScrollPosition, state.CheckColumn)        'fixされたデータの位置に移動して表示
-                        DrawCheckOff(G, header.aic(), bp)
+                        DrawCheckOff(G, header.GetPicture(), bp)
                     End If
                     ' In single-check mode, clicking the row that is already checked leaves no row
                     ' checked. Clicking another row moves the check to it.
@@ -1261,7 +1261,7 @@ Public Class GraphicalGridControl
                         ' HoverRow is the display row clicked, so the new mark is drawn where the
                         ' cursor is.
                         bp = GetCellRect(state.HoverRow - state.HeaderRows, state.CheckColumn)        'データのセット
-                        DrawCheckOn(G, header.aic(), bp)
+                        DrawCheckOn(G, header.GetPicture(), bp)
                         state.CheckedRowIndex = state.SelectedRow
                     End If
                 Else                                'チェックボックス形式の場合
@@ -1270,10 +1270,10 @@ Public Class GraphicalGridControl
                     ' it.
                     If GetCheckValue(state.SelectedRow) = False Then
                         SetCheckValue(state.SelectedRow, True)
-                        DrawCheckOn(G, header.aic(), bp)
+                        DrawCheckOn(G, header.GetPicture(), bp)
                     Else
                         SetCheckValue(state.SelectedRow, False)
-                        DrawCheckOff(G, header.aic(), bp)
+                        DrawCheckOff(G, header.GetPicture(), bp)
                     End If
                 End If
                 G.Dispose()

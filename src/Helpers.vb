@@ -17,10 +17,10 @@ Module Helpers
     Public Sub SortListWithDuplicates(ByRef list As ArrayList, ByVal id As Integer, Optional ByVal addTwice As Boolean = False)
         Dim comparer As RankComparer
         Dim state As New RosterState
-        state.agl(id)
+        state.AddSortColumn(id)
 
         If addTwice Then
-            state.agl(id)
+            state.AddSortColumn(id)
         End If
 
         comparer = New RankComparer(state)

@@ -33,10 +33,10 @@ Public Class MainWindow
         Call New Screens.SoundTrackLoader().LoadSoundTracks()
         Screens.BuildTables()
         With Screens.Tables
-            .afr("プレイ方針")
-            .aft()
-            .afu("プレイ方針", 200, StringAlignment.Center)
-            .afx("ID")
+            .BeginTable("プレイ方針")
+            .AddCheckColumn()
+            .AddTextColumn("プレイ方針", 200, StringAlignment.Center)
+            .AddMemoColumn("ID")
         End With
         hub = New IslandHub
         hub.BuildPanels(Me)
@@ -107,9 +107,9 @@ Public Class MainWindow
         Dim styles As New ArrayList
         For i As Integer = 0 To 4
             Dim row As New CaptainRecord(2)
-            row.ahp(0, 0)
-            row.ahp(1, SaveLoadMenu.GetPlayStyleName(i))
-            row.ahp(2, i)
+            row.SetText(0, 0)
+            row.SetText(1, SaveLoadMenu.GetPlayStyleName(i))
+            row.SetText(2, i)
             styles.Add(row)
         Next
         Dim style As String = Ask(Sub(d) d.ShowList("プレイ方針を選んでください", styles, "プレイ方針", "ID", False, True, 6))

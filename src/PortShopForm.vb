@@ -201,7 +201,7 @@ Public Class PortShopForm
 
         If asc6.Count > 0 Then
             Helpers.SortListWithDuplicates(asc6, 7, False)
-            Me.cItemList.LoadGrid(Screens.Tables.afy("航海士装備売却"), asc6, True)
+            Me.cItemList.LoadGrid(Screens.Tables.GetTable("航海士装備売却"), asc6, True)
 
             Me.cItemList.Visible = True
         Else
@@ -214,7 +214,7 @@ Public Class PortShopForm
         For cnt = 0 To 5
             If Me.slotCrewIds(cnt) > 0 Then
                 bs2 = New CaptainRecord(0)
-                bs2.ahp(0, Me.slotCrewIds(cnt))
+                bs2.SetText(0, Me.slotCrewIds(cnt))
                 bs1.Add(bs2)
             End If
         Next
@@ -225,17 +225,17 @@ Public Class PortShopForm
 
             If Me.resetSort = True Then
                 Dim l1 = New RosterState
-                l1.agl(1)
-                l1.agl(2)
-                l1.agl(2)
+                l1.AddSortColumn(1)
+                l1.AddSortColumn(2)
+                l1.AddSortColumn(2)
                 Dim c1 = New RankComparer(l1)
                 asc8.Sort(c1)
-                Me.cList.LoadGrid(Screens.Tables.afy("交易"), asc8, False)
+                Me.cList.LoadGrid(Screens.Tables.GetTable("交易"), asc8, False)
                 Me.cList.Sorter = l1
             Else
                 Dim l1 = Me.cList.Sorter
                 Helpers.SortList(asc8, l1)
-                Me.cList.LoadGrid(Screens.Tables.afy("交易"), asc8, False)
+                Me.cList.LoadGrid(Screens.Tables.GetTable("交易"), asc8, False)
                 Me.cList.Sorter = l1
             End If
 

@@ -1,14 +1,14 @@
 ''' <summary>
 ''' The sort order of a grid list: the columns to sort on, the last one chosen first. Choosing the
-''' column that is already first turns its order round, so agl(2) twice sorts column 2 from the
-''' highest value down. agm forgets every column. CrewIdList is the same class under another name;
-''' AddSortKey, AddPriority and AddSortColumn are the names other callers use for agl.
+''' column that is already first turns its order round, so AddSortColumn(2) twice sorts column 2
+''' from the highest value down. ClearSortColumns forgets every column. CrewIdList is the same class
+''' under another name; AddSortKey and AddPriority are the names other callers use for AddSortColumn.
 ''' </summary>
 Public Class RosterState
     Private ReadOnly columns As New List(Of Integer)
     Private ReadOnly descending As New List(Of Boolean)
 
-    Public Sub agl(ByVal col As Integer)
+    Public Sub AddSortColumn(ByVal col As Integer)
         If columns.Count > 0 AndAlso columns(0) = col Then
             descending(0) = Not descending(0)
             Exit Sub
@@ -22,7 +22,7 @@ Public Class RosterState
         descending.Insert(0, False)
     End Sub
 
-    Public Sub agm()
+    Public Sub ClearSortColumns()
         columns.Clear()
         descending.Clear()
     End Sub
@@ -34,8 +34,8 @@ Public Class RosterState
     Public Function CompareRows(ByVal x As CaptainRecord, ByVal y As CaptainRecord) As Integer
         For index As Integer = 0 To columns.Count - 1
             Dim col As Integer = columns(index)
-            Dim a As String = x.aho(col)
-            Dim b As String = y.aho(col)
+            Dim a As String = x.GetText(col)
+            Dim b As String = y.GetText(col)
             Dim result As Integer
             If IsNumeric(a) AndAlso IsNumeric(b) Then
                 result = CDbl(a).CompareTo(CDbl(b))
@@ -52,12 +52,9 @@ Public Class RosterState
     End Function
 
     Public Sub AddSortKey(ByVal col As Integer)
-        agl(col)
+        AddSortColumn(col)
     End Sub
     Public Sub AddPriority(ByVal col As Integer)
-        agl(col)
-    End Sub
-    Public Sub AddSortColumn(ByVal col As Integer)
-        agl(col)
+        AddSortColumn(col)
     End Sub
 End Class

@@ -701,7 +701,7 @@ Public Class ShipyardScreen2
 		Tnam = Screens.TradeGoods.dwt(sendNo)
 		If Tnam.Count > 0 Then
 			Helpers.SortListWithDuplicates(Tnam, 3, False)
-			cList.LoadGrid(Screens.Tables.afy("船アイテム装備"), Tnam, True)
+			cList.LoadGrid(Screens.Tables.GetTable("船アイテム装備"), Tnam, True)
 		End If
 
 		Call ehi()
@@ -729,7 +729,7 @@ Public Class ShipyardScreen2
 
 		With rec
 			For i = 0 To 15
-				.ahp(i, sendItem.aho(i))
+				.SetText(i, sendItem.GetText(i))
 			Next
 		End With
 
@@ -760,7 +760,7 @@ Public Class ShipyardScreen2
 		Next
 
 		Try
-			shipDef = Screens.ShipItems.djk(CInt(rec.aho(15)))
+			shipDef = Screens.ShipItems.djk(CInt(rec.GetText(15)))
 		Catch ex As Exception
 			shipDef = Screens.ShipItems.djk(1)
 		End Try
@@ -784,23 +784,23 @@ Public Class ShipyardScreen2
 				GraphicsUnit.Pixel
 				)
 
-				txt = rec.aho(0)
+				txt = rec.GetText(0)
 				Helpers.DrawAlignedText(gr, txt, ft, New RectangleF(2, 3, 116, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-				rec.ahp(0, txt)
+				rec.SetText(0, txt)
 
 				gr.DrawImage(
-				Screens.Images.pf(rec.aho(1)),
+				Screens.Images.pf(rec.GetText(1)),
 				7,
 				27,
 				New Rectangle(0, 0, 50, 50),
 				GraphicsUnit.Pixel
 				)
 
-				txt = rec.aho(2)
+				txt = rec.GetText(2)
 				Helpers.DrawAlignedText(gr, txt, ft, New RectangleF(82, 25, 32, 22), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-				rec.ahp(2, txt)
+				rec.SetText(2, txt)
 
-				armor = CInt(rec.aho(3)) + bonus3
+				armor = CInt(rec.GetText(3)) + bonus3
 				If shipDef.Armor + shipDef.Armor \ 2 < armor Then
 					armor = shipDef.Armor + shipDef.Armor \ 2
 				End If
@@ -808,54 +808,54 @@ Public Class ShipyardScreen2
 				If bonus3 > 0 Then
 					Helpers.DrawAlignedText(gr, armor, ft, New RectangleF(82, 47, 32, 22), Color.Aqua, StringAlignment.Near, StringAlignment.Center, False)
 				Else
-					txt = rec.aho(3)
+					txt = rec.GetText(3)
 					Helpers.DrawAlignedText(gr, txt, ft, New RectangleF(82, 47, 32, 22), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-					rec.ahp(3, txt)
+					rec.SetText(3, txt)
 				End If
 
-				txt = rec.aho(4)
+				txt = rec.GetText(4)
 				Helpers.DrawAlignedText(gr, txt, ft, New RectangleF(82, 69, 32, 22), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-				rec.ahp(4, txt)
+				rec.SetText(4, txt)
 
 				If bonus5 > 0 Then
-					Helpers.DrawAlignedText(gr, CStr(CDbl(rec.aho(5)) + bonus5), ft, New RectangleF(22, 91, 32, 22), Color.Aqua, StringAlignment.Near, StringAlignment.Center, False)
+					Helpers.DrawAlignedText(gr, CStr(CDbl(rec.GetText(5)) + bonus5), ft, New RectangleF(22, 91, 32, 22), Color.Aqua, StringAlignment.Near, StringAlignment.Center, False)
 				Else
-					txt = rec.aho(5)
+					txt = rec.GetText(5)
 					Helpers.DrawAlignedText(gr, txt, ft, New RectangleF(22, 91, 32, 22), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-					rec.ahp(5, txt)
+					rec.SetText(5, txt)
 				End If
 
 				If bonus6 > 0 Then
-					Helpers.DrawAlignedText(gr, CStr(CDbl(rec.aho(6)) + bonus6), ft, New RectangleF(82, 91, 32, 22), Color.Aqua, StringAlignment.Near, StringAlignment.Center, False)
+					Helpers.DrawAlignedText(gr, CStr(CDbl(rec.GetText(6)) + bonus6), ft, New RectangleF(82, 91, 32, 22), Color.Aqua, StringAlignment.Near, StringAlignment.Center, False)
 				Else
-					txt = rec.aho(6)
+					txt = rec.GetText(6)
 					Helpers.DrawAlignedText(gr, txt, ft, New RectangleF(82, 91, 32, 22), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-					rec.ahp(6, txt)
+					rec.SetText(6, txt)
 				End If
 
 				If bonus7 > 0 Then
-					Helpers.DrawAlignedText(gr, CStr(CDbl(rec.aho(7)) + bonus7), ft, New RectangleF(22, 113, 32, 22), Color.Aqua, StringAlignment.Near, StringAlignment.Center, False)
+					Helpers.DrawAlignedText(gr, CStr(CDbl(rec.GetText(7)) + bonus7), ft, New RectangleF(22, 113, 32, 22), Color.Aqua, StringAlignment.Near, StringAlignment.Center, False)
 				Else
-					txt = rec.aho(7)
+					txt = rec.GetText(7)
 					Helpers.DrawAlignedText(gr, txt, ft, New RectangleF(22, 113, 32, 22), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-					rec.ahp(7, txt)
+					rec.SetText(7, txt)
 				End If
 
 				If bonus8 > 0 Then
-					Helpers.DrawAlignedText(gr, CStr(CDbl(rec.aho(8)) + bonus8), ft, New RectangleF(82, 113, 32, 22), Color.Aqua, StringAlignment.Near, StringAlignment.Center, False)
+					Helpers.DrawAlignedText(gr, CStr(CDbl(rec.GetText(8)) + bonus8), ft, New RectangleF(82, 113, 32, 22), Color.Aqua, StringAlignment.Near, StringAlignment.Center, False)
 				Else
-					txt = rec.aho(8)
+					txt = rec.GetText(8)
 					Helpers.DrawAlignedText(gr, txt, ft, New RectangleF(82, 113, 32, 22), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-					rec.ahp(8, txt)
+					rec.SetText(8, txt)
 				End If
 
-				txt = rec.aho(9)
+				txt = rec.GetText(9)
 				Helpers.DrawAlignedText(gr, txt, ft, New RectangleF(22, 135, 32, 22), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-				rec.ahp(9, txt)
+				rec.SetText(9, txt)
 
-				txt = rec.aho(10)
+				txt = rec.GetText(10)
 				Helpers.DrawAlignedText(gr, txt, ft, New RectangleF(82, 135, 32, 22), Color.White, StringAlignment.Near, StringAlignment.Center, False)
-				rec.ahp(10, txt)
+				rec.SetText(10, txt)
 
 			End Using
 

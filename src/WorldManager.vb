@@ -410,8 +410,8 @@ Public Class WorldManager
                             If .Counter3 = 3 Then
                                 Dim row As CaptainRecord
                                 row = New CaptainRecord(2)
-                                row.ahp(0, CStr(.Counter2))
-                                row.ahp(1, ruinInfo.Name)
+                                row.SetText(0, CStr(.Counter2))
+                                row.SetText(1, ruinInfo.Name)
                                 candidates.Add(row)
                             End If
                         End If
@@ -426,7 +426,7 @@ Public Class WorldManager
             pick = Helpers.NextSeededRandom(0, candidates.Count - 1, seed)
             For Each candidate As CaptainRecord In candidates
                 If pick = index Then
-                    rumor = GetRegionName(CInt(candidate.aho(0))) & "の" & candidate.aho(1) & "には船の設計図があるって噂ですよ"
+                    rumor = GetRegionName(CInt(candidate.GetText(0))) & "の" & candidate.GetText(1) & "には船の設計図があるって噂ですよ"
                     Exit For
                 End If
                 index = index + 1
@@ -451,30 +451,30 @@ Public Class WorldManager
                 ruinInfo = Screens.ShipItems.djq(.Counter0)
                 If HasRuinAt(ruinInfo.Start, .Counter2) = True Then
                     row = New CaptainRecord(6)
-                    row.ahp(0, ruinInfo.Name)
-                    row.ahp(1, GetPlaceName(ruinInfo.Start))
-                    row.ahp(2, GetRegionName(.Counter2) & "★" & CStr(ruinInfo.Length))
+                    row.SetText(0, ruinInfo.Name)
+                    row.SetText(1, GetPlaceName(ruinInfo.Start))
+                    row.SetText(2, GetRegionName(.Counter2) & "★" & CStr(ruinInfo.Length))
                     If IsUpperRuinCleared(.Counter0) = True Then
-                        row.ahp(3, "")
+                        row.SetText(3, "")
                     Else
-                        row.ahp(3, CStr(.Counter6) & "階層目")
+                        row.SetText(3, CStr(.Counter6) & "階層目")
                     End If
                     If IsLowerRuinCleared(.Counter0) = True Then
-                        row.ahp(4, "")
+                        row.SetText(4, "")
                     Else
-                        row.ahp(4, CStr(.Counter8) & "階層目")
+                        row.SetText(4, CStr(.Counter8) & "階層目")
                     End If
                     If .Flag5 = True Then
                         If .Counter3 = 1 Then
                             unit = Screens.ShipItems.djt(.Counter4)
-                            row.ahp(5, unit.Name)
+                            row.SetText(5, unit.Name)
                         ElseIf .Counter3 = 3 Then
-                            row.ahp(5, Screens.TradeGoods.dww(.Counter4))
+                            row.SetText(5, Screens.TradeGoods.dww(.Counter4))
                         End If
                     Else
-                        row.ahp(5, "")
+                        row.SetText(5, "")
                     End If
-                    row.ahp(6, CStr(.Counter0))
+                    row.SetText(6, CStr(.Counter0))
                     rows.Add(row)
                 End If
             End With
@@ -632,7 +632,7 @@ Public Class WorldManager
                         If matches = True Then
                             Dim row As CaptainRecord
                             row = New CaptainRecord(1)
-                            row.ahp(0, CStr(.Id))
+                            row.SetText(0, CStr(.Id))
                             candidates.Add(row)
                         End If
                     End If
@@ -644,7 +644,7 @@ Public Class WorldManager
             picks = Helpers.CreateShuffledSequence(1, 1, candidates.Count, seeds(1))
             For Each candidate As CaptainRecord In candidates
                 If position = picks(0) Then
-                    candidateId = CInt(candidate.aho(0))
+                    candidateId = CInt(candidate.GetText(0))
                     Exit For
                 End If
                 position = position + 1
@@ -985,14 +985,14 @@ Public Class WorldManager
                 If .Counter2 > 0 Then
                     row = New CaptainRecord(5)
                     goodInfo = Screens.ShipItems.djv(.Counter1)
-                    row.ahp(0, GetPlaceName(.Counter0))
-                    row.ahp(1, GetGoodName(.Counter1))
-                    row.ahp(2, GetGoodCategoryName(goodInfo.Depth))
+                    row.SetText(0, GetPlaceName(.Counter0))
+                    row.SetText(1, GetGoodName(.Counter1))
+                    row.SetText(2, GetGoodCategoryName(goodInfo.Depth))
                     capacity = GetCargoCapacity(goodInfo.Depth)
                     rate = (capacity - .Counter2) * (80 / capacity) + 20
-                    row.ahp(3, CStr(Fix(100 - rate)))
-                    row.ahp(4, CStr(.Counter2))
-                    row.ahp(5, CStr(.Counter1))
+                    row.SetText(3, CStr(Fix(100 - rate)))
+                    row.SetText(4, CStr(.Counter2))
+                    row.SetText(5, CStr(.Counter1))
                     rows.Add(row)
                 End If
             End With
@@ -1110,7 +1110,7 @@ Public Class WorldManager
                         If kind = GuildManager.RequestKind.Sale Or .Counter9 = 0 Then
                             skip = False
                             For Each excludedRow In excluded
-                                If .Counter0 = CInt(excludedRow.aho(0)) Then
+                                If .Counter0 = CInt(excludedRow.GetText(0)) Then
                                     skip = True
                                     Exit For
                                 End If
@@ -1140,7 +1140,7 @@ Public Class WorldManager
                             End If
                             If skip = False Then
                                 row = New CaptainRecord(1)
-                                row.ahp(0, CStr(.Counter0))
+                                row.SetText(0, CStr(.Counter0))
                                 candidates.Add(row)
                             End If
                         End If
@@ -1155,7 +1155,7 @@ Public Class WorldManager
             position = 0
             For Each row In candidates
                 If position = picks(0) Then
-                    targetId = CInt(row.aho(0))
+                    targetId = CInt(row.GetText(0))
                     Exit For
                 End If
                 position = position + 1
@@ -1250,41 +1250,41 @@ Public Class WorldManager
                             goodInfo = Screens.ShipItems.djv(.Counter0)
                             Dim row As CaptainRecord
                             row = New CaptainRecord(6)
-                            row.ahp(0, CStr(0))
-                            row.ahp(1, goodInfo.Label)
+                            row.SetText(0, CStr(0))
+                            row.SetText(1, goodInfo.Label)
                             Dim fee As Integer
                             fee = 0
                             If kindName = "安売り" Then
                                 fee = CalcSaleFee(.Counter0)
-                                row.ahp(2, CStr(fee))
+                                row.SetText(2, CStr(fee))
                                 If Screens.Game.gmv < fee Then
-                                    row.ahr(2, "ff0000")
+                                    row.SetColor(2, "ff0000")
                                 End If
-                                row.ahp(3, CStr(CalcSaleIncome(.Counter0)))
+                                row.SetText(3, CStr(CalcSaleIncome(.Counter0)))
                                 If Screens.Calendar.HasRequest(GuildManager.RequestKind.Sale, .Counter0, 0) = True Then
-                                    row.ahp(4, "○")
+                                    row.SetText(4, "○")
                                 Else
-                                    row.ahp(4, "×")
+                                    row.SetText(4, "×")
                                 End If
                             ElseIf kindName = "流行" Then
                                 fee = CalcTrendFee(.Counter0)
-                                row.ahp(2, CStr(fee))
+                                row.SetText(2, CStr(fee))
                                 If Screens.Game.gmv < fee Then
-                                    row.ahr(2, "ff0000")
+                                    row.SetColor(2, "ff0000")
                                 End If
-                                row.ahp(3, CStr(CalcTrendIncome(.Counter0)))
+                                row.SetText(3, CStr(CalcTrendIncome(.Counter0)))
                                 If Screens.Calendar.HasRequest(GuildManager.RequestKind.Trend, .Counter0, 0) = True Then
-                                    row.ahp(4, "○")
+                                    row.SetText(4, "○")
                                 Else
-                                    row.ahp(4, "×")
+                                    row.SetText(4, "×")
                                 End If
                             End If
                             If Screens.TradeGoods.dxq(.Counter0, 1) = True Then
-                                row.ahp(5, "○")
+                                row.SetText(5, "○")
                             Else
-                                row.ahp(5, "×")
+                                row.SetText(5, "×")
                             End If
-                            row.ahp(6, CStr(.Counter0))
+                            row.SetText(6, CStr(.Counter0))
                             rows.Add(row)
                         End If
                     End If
@@ -1474,7 +1474,7 @@ Public Class WorldManager
                                     If .Counter9 = 0 Then
                                         Dim trendRow As CaptainRecord
                                         trendRow = New CaptainRecord(1)
-                                        trendRow.ahp(0, CStr(.Counter0))
+                                        trendRow.SetText(0, CStr(.Counter0))
                                         candidates.Add(trendRow)
                                     End If
                                 End If
@@ -1492,7 +1492,7 @@ Public Class WorldManager
                                 If Screens.Calendar.HasRequest(GuildManager.RequestKind.Sale, .Counter0, 0) = False Then
                                     Dim saleRow As CaptainRecord
                                     saleRow = New CaptainRecord(1)
-                                    saleRow.ahp(0, CStr(.Counter0))
+                                    saleRow.SetText(0, CStr(.Counter0))
                                     candidates.Add(saleRow)
                                 End If
                             End If
@@ -1509,8 +1509,8 @@ Public Class WorldManager
                 For Each candidate In candidates
                     With candidate
                         If position = pick Then
-                            StartPromotion(chosenKind, CInt(candidate.aho(0)))
-                            goodId = CInt(candidate.aho(0))
+                            StartPromotion(chosenKind, CInt(candidate.GetText(0)))
+                            goodId = CInt(candidate.GetText(0))
                             kind = chosenKind
                             Exit For
                         End If
@@ -1572,37 +1572,37 @@ Public Class WorldManager
                 If .Flag4 = True Then
                     row = New CaptainRecord(12)
                     goodInfo = Screens.ShipItems.djv(.Counter0)
-                    row.ahp(0, goodInfo.Label)
-                    row.ahp(1, GetPlaceName(.Counter1))
+                    row.SetText(0, goodInfo.Label)
+                    row.SetText(1, GetPlaceName(.Counter1))
                     If .Flag5 = True Then
-                        row.ahp(2, "○")
+                        row.SetText(2, "○")
                     Else
-                        row.ahp(2, "×")
+                        row.SetText(2, "×")
                     End If
-                    row.ahp(3, CStr(goodInfo.Height))
-                    row.ahp(4, CStr(goodInfo.Width))
+                    row.SetText(3, CStr(goodInfo.Height))
+                    row.SetText(4, CStr(goodInfo.Width))
                     If HasPromotion(PromotionKind.Sale, .Counter0) = True Then
-                        row.ahp(5, "○")
+                        row.SetText(5, "○")
                     Else
-                        row.ahp(5, "×")
+                        row.SetText(5, "×")
                     End If
                     If HasPromotion(PromotionKind.Trend, .Counter0) = True Then
-                        row.ahp(6, "○")
+                        row.SetText(6, "○")
                     ElseIf .Counter9 > 0 Then
-                        row.ahp(6, CStr(.Counter9))
+                        row.SetText(6, CStr(.Counter9))
                     Else
-                        row.ahp(6, "×")
+                        row.SetText(6, "×")
                     End If
-                    row.ahp(7, GetGoodCategoryName(goodInfo.Depth))
-                    row.ahp(8, CStr(.Counter6))
-                    row.ahp(9, CStr(.Counter7))
-                    row.ahp(10, CStr(.Counter8))
+                    row.SetText(7, GetGoodCategoryName(goodInfo.Depth))
+                    row.SetText(8, CStr(.Counter6))
+                    row.SetText(9, CStr(.Counter7))
+                    row.SetText(10, CStr(.Counter8))
                     If .Counter7 > 0 Then
-                        row.ahp(11, CStr(Math.Round(.Counter8 / .Counter7, 0, MidpointRounding.ToEven)))
+                        row.SetText(11, CStr(Math.Round(.Counter8 / .Counter7, 0, MidpointRounding.ToEven)))
                     Else
-                        row.ahp(11, "0")
+                        row.SetText(11, "0")
                     End If
-                    row.ahp(12, CStr(.Counter0))
+                    row.SetText(12, CStr(.Counter0))
                     rows.Add(row)
                 End If
             End With
@@ -1817,18 +1817,18 @@ Public Class WorldManager
             With village
                 place = Screens.ShipItems.djr(.Counter01)
                 row = New CaptainRecord(7)
-                row.ahp(0, place.Title)
-                row.ahp(1, CStr(.Counter08))
-                row.ahp(2, CStr(.Counter04))
-                row.ahp(3, CStr(.Counter02))
-                row.ahp(4, CStr(.Counter05))
-                row.ahp(5, CStr(.Counter03))
+                row.SetText(0, place.Title)
+                row.SetText(1, CStr(.Counter08))
+                row.SetText(2, CStr(.Counter04))
+                row.SetText(3, CStr(.Counter02))
+                row.SetText(4, CStr(.Counter05))
+                row.SetText(5, CStr(.Counter03))
                 If .Flag06 = True Then
-                    row.ahp(6, CStr(Screens.Ships.dzp(.Counter01)) & "人")
+                    row.SetText(6, CStr(Screens.Ships.dzp(.Counter01)) & "人")
                 Else
-                    row.ahp(6, "不明")
+                    row.SetText(6, "不明")
                 End If
-                row.ahp(7, CStr(.Counter01))
+                row.SetText(7, CStr(.Counter01))
                 rows.Add(row)
             End With
         Next
@@ -2183,8 +2183,8 @@ Public Class WorldManager
                 Do
                     row = New CaptainRecord(1)
                     With row
-                        .ahp(0, CStr(position))
-                        .ahp(1, CStr(percents(position)))
+                        .SetText(0, CStr(position))
+                        .SetText(1, CStr(percents(position)))
                     End With
                     sortedRows.Add(row)
                     position = position + 1
@@ -2195,7 +2195,7 @@ Public Class WorldManager
                     remaining = 100 - percentSum
                     For Each row In sortedRows
                         With row
-                            percents(CInt(.aho(0))) = percents(CInt(.aho(0))) + 1
+                            percents(CInt(.GetText(0))) = percents(CInt(.GetText(0))) + 1
                             remaining = remaining - 1
                             If remaining <= 0 Then
                                 Exit For

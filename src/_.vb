@@ -117,8 +117,8 @@ Public Class SaveLoadMenu
             ' both missing and unreadable slots, which ListRowSelected relies on.
             Dim list As New CaptainRecord(11)
             With list
-                .ahp(0, 0)
-                .ahp(1, did)
+                .SetText(0, 0)
+                .SetText(1, did)
 
                 If Screens.Archive.os(filename) Then
                     ' The zero padding of a short header decodes as NUL characters at the end of
@@ -128,38 +128,38 @@ Public Class SaveLoadMenu
                     Dim datall() As String = detstr.Split("\")
                     ' The header must have exactly 11 backslash-separated fields.
                     If UBound(datall) = 10 Then
-                        .ahp(2, datall(0))
-                        .ahp(3, GetPlayStyleName(datall(1)))
+                        .SetText(2, datall(0))
+                        .SetText(3, GetPlayStyleName(datall(1)))
                         Dim txint As Integer = datall(2)
                         ' Turns are 1-based with 20 per season. For example, 45 gives season ((45
                         ' - 1) \ 20) + 1 = 3 and turn ((44 Mod 20) + 1) = 5, shown as
                         ' "3Season05Turn".
                         Dim txint2 As String = ((txint - 1) Mod 20) + 1
                         If txint2.Length = 1 Then txint2 = "0" & txint2
-                        .ahp(4, ((txint - 1) \ 20) + 1 & "Season" & txint2 & "Turn")
-                        .ahp(5, datall(3))
-                        .ahp(6, datall(4) & "人")
-                        .ahp(7, datall(5))
-                        .ahp(8, datall(6))
-                        .ahp(9, datall(7))
-                        .ahp(10, Helpers.FormatTimeSpan(datall(8), True))
-                        .ahp(11, Helpers.FormatTimeSpan(datall(9), True))
+                        .SetText(4, ((txint - 1) \ 20) + 1 & "Season" & txint2 & "Turn")
+                        .SetText(5, datall(3))
+                        .SetText(6, datall(4) & "人")
+                        .SetText(7, datall(5))
+                        .SetText(8, datall(6))
+                        .SetText(9, datall(7))
+                        .SetText(10, Helpers.FormatTimeSpan(datall(8), True))
+                        .SetText(11, Helpers.FormatTimeSpan(datall(9), True))
                     Else
-                        .ahp(2, "No DATA")
-                        .ahp(3, "SaveData Error")
+                        .SetText(2, "No DATA")
+                        .SetText(3, "SaveData Error")
                         ' Shows the field count minus one, to tell a wrong header apart.
-                        .ahp(4, UBound(datall))
+                        .SetText(4, UBound(datall))
                     End If
                 Else
                     'データが無い
-                    .ahp(2, "No DATA")
+                    .SetText(2, "No DATA")
                 End If
             End With
             lmall.Add(list)
         Next
         With cList
             .SortOnClick = False
-            .LoadGrid(Screens.Tables.afy("ゲームデータ"), lmall, True)
+            .LoadGrid(Screens.Tables.GetTable("ゲームデータ"), lmall, True)
         End With
     End Sub
     Public Sub Show(ByVal mode As String)

@@ -11,12 +11,12 @@ Public Class GridTests
 
     Private Shared Function GuildRow(name As String, fleets As String, id As String) As CaptainRecord
         Dim row As New CaptainRecord(5)
-        row.ahp(0, "0")
-        row.ahp(1, name)
-        row.ahp(2, "島")
-        row.ahp(3, fleets)
-        row.ahp(4, "100")
-        row.ahp(5, id)
+        row.SetText(0, "0")
+        row.SetText(1, name)
+        row.SetText(2, "島")
+        row.SetText(3, fleets)
+        row.SetText(4, "100")
+        row.SetText(5, id)
         Return row
     End Function
 
