@@ -173,8 +173,8 @@ Public Class FleetRegistry
                         If .GetPrimaryStat(slot) <= 0 Then
                             Exit For
                         End If
-                        ship = Screens.ShipItems.djk(.GetPrimaryStat(slot))
-                        pairInfo = Screens.ShipItems.djp(fleetId)
+                        ship = Screens.ShipItems.GetShipDefinition(.GetPrimaryStat(slot))
+                        pairInfo = Screens.ShipItems.GetFleetRecord(fleetId)
                         record = New RecordEntry
                         record.Title = CStr(slot) & "番艦"
                         record.Summary = ship.Name
@@ -278,7 +278,7 @@ Public Class FleetRegistry
         For Each entry In fleets
             With entry
                 row = New CaptainRecord(5)
-                pairInfo = Screens.ShipItems.djp(.Wealth)
+                pairInfo = Screens.ShipItems.GetFleetRecord(.Wealth)
                 row.SetText(0, pairInfo.Label)
                 row.SetText(1, Screens.Calendar.GetRegionName(CType(.Province, GuildManager.RegionId)))
                 row.SetText(2, Screens.Islands.dge(.NationId))
@@ -309,11 +309,11 @@ Public Class FleetRegistry
 
         For Each entry In fleets
             With entry
-                pairInfo = Screens.ShipItems.djp(.Wealth)
+                pairInfo = Screens.ShipItems.GetFleetRecord(.Wealth)
                 islandName = Screens.Islands.dge(.NationId)
                 For slot = 1 To 6
                     If .GetSecondaryStat(slot) > 0 Then
-                        segment = Screens.ShipItems.djv(.GetSecondaryStat(slot))
+                        segment = Screens.ShipItems.GetGood(.GetSecondaryStat(slot))
                         row = New CaptainRecord(5)
                         row.SetText(0, Screens.Islands.dfg(.GetSecondaryStat(slot)))
                         row.SetText(1, Screens.Islands.dfq(segment.Depth))
@@ -413,7 +413,7 @@ Public Class FleetRegistry
         Dim fleetSeeds() As Integer = Helpers.CreateShuffledSequence(200, 1, 10000000, seed)
         Dim levels() As Integer
         Dim index As Integer
-        Dim catalog As Collection = Screens.ShipItems.diy()
+        Dim catalog As Collection = Screens.ShipItems.GetFleetRecords()
         Dim temp As Integer
         Dim shipIds() As Integer
         Dim entry As Nation
@@ -497,141 +497,141 @@ Public Class FleetRegistry
                     Case 3
                         .Tactics = 10 + tacticBonus(.Wealth - 1)
                         .Prestige = shipIds(0)
-                        ship = Screens.ShipItems.djk(.Prestige)
+                        ship = Screens.ShipItems.GetShipDefinition(.Prestige)
                         .Priests = ship.Firepower
                         .Population = shipIds(1)
-                        ship = Screens.ShipItems.djk(.Population)
+                        ship = Screens.ShipItems.GetShipDefinition(.Population)
                         .Scholars = ship.Firepower
                         .Soldiers = shipIds(2)
-                        ship = Screens.ShipItems.djk(.Soldiers)
+                        ship = Screens.ShipItems.GetShipDefinition(.Soldiers)
                         .Nobles = ship.Firepower
                     Case 4
                         .Tactics = 15 + tacticBonus(.Wealth - 1)
                         .Prestige = shipIds(0)
-                        ship = Screens.ShipItems.djk(.Prestige)
+                        ship = Screens.ShipItems.GetShipDefinition(.Prestige)
                         .Priests = ship.Firepower
                         .Population = shipIds(1)
-                        ship = Screens.ShipItems.djk(.Population)
+                        ship = Screens.ShipItems.GetShipDefinition(.Population)
                         .Scholars = ship.Firepower
                         .Soldiers = shipIds(2)
-                        ship = Screens.ShipItems.djk(.Soldiers)
+                        ship = Screens.ShipItems.GetShipDefinition(.Soldiers)
                         .Nobles = ship.Firepower
                         .Morale = shipIds(3)
-                        ship = Screens.ShipItems.djk(.Morale)
+                        ship = Screens.ShipItems.GetShipDefinition(.Morale)
                         .Farmers = ship.Firepower
                     Case 5
                         .Tactics = 20 + tacticBonus(.Wealth - 1)
                         .Prestige = shipIds(0)
-                        ship = Screens.ShipItems.djk(.Prestige)
+                        ship = Screens.ShipItems.GetShipDefinition(.Prestige)
                         .Priests = ship.Firepower
                         .Population = shipIds(1)
-                        ship = Screens.ShipItems.djk(.Population)
+                        ship = Screens.ShipItems.GetShipDefinition(.Population)
                         .Scholars = ship.Firepower
                         .Soldiers = shipIds(2)
-                        ship = Screens.ShipItems.djk(.Soldiers)
+                        ship = Screens.ShipItems.GetShipDefinition(.Soldiers)
                         .Nobles = ship.Firepower
                         .Morale = shipIds(3)
-                        ship = Screens.ShipItems.djk(.Morale)
+                        ship = Screens.ShipItems.GetShipDefinition(.Morale)
                         .Farmers = ship.Firepower
                         .Food = shipIds(4)
-                        ship = Screens.ShipItems.djk(.Food)
+                        ship = Screens.ShipItems.GetShipDefinition(.Food)
                         .Miners = ship.Firepower
                     Case 6
                         .Tactics = 25 + tacticBonus(.Wealth - 1)
                         .Prestige = shipIds(0) + 5
-                        ship = Screens.ShipItems.djk(.Prestige)
+                        ship = Screens.ShipItems.GetShipDefinition(.Prestige)
                         .Priests = ship.Firepower
                         .Population = shipIds(1) + 5
-                        ship = Screens.ShipItems.djk(.Population)
+                        ship = Screens.ShipItems.GetShipDefinition(.Population)
                         .Scholars = ship.Firepower
                         .Soldiers = shipIds(2)
-                        ship = Screens.ShipItems.djk(.Soldiers)
+                        ship = Screens.ShipItems.GetShipDefinition(.Soldiers)
                         .Nobles = ship.Firepower
                         .Morale = shipIds(3)
-                        ship = Screens.ShipItems.djk(.Morale)
+                        ship = Screens.ShipItems.GetShipDefinition(.Morale)
                         .Farmers = ship.Firepower
                         .Food = shipIds(4)
-                        ship = Screens.ShipItems.djk(.Food)
+                        ship = Screens.ShipItems.GetShipDefinition(.Food)
                         .Miners = ship.Firepower
                     Case 7
                         .Tactics = 30 + tacticBonus(.Wealth - 1)
                         .Prestige = shipIds(0) + 5
-                        ship = Screens.ShipItems.djk(.Prestige)
+                        ship = Screens.ShipItems.GetShipDefinition(.Prestige)
                         .Priests = ship.Firepower
                         .Population = shipIds(1) + 5
-                        ship = Screens.ShipItems.djk(.Population)
+                        ship = Screens.ShipItems.GetShipDefinition(.Population)
                         .Scholars = ship.Firepower
                         .Soldiers = shipIds(2) + 5
-                        ship = Screens.ShipItems.djk(.Soldiers)
+                        ship = Screens.ShipItems.GetShipDefinition(.Soldiers)
                         .Nobles = ship.Firepower
                         .Morale = shipIds(3) + 5
-                        ship = Screens.ShipItems.djk(.Morale)
+                        ship = Screens.ShipItems.GetShipDefinition(.Morale)
                         .Farmers = ship.Firepower
                         .Food = shipIds(4) + 5
-                        ship = Screens.ShipItems.djk(.Food)
+                        ship = Screens.ShipItems.GetShipDefinition(.Food)
                         .Miners = ship.Firepower
                         .Rations = shipIds(5) + 5
-                        ship = Screens.ShipItems.djk(.Rations)
+                        ship = Screens.ShipItems.GetShipDefinition(.Rations)
                         .Alliances = ship.Firepower
                     Case 8
                         .Tactics = 40 + tacticBonus(.Wealth - 1)
                         .Prestige = shipIds(0) + 10
-                        ship = Screens.ShipItems.djk(.Prestige)
+                        ship = Screens.ShipItems.GetShipDefinition(.Prestige)
                         .Priests = ship.Firepower
                         .Population = shipIds(1) + 10
-                        ship = Screens.ShipItems.djk(.Population)
+                        ship = Screens.ShipItems.GetShipDefinition(.Population)
                         .Scholars = ship.Firepower
                         .Soldiers = shipIds(2) + 10
-                        ship = Screens.ShipItems.djk(.Soldiers)
+                        ship = Screens.ShipItems.GetShipDefinition(.Soldiers)
                         .Nobles = ship.Firepower
                         .Morale = shipIds(3) + 5
-                        ship = Screens.ShipItems.djk(.Morale)
+                        ship = Screens.ShipItems.GetShipDefinition(.Morale)
                         .Farmers = ship.Firepower
                         .Food = shipIds(4) + 5
-                        ship = Screens.ShipItems.djk(.Food)
+                        ship = Screens.ShipItems.GetShipDefinition(.Food)
                         .Miners = ship.Firepower
                         .Rations = shipIds(5) + 5
-                        ship = Screens.ShipItems.djk(.Rations)
+                        ship = Screens.ShipItems.GetShipDefinition(.Rations)
                         .Alliances = ship.Firepower
                     Case 9
                         .Tactics = 50 + tacticBonus(.Wealth - 1)
                         .Prestige = shipIds(0) + 15
-                        ship = Screens.ShipItems.djk(.Prestige)
+                        ship = Screens.ShipItems.GetShipDefinition(.Prestige)
                         .Priests = ship.Firepower
                         .Population = shipIds(1) + 15
-                        ship = Screens.ShipItems.djk(.Population)
+                        ship = Screens.ShipItems.GetShipDefinition(.Population)
                         .Scholars = ship.Firepower
                         .Soldiers = shipIds(2) + 10
-                        ship = Screens.ShipItems.djk(.Soldiers)
+                        ship = Screens.ShipItems.GetShipDefinition(.Soldiers)
                         .Nobles = ship.Firepower
                         .Morale = shipIds(3) + 10
-                        ship = Screens.ShipItems.djk(.Morale)
+                        ship = Screens.ShipItems.GetShipDefinition(.Morale)
                         .Farmers = ship.Firepower
                         .Food = shipIds(4) + 10
-                        ship = Screens.ShipItems.djk(.Food)
+                        ship = Screens.ShipItems.GetShipDefinition(.Food)
                         .Miners = ship.Firepower
                         .Rations = shipIds(5) + 10
-                        ship = Screens.ShipItems.djk(.Rations)
+                        ship = Screens.ShipItems.GetShipDefinition(.Rations)
                         .Alliances = ship.Firepower
                     Case 10
                         .Tactics = 60 + tacticBonus(.Wealth - 1)
                         .Prestige = shipIds(0) + 15
-                        ship = Screens.ShipItems.djk(.Prestige)
+                        ship = Screens.ShipItems.GetShipDefinition(.Prestige)
                         .Priests = ship.Firepower
                         .Population = shipIds(1) + 15
-                        ship = Screens.ShipItems.djk(.Population)
+                        ship = Screens.ShipItems.GetShipDefinition(.Population)
                         .Scholars = ship.Firepower
                         .Soldiers = shipIds(2) + 15
-                        ship = Screens.ShipItems.djk(.Soldiers)
+                        ship = Screens.ShipItems.GetShipDefinition(.Soldiers)
                         .Nobles = ship.Firepower
                         .Morale = shipIds(3) + 15
-                        ship = Screens.ShipItems.djk(.Morale)
+                        ship = Screens.ShipItems.GetShipDefinition(.Morale)
                         .Farmers = ship.Firepower
                         .Food = shipIds(4) + 15
-                        ship = Screens.ShipItems.djk(.Food)
+                        ship = Screens.ShipItems.GetShipDefinition(.Food)
                         .Miners = ship.Firepower
                         .Rations = shipIds(5) + 15
-                        ship = Screens.ShipItems.djk(.Rations)
+                        ship = Screens.ShipItems.GetShipDefinition(.Rations)
                         .Alliances = ship.Firepower
                 End Select
                 ' 0 means no ship has been seen yet. Defenders becomes the lowest Armor among the
@@ -639,7 +639,7 @@ Public Class FleetRegistry
                 minArmor = 0
                 For slot = 1 To 6
                     If .GetPrimaryStat(slot) > 0 Then
-                        ship = Screens.ShipItems.djk(.GetPrimaryStat(slot))
+                        ship = Screens.ShipItems.GetShipDefinition(.GetPrimaryStat(slot))
                         If minArmor = 0 OrElse minArmor > ship.Armor Then
                             minArmor = ship.Armor
                         End If

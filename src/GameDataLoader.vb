@@ -175,7 +175,7 @@ Public Class GameDataLoader
             If lines(i) <> "" Then
                 Dim record As New Pair
                 record.ParseLine(lines(i))
-                ' Keyed by Index, which djp takes as its id.
+                ' Keyed by Index, which GetFleetRecord takes as its id.
                 eventRecords.Add(record, "ID" & record.Index)
                 record = Nothing
             End If
@@ -189,7 +189,7 @@ Public Class GameDataLoader
             If lines(i) <> "" Then
                 Dim record As New ShortRecord
                 record.Parse(lines(i))
-                ' Keyed by Code, which djq takes as its id.
+                ' Keyed by Code, which GetRuinRecord takes as its id.
                 dialogRecords.Add(record, "ID" & record.Code)
                 record = Nothing
             End If
@@ -363,15 +363,15 @@ Public Class GameDataLoader
         Dim records As Collection = shopRecords
         Return records
     End Function
-    Public Function diy() As Collection
+    Public Function GetFleetRecords() As Collection
         Dim records As Collection = eventRecords
         Return records
     End Function
-    Public Function diz() As Collection
+    Public Function GetRuinRecords() As Collection
         Dim records As Collection = dialogRecords
         Return records
     End Function
-    Public Function dja() As Collection
+    Public Function GetIslands() As Collection
         Dim records As Collection = characterRecords
         Return records
     End Function
@@ -383,7 +383,7 @@ Public Class GameDataLoader
         Dim records As Collection = itemEffectRecords
         Return records
     End Function
-    Public Function djd() As Collection
+    Public Function GetItemStats() As Collection
         Dim records As Collection = stageRecords
         Return records
     End Function
@@ -391,7 +391,7 @@ Public Class GameDataLoader
         Dim records As Collection = trophyRecords
         Return records
     End Function
-    Public Function djf() As Collection
+    Public Function GetGoodRecords() As Collection
         Dim records As Collection = recipeRecords
         Return records
     End Function
@@ -464,7 +464,7 @@ Public Class GameDataLoader
         End Try
         Return record
     End Function
-    Public Function djp(ByVal id As Integer) As Pair
+    Public Function GetFleetRecord(ByVal id As Integer) As Pair
         Dim record As Pair
         Try
             record = CType(eventRecords(CType("ID" & id, String)), Pair)
@@ -473,7 +473,7 @@ Public Class GameDataLoader
         End Try
         Return record
     End Function
-    Public Function djq(ByVal id As Integer) As ShortRecord
+    Public Function GetRuinRecord(ByVal id As Integer) As ShortRecord
         Dim record As ShortRecord
         Try
             record = CType(dialogRecords(CType("ID" & id, String)), ShortRecord)
@@ -550,28 +550,16 @@ Public Class GameDataLoader
     ''' The other names under which callers reach the tables above.
     ''' </summary>
     Public Function GetIslandKeys() As Collection
-        Return dja()
-    End Function
-    Public Function djk(ByVal id As Integer) As ShipDefinition
-        Return GetShipDefinition(id)
+        Return GetIslands()
     End Function
     Public Function GetShip(ByVal id As Integer) As ShipDefinition
         Return GetShipDefinition(id)
     End Function
-    Public Function djn(ByVal id As Integer) As ItemRecord
-        Return GetShipItem(id)
-    End Function
     Public Function GetMixedRecord(ByVal id As Integer) As MixedRecord
-        Return GetCrewInfo(id)
-    End Function
-    Public Function djo(ByVal id As Integer) As MixedRecord
         Return GetCrewInfo(id)
     End Function
     Public Function GetRecord(ByVal id As Integer) As MixedRecord
         Return GetCrewInfo(id)
-    End Function
-    Public Function djr(ByVal id As Integer) As PairRecord
-        Return GetPort(id)
     End Function
     Public Function GetPosition(ByVal id As Integer) As PairRecord
         Return GetPort(id)
@@ -597,16 +585,7 @@ Public Class GameDataLoader
     Public Function GetGoods(ByVal id As Integer) As UnitStats
         Return GetItem(id)
     End Function
-    Public Function djt(ByVal id As Integer) As UnitStats
-        Return GetItem(id)
-    End Function
-    Public Function djv(ByVal id As Integer) As SegmentRecord
-        Return GetGood(id)
-    End Function
     Public Function GetSegment(ByVal id As Integer) As SegmentRecord
         Return GetGood(id)
-    End Function
-    Public Function djx(ByVal id As Integer) As GridPosition
-        Return GetGridPosition(id)
     End Function
 End Class

@@ -470,7 +470,7 @@ Public Class PortShopForm
                     Dim n2 As Integer = .GetCellValueByHeader(cnt, "ID")
                     If n1 > 0 Then
                         If n1 <= Screens.Ships.GetItemCount(n2) Then
-                            b1 = Screens.ShipItems.djt(n2)
+                            b1 = Screens.ShipItems.GetItem(n2)
                             num1 += b1.Health * n1
                             Screens.Ships.ReduceItem(n2, n1)
                             num2 += n1
@@ -1895,7 +1895,7 @@ Public Class PortShopForm
 
                 ElseIf Me.currentMode = "投資" Then
                     If Me.canConfirm = True Then
-                        Dim syou3 As GridPosition = Screens.ShipItems.djx(2)
+                        Dim syou3 As GridPosition = Screens.ShipItems.GetGridPosition(2)
                         If Screens.Islands.GetVillageLevel(Screens.Game.ShipCount) < syou3.Y Then
                             Me.ExecuteInvestment()
                         Else
@@ -1950,7 +1950,7 @@ Public Class PortShopForm
         Dim dde As DragDropEffects = pb1.DoDragDrop("航海士:" & Me.draggedCrewId, DragDropEffects.Copy Or DragDropEffects.Move Or DragDropEffects.Link Or DragDropEffects.Scroll)
 
         Dim ico1 As Icon
-        Dim so1 As MixedRecord = Screens.ShipItems.djo(Me.draggedCrewId)
+        Dim so1 As MixedRecord = Screens.ShipItems.GetCrewInfo(Me.draggedCrewId)
         Dim bmp As Bitmap = Screens.Ships.RenderCrewCard(Me.draggedCrewId)
 
         ico1 = ControlCapture.agb(bmp, 2, 56, False)

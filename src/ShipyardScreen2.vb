@@ -299,7 +299,7 @@ Public Class ShipyardScreen2
 					Dim b As Boolean = True
 					Dim lin As Integer = CType(va(1), Integer)
 
-					Dim sp As ItemRecord = Screens.ShipItems.djn(lin)
+					Dim sp As ItemRecord = Screens.ShipItems.GetShipItem(lin)
 
 					If sp.Cost = 1 Then
 
@@ -308,7 +308,7 @@ Public Class ShipyardScreen2
 						''船の中にスターターがあった場合ペケ
 						For ii = 0 To (ship_width - 1)
 							If iLatestItemSlot(ii).GetValue() > 0 Then
-								Dim tar As ItemRecord = Screens.ShipItems.djn(CInt(iLatestItemSlot(ii).GetValue()))
+								Dim tar As ItemRecord = Screens.ShipItems.GetShipItem(CInt(iLatestItemSlot(ii).GetValue()))
 
 								If tar.Cost = 1 Then
 
@@ -742,7 +742,7 @@ Public Class ShipyardScreen2
 		''船の装備を確認
 		For ii = 0 To ship_width - 1
 			If iLatestItemSlot(ii).GetValue() > 0 Then
-				dbItem = Screens.ShipItems.djn(CInt(iLatestItemSlot(ii).GetValue()))
+				dbItem = Screens.ShipItems.GetShipItem(CInt(iLatestItemSlot(ii).GetValue()))
 				Select Case dbItem.Cost
 					Case 1
 					Case 2, 3, 4
@@ -760,9 +760,9 @@ Public Class ShipyardScreen2
 		Next
 
 		Try
-			shipDef = Screens.ShipItems.djk(CInt(rec.GetText(15)))
+			shipDef = Screens.ShipItems.GetShipDefinition(CInt(rec.GetText(15)))
 		Catch ex As Exception
-			shipDef = Screens.ShipItems.djk(1)
+			shipDef = Screens.ShipItems.GetShipDefinition(1)
 		End Try
 
 		With iLatestItem

@@ -44,7 +44,7 @@ Public Class WorldManager
         Dim requiredLevel As Integer
         For Each ruin In ruins
             With ruin
-                ruinInfo = Screens.ShipItems.djq(.Counter0)
+                ruinInfo = Screens.ShipItems.GetRuinRecord(.Counter0)
                 If ruinInfo.Start = regionId And .Counter2 = spotIndex Then
                     spot = GetSpot(regionId, spotIndex)
                     requiredLevel = ruinInfo.Length + 1
@@ -110,7 +110,7 @@ Public Class WorldManager
                     If hiddenCount = pick Then
                         For Each ruin In ruins
                             With ruin
-                                ruinInfo = Screens.ShipItems.djq(.Counter0)
+                                ruinInfo = Screens.ShipItems.GetRuinRecord(.Counter0)
                                 If ruinInfo.Start = regionId And .Counter2 = spotIndex Then
                                     rumor = GetRegionName(spotIndex) & "の★" & CStr(ruinInfo.Length + 1) & "に遺跡があるらしいですよ"
                                     Exit For
@@ -151,7 +151,7 @@ Public Class WorldManager
         Dim ruinInfo As ShortRecord
         Try
             ruin = ruins("ID" & ruinId)
-            ruinInfo = Screens.ShipItems.djq(ruinId)
+            ruinInfo = Screens.ShipItems.GetRuinRecord(ruinId)
             With ruin
                 If .Counter6 > .Counter8 Then
                     completed = True
@@ -177,7 +177,7 @@ Public Class WorldManager
         Dim requiredLevel As Integer
         For Each ruin In ruins
             With ruin
-                ruinInfo = Screens.ShipItems.djq(.Counter0)
+                ruinInfo = Screens.ShipItems.GetRuinRecord(.Counter0)
                 If ruinInfo.Start = regionId And .Counter2 = spotIndex Then
                     spot = GetSpot(regionId, spotIndex)
                     requiredLevel = ruinInfo.Length + 1
@@ -207,7 +207,7 @@ Public Class WorldManager
         Dim name As String
         name = ""
         Dim ruinInfo As ShortRecord
-        ruinInfo = Screens.ShipItems.djq(ruinId)
+        ruinInfo = Screens.ShipItems.GetRuinRecord(ruinId)
         name = ruinInfo.Name
         Return name
     End Function
@@ -233,7 +233,7 @@ Public Class WorldManager
         Dim ruin As ExtendedSettings
         Dim ruinInfo As ShortRecord
         ruin = GetRuin(ruinId)
-        ruinInfo = Screens.ShipItems.djq(ruinId)
+        ruinInfo = Screens.ShipItems.GetRuinRecord(ruinId)
         With ruin
             If .Counter6 = ruinInfo.Length + 1 Then
                 If .Counter1 >= CalcUpperRuinCost(.Counter6, .Counter9) Then
@@ -250,7 +250,7 @@ Public Class WorldManager
         Dim ruin As ExtendedSettings
         Dim ruinInfo As ShortRecord
         ruin = GetRuin(ruinId)
-        ruinInfo = Screens.ShipItems.djq(ruinId)
+        ruinInfo = Screens.ShipItems.GetRuinRecord(ruinId)
         With ruin
             If .Counter8 = ruinInfo.Length + 1 Then
                 If .Counter7 >= CalcLowerRuinCost(.Counter8, .Counter10) Then
@@ -287,7 +287,7 @@ Public Class WorldManager
             ruin = ruins("ID" & ruinId)
             Dim progress As Integer
             Dim ruinInfo As ShortRecord
-            ruinInfo = Screens.ShipItems.djq(ruinId)
+            ruinInfo = Screens.ShipItems.GetRuinRecord(ruinId)
             progress = ruin.Counter1 + amount
             With ruin
                 If .Counter6 <= ruinInfo.Length + 1 Then
@@ -320,7 +320,7 @@ Public Class WorldManager
             Dim progress As Integer
             Dim ruinInfo As ShortRecord
             ruin = ruins("ID" & ruinId)
-            ruinInfo = Screens.ShipItems.djq(ruinId)
+            ruinInfo = Screens.ShipItems.GetRuinRecord(ruinId)
             progress = ruin.Counter7 + amount
             rewardId = 0
             rewardKind = 0
@@ -403,7 +403,7 @@ Public Class WorldManager
         Dim ruinInfo As ShortRecord
         For Each ruin In ruins
             With ruin
-                ruinInfo = Screens.ShipItems.djq(.Counter0)
+                ruinInfo = Screens.ShipItems.GetRuinRecord(.Counter0)
                 If ruinInfo.Start = regionId Then
                     If HasRuinAt(regionId, .Counter2) = True Then
                         If .Flag5 = False Then
@@ -448,7 +448,7 @@ Public Class WorldManager
         Dim unit As UnitStats
         For Each ruin In ruins
             With ruin
-                ruinInfo = Screens.ShipItems.djq(.Counter0)
+                ruinInfo = Screens.ShipItems.GetRuinRecord(.Counter0)
                 If HasRuinAt(ruinInfo.Start, .Counter2) = True Then
                     row = New CaptainRecord(6)
                     row.SetText(0, ruinInfo.Name)
@@ -466,7 +466,7 @@ Public Class WorldManager
                     End If
                     If .Flag5 = True Then
                         If .Counter3 = 1 Then
-                            unit = Screens.ShipItems.djt(.Counter4)
+                            unit = Screens.ShipItems.GetItem(.Counter4)
                             row.SetText(5, unit.Name)
                         ElseIf .Counter3 = 3 Then
                             row.SetText(5, Screens.TradeGoods.dww(.Counter4))
@@ -608,7 +608,7 @@ Public Class WorldManager
             Dim candidates As Collection
             Dim units As Collection
             candidates = New Collection
-            units = Screens.ShipItems.djd()
+            units = Screens.ShipItems.GetItemStats()
             Dim unit As UnitStats
             For Each unit In units
                 With unit
@@ -680,7 +680,7 @@ Public Class WorldManager
         Dim secondReturn As Totals
         For Each voyage In voyages
             With voyage
-                goodInfo = Screens.ShipItems.djv(.Counter1)
+                goodInfo = Screens.ShipItems.GetGood(.Counter1)
                 If .RawValue3 > 0 AndAlso .RawValue3 > goodInfo.Width * 9 AndAlso .Counter2 = 0 Then
                     .Counter2 = GetCargoCapacity(goodInfo.Depth)
                     firstReturn = New Totals
@@ -712,7 +712,7 @@ Public Class WorldManager
             Dim voyage As MixedSettings
             voyage = voyages("ID" & placeId & ":" & goodId)
             Dim goodInfo As SegmentRecord
-            goodInfo = Screens.ShipItems.djv(goodId)
+            goodInfo = Screens.ShipItems.GetGood(goodId)
             Dim capacity As Integer
             capacity = GetCargoCapacity(goodInfo.Depth)
             With voyage
@@ -736,13 +736,13 @@ Public Class WorldManager
         Dim volume As Integer
         volume = 0
         Dim origin As PairRecord
-        origin = Screens.ShipItems.djr(placeId)
+        origin = Screens.ShipItems.GetPort(placeId)
         Dim listing As FullSettings
         For Each listing In listings
             With listing
                 If .Counter0 = goodId Then
                     Dim source As PairRecord
-                    source = Screens.ShipItems.djr(.Counter1)
+                    source = Screens.ShipItems.GetPort(.Counter1)
                     If placeId <> .Counter1 Then
                         Dim dx As Long
                         dx = Math.Abs(origin.Width - source.Width)
@@ -757,7 +757,7 @@ Public Class WorldManager
                         distanceFactor = (distanceSquared / 100000)
                         rate = (distance / 350) * (1 + (distanceFactor / 100))
                         Dim goodInfo As SegmentRecord
-                        goodInfo = Screens.ShipItems.djv(.Counter0)
+                        goodInfo = Screens.ShipItems.GetGood(.Counter0)
                         If isSelling = False Then
                             Select Case Screens.Game.gnc
                                 Case 0
@@ -812,7 +812,7 @@ Public Class WorldManager
                         End Try
                     Else
                         Dim localInfo As SegmentRecord
-                        localInfo = Screens.ShipItems.djv(.Counter0)
+                        localInfo = Screens.ShipItems.GetGood(.Counter0)
                         If HasPromotion(PromotionKind.Sale, localInfo.Ordinal) = True Then
                             volume = Fix(localInfo.Height / 4)
                         Else
@@ -924,7 +924,7 @@ Public Class WorldManager
             With listing
                 If .Flag4 = True Then
                     Dim goodInfo As SegmentRecord
-                    goodInfo = Screens.ShipItems.djv(.Counter0)
+                    goodInfo = Screens.ShipItems.GetGood(.Counter0)
                     Dim village As EightSettingStore
                     village = villages("ID" & .Counter1)
                     Dim price As Integer
@@ -953,7 +953,7 @@ Public Class WorldManager
         Dim price As Integer
         price = 0
         Dim goodInfo As SegmentRecord
-        goodInfo = Screens.ShipItems.djv(goodId)
+        goodInfo = Screens.ShipItems.GetGood(goodId)
         price = goodInfo.Height
         Dim promotion As QuadSettings
         For Each promotion In promotions
@@ -984,7 +984,7 @@ Public Class WorldManager
             With voyage
                 If .Counter2 > 0 Then
                     row = New CaptainRecord(5)
-                    goodInfo = Screens.ShipItems.djv(.Counter1)
+                    goodInfo = Screens.ShipItems.GetGood(.Counter1)
                     row.SetText(0, GetPlaceName(.Counter0))
                     row.SetText(1, GetGoodName(.Counter1))
                     row.SetText(2, GetGoodCategoryName(goodInfo.Depth))
@@ -1180,7 +1180,7 @@ Public Class WorldManager
                         Dim offer As TimedState
                         offer = New TimedState("王国見聞録2")
                         Dim goodInfo As SegmentRecord
-                        goodInfo = Screens.ShipItems.djv(.Counter0)
+                        goodInfo = Screens.ShipItems.GetGood(.Counter0)
                         offer.Primary = .Counter0
                         offer.Tag = goodInfo.Label
                         offer.Secondary = .Counter3
@@ -1203,7 +1203,7 @@ Public Class WorldManager
         Dim name As String
         name = ""
         Dim goodInfo As SegmentRecord
-        goodInfo = Screens.ShipItems.djv(goodId)
+        goodInfo = Screens.ShipItems.GetGood(goodId)
         name = goodInfo.Label
         Return name
     End Function
@@ -1247,7 +1247,7 @@ Public Class WorldManager
                         End If
                         If eligible = True Then
                             Dim goodInfo As SegmentRecord
-                            goodInfo = Screens.ShipItems.djv(.Counter0)
+                            goodInfo = Screens.ShipItems.GetGood(.Counter0)
                             Dim row As CaptainRecord
                             row = New CaptainRecord(6)
                             row.SetText(0, CStr(0))
@@ -1303,7 +1303,7 @@ Public Class WorldManager
             Dim village As EightSettingStore
             village = villages("ID" & listing.Counter1)
             Dim goodInfo As SegmentRecord
-            goodInfo = Screens.ShipItems.djv(goodId)
+            goodInfo = Screens.ShipItems.GetGood(goodId)
             Dim villageFactor As Double
             villageFactor = 1 + (village.Counter04 / 50)
             Dim priceFactor As Double
@@ -1329,7 +1329,7 @@ Public Class WorldManager
             Dim village As EightSettingStore
             village = villages("ID" & listing.Counter1)
             Dim goodInfo As SegmentRecord
-            goodInfo = Screens.ShipItems.djv(goodId)
+            goodInfo = Screens.ShipItems.GetGood(goodId)
             Dim villageFactor As Double
             villageFactor = 1 + (village.Counter04 / 30)
             Dim priceFactor As Double
@@ -1357,7 +1357,7 @@ Public Class WorldManager
             Dim village As EightSettingStore
             village = villages("ID" & listing.Counter1)
             Dim goodInfo As SegmentRecord
-            goodInfo = Screens.ShipItems.djv(goodId)
+            goodInfo = Screens.ShipItems.GetGood(goodId)
             Dim villageFactor As Double
             villageFactor = 1 + (village.Counter04 / 30)
             Dim priceFactor As Double
@@ -1382,7 +1382,7 @@ Public Class WorldManager
             Dim village As EightSettingStore
             village = villages("ID" & listing.Counter1)
             Dim goodInfo As SegmentRecord
-            goodInfo = Screens.ShipItems.djv(goodId)
+            goodInfo = Screens.ShipItems.GetGood(goodId)
             Dim villageFactor As Double
             villageFactor = 1 + (village.Counter04 / 30)
             Dim priceFactor As Double
@@ -1548,7 +1548,7 @@ Public Class WorldManager
         Dim goodId As Integer
         goodId = 0
         Dim goods As Collection
-        goods = Screens.ShipItems.djf()
+        goods = Screens.ShipItems.GetGoodRecords()
         Dim goodInfo As SegmentRecord
         For Each goodInfo In goods
             With goodInfo
@@ -1571,7 +1571,7 @@ Public Class WorldManager
             With listing
                 If .Flag4 = True Then
                     row = New CaptainRecord(12)
-                    goodInfo = Screens.ShipItems.djv(.Counter0)
+                    goodInfo = Screens.ShipItems.GetGood(.Counter0)
                     row.SetText(0, goodInfo.Label)
                     row.SetText(1, GetPlaceName(.Counter1))
                     If .Flag5 = True Then
@@ -1660,7 +1660,7 @@ Public Class WorldManager
                                 Dim trendListing As FullSettings
                                 trendListing = listings("ID" & .Counter1)
                                 Dim goodInfo As SegmentRecord
-                                goodInfo = Screens.ShipItems.djv(.Counter1)
+                                goodInfo = Screens.ShipItems.GetGood(.Counter1)
                                 Dim baseDays As Integer
                                 Dim cooldown As Integer
                                 baseDays = 40 - goodInfo.Width
@@ -1686,7 +1686,7 @@ Public Class WorldManager
         Dim nearestDistance As Integer
         nearestDistance = 0
         Dim places As Collection
-        places = Screens.ShipItems.dja()
+        places = Screens.ShipItems.GetIslands()
         Dim place As PairRecord
         For Each place In places
             With place
@@ -1706,9 +1706,9 @@ Public Class WorldManager
         distance = 0
         Try
             Dim origin As PairRecord
-            origin = Screens.ShipItems.djr(fromId)
+            origin = Screens.ShipItems.GetPort(fromId)
             Dim destination As PairRecord
-            destination = Screens.ShipItems.djr(toId)
+            destination = Screens.ShipItems.GetPort(toId)
             distance = Fix(Math.Sqrt(Math.Abs(origin.Width - destination.Width) ^ 2 + Math.Abs(origin.Height - destination.Height) ^ 2))
         Catch ex As Exception
         End Try
@@ -1815,7 +1815,7 @@ Public Class WorldManager
         Dim place As PairRecord
         For Each village In villages
             With village
-                place = Screens.ShipItems.djr(.Counter01)
+                place = Screens.ShipItems.GetPort(.Counter01)
                 row = New CaptainRecord(7)
                 row.SetText(0, place.Title)
                 row.SetText(1, CStr(.Counter08))
@@ -1838,7 +1838,7 @@ Public Class WorldManager
     Public Function GetPlaceName(ByVal placeId As Integer) As String
         Dim name As String
         Dim place As PairRecord
-        place = Screens.ShipItems.djr(placeId)
+        place = Screens.ShipItems.GetPort(placeId)
         name = place.Title
         Return name
     End Function
@@ -2389,7 +2389,7 @@ Public Class WorldManager
         Dim villageIndex As Integer
         Dim spotIndex As Integer
         Dim places As Collection
-        places = Screens.ShipItems.dja()
+        places = Screens.ShipItems.GetIslands()
         Dim villageValues() As Integer
         Dim villageStages() As Integer
         villageValues = Helpers.CreateShuffledSequence(60, 10, 40, seeds(0))
@@ -2460,7 +2460,7 @@ Public Class WorldManager
         tier4Index = 0
         Dim tier5Index As Integer
         tier5Index = 0
-        goods = Screens.ShipItems.djf()
+        goods = Screens.ShipItems.GetGoodRecords()
         Dim goodInfo As SegmentRecord
         Dim listing As FullSettings
         For Each goodInfo In goods
@@ -2518,7 +2518,7 @@ Public Class WorldManager
         RebalanceAllocations()
 
         Dim ruinInfos As Collection
-        ruinInfos = Screens.ShipItems.diz()
+        ruinInfos = Screens.ShipItems.GetRuinRecords()
         Dim star1Depths() As Integer
         Dim star2Depths() As Integer
         Dim star3Depths() As Integer

@@ -96,7 +96,7 @@ Public Class ExpeditionTests
             Screens.Islands.GetSpot(1, a).Counter3 = 10
         Next
         ' The found ruin of the fewest stars, whose dig a new game's gold pays.
-        Dim area As Integer = Enumerable.Range(1, 9).Where(Function(a) Screens.Islands.HasRuinAt(1, a)).OrderBy(Function(a) Screens.ShipItems.djq(Screens.Islands.FindRuinIdAt(1, a)).Length).First()
+        Dim area As Integer = Enumerable.Range(1, 9).Where(Function(a) Screens.Islands.HasRuinAt(1, a)).OrderBy(Function(a) Screens.ShipItems.GetRuinRecord(Screens.Islands.FindRuinIdAt(1, a)).Length).First()
         Dim bare As Integer = Enumerable.Range(1, 9).First(Function(a) Not Screens.Islands.HasRuinAt(1, a))
         Dim ruin As ExtendedSettings = Screens.Islands.GetRuin(Screens.Islands.FindRuinIdAt(1, area))
         Dim dialogs As Integer = 0

@@ -38,25 +38,25 @@ Public Class GameDataTests
         Dim shown As Boolean
         Assert.True(Load(data, IO.File.ReadAllBytes(Shipped), shown))
         Assert.False(shown)
-        Assert.Equal(3, data.djk(30).Cost)                              ' ships 1-30, size class 1-3
+        Assert.Equal(3, data.GetShipDefinition(30).Cost)                              ' ships 1-30, size class 1-3
         Assert.Equal(27, data.GetBonusTable().Count)                     ' 3 sizes x 9 bonus kinds
         Assert.Equal("金貨", data.GetBonusSlot(9).SlotLabel)
         Assert.Equal("小型砲", data.GetItemCategory(data.GetShipItem(3).Cost).Label)
         Assert.Equal("顔1", data.GetCrewInfo(1).Tag)
         Assert.Equal(50, data.GetCrewList().Count)                       ' crew, 50 sets of values
-        Assert.Equal(200, data.diy().Count)                              ' rival fleets, guilds of 20 to 60
-        For Each ruin As ShortRecord In data.diz()                       ' a ruin's treasure is item 150 + stars
-            Assert.Equal(19, data.djt(150 + data.djq(ruin.Code).Length).Attack)
+        Assert.Equal(200, data.GetFleetRecords().Count)                              ' rival fleets, guilds of 20 to 60
+        For Each ruin As ShortRecord In data.GetRuinRecords()                       ' a ruin's treasure is item 150 + stars
+            Assert.Equal(19, data.GetItem(150 + data.GetRuinRecord(ruin.Code).Length).Attack)
         Next
-        Assert.Equal(180, data.diz().Count)                              ' ruins, one of each star on every island
-        Assert.Equal(20, data.dja().Count)                               ' islands, ids 1-20
+        Assert.Equal(180, data.GetRuinRecords().Count)                              ' ruins, one of each star on every island
+        Assert.Equal(20, data.GetIslands().Count)                               ' islands, ids 1-20
         Assert.Equal("行動力+", data.GetEffect(data.GetGoods(160).Attack).Name)
         Assert.Equal(20, data.GetGrowthTable(20).Value1)
-        Assert.Equal(100, data.djf().Count)                              ' goods, 20 per tier
+        Assert.Equal(100, data.GetGoodRecords().Count)                              ' goods, 20 per tier
         Assert.NotEmpty(data.GetUpgradeTable())
         Assert.Equal(8000, data.GetExchangeRate(8).Z)
         Assert.Equal(5, data.GetRewardTable().Count)
-        Assert.True(data.GetGridPosition(1).Y > 0 AndAlso data.djx(2).Y > 0 AndAlso data.GetGridPosition(3).Y > 1)
+        Assert.True(data.GetGridPosition(1).Y > 0 AndAlso data.GetGridPosition(2).Y > 0 AndAlso data.GetGridPosition(3).Y > 1)
     End Sub
 
     <Fact>

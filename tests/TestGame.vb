@@ -16,7 +16,7 @@ Module TestGame
 
     Sub LoadData()
         SyncLock Gate
-            If Screens.ShipItems.dja().Count > 0 Then Return
+            If Screens.ShipItems.GetIslands().Count > 0 Then Return
             CopyData()
             Dim data As New GameDataLoader
             Assert.True(data.LoadGameData(Screens.GameTitle))
