@@ -516,9 +516,6 @@ Partial Public Class CrewManager
         Return count
 
     End Function
-    Public Function dzp(ByVal port As Integer) As Integer
-        Return CountUnjoinedAtPort(port)
-    End Function
 
     Public Sub ClearMoodFlags()
 
@@ -1941,9 +1938,6 @@ Partial Public Class CrewManager
 
         Return result
     End Function
-    Public Function ebw() As String
-        Return Save()
-    End Function
 
     Public Sub Load(ByVal data As String)
         Dim parts() As String = data.Split("/"c)
@@ -2016,9 +2010,6 @@ Partial Public Class CrewManager
             Next
         End If
 
-    End Sub
-    Public Sub ebx(ByVal data As String)
-        Load(data)
     End Sub
 
     '　初期状態にする

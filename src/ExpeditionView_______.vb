@@ -127,7 +127,7 @@ Partial Public Class ExpeditionView
                 Case 2
                   Dim WS As ItemRecord = Screens.ShipItems.GetShipItem(.Counter1)
                   GName = WS.Name
-                  AMsg = Screens.TradeGoods.GetSoundEffectName(.Counter1)
+                  AMsg = Screens.TradeGoods.GetEquipmentImageName(.Counter1)
                   ImgKey = "枠船アイテム"
                   ItmName = .Counter2 & "個"
 

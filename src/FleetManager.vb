@@ -1036,10 +1036,7 @@ Public Class FleetManager
         Next
         Return itemId
     End Function
-    Public Function dwi(shipId As Integer, slotNo As Integer) As Integer
-        Return GetEquipmentId(shipId, slotNo)
-    End Function
-    Public Sub SetEquipmentCount(shipId As Integer, slotNo As Integer, itemId As Integer)
+    Public Sub SetEquipmentId(shipId As Integer, slotNo As Integer, itemId As Integer)
         For Each entry In equipmentSlots
             With DirectCast(entry, AttributeSet)
                 If .Depth = shipId AndAlso .Scale = slotNo Then
@@ -1048,9 +1045,6 @@ Public Class FleetManager
                 End If
             End With
         Next
-    End Sub
-    Public Sub dwj(shipId As Integer, slotNo As Integer, itemId As Integer)
-        SetEquipmentCount(shipId, slotNo, itemId)
     End Sub
     Public Function RollDropItem(maxSlot As Integer, chance As Integer, seed As Integer) As Integer
         Dim itemId As Integer = 0
@@ -1127,7 +1121,7 @@ Public Class FleetManager
     Public Function GetMaterialNo(maxSlot As Integer, chance As Integer, seed As Integer) As Integer
         Return RollDropItem(maxSlot, chance, seed)
     End Function
-    Public Function GetSoundEffectName(value As Integer) As String
+    Public Function GetEquipmentImageName(value As Integer) As String
         Dim name As String = ""
         Try
             Select Case value
@@ -1153,20 +1147,14 @@ Public Class FleetManager
         Return name
     End Function
     '船アイテムの画像名
-    Public Function GetEquipmentImageName(itemId As Integer) As String
-        Return GetSoundEffectName(itemId)
-    End Function
     Public Function GetItemImageName(itemId As Integer) As String
-        Return GetSoundEffectName(itemId)
+        Return GetEquipmentImageName(itemId)
     End Function
     Public Function GetIconKey(itemId As Integer) As String
-        Return GetSoundEffectName(itemId)
+        Return GetEquipmentImageName(itemId)
     End Function
     Public Function GetShipPart(itemId As Integer) As String
-        Return GetSoundEffectName(itemId)
-    End Function
-    Public Function dwl(itemId As Integer) As String
-        Return GetSoundEffectName(itemId)
+        Return GetEquipmentImageName(itemId)
     End Function
     Public Function GetEquipmentName(itemId As Integer) As String
         Dim name As String = ""
@@ -1180,9 +1168,6 @@ Public Class FleetManager
         End Try
         Return name
 
-    End Function
-    Public Function dwm(itemId As Integer) As String
-        Return GetEquipmentName(itemId)
     End Function
     Public Sub AddItemStock(itemId As Integer)
         Dim found As Boolean = False
@@ -1340,9 +1325,6 @@ Public Class FleetManager
         Next
         Return rows
     End Function
-    Public Function dwt(shipId As Integer) As ArrayList
-        Return GetItemsForShip(shipId)
-    End Function
     Public Function GetShipClassName(sizeClass As Integer) As String
         Dim name As String = ""
         Select Case sizeClass
@@ -1388,9 +1370,6 @@ Public Class FleetManager
     Public Function GetItemDescription(itemId As Integer, Optional showSize As Boolean = True) As String
         Return GetEquipmentEffectText(itemId, showSize)
     End Function
-    Public Function dwv(itemId As Integer, Optional showSize As Boolean = True) As String
-        Return GetEquipmentEffectText(itemId, showSize)
-    End Function
     Public Function GetShipTypeName(shipType As Integer) As String
         Dim name As String = ""
         Try
@@ -1403,9 +1382,6 @@ Public Class FleetManager
         Return name
     End Function
     Public Function GetShipShape(shipType As Integer) As String
-        Return GetShipTypeName(shipType)
-    End Function
-    Public Function dww(shipType As Integer) As String
         Return GetShipTypeName(shipType)
     End Function
 
@@ -1505,9 +1481,6 @@ Public Class FleetManager
 
         End Try
         Return row
-    End Function
-    Public Function dwz(shipId As Integer, Optional equipped As Boolean = False) As CrewRow
-        Return BuildShipInfoRow(shipId, equipped)
     End Function
 
     Public Sub SetHull(shipId As Integer, hp As Integer)
@@ -1805,9 +1778,6 @@ Public Class FleetManager
         Next
         Return list
     End Function
-    Public Function dxl() As Collection
-        Return GetShipSummaryList()
-    End Function
 
     Public Sub RenumberShips()
         For slot = 0 To 5
@@ -1895,9 +1865,6 @@ Public Class FleetManager
         Return total
 
     End Function
-    Public Function dxn(slot As Integer) As Integer
-        Return HarvestShipSupply(slot)
-    End Function
 
     Public Sub SetShipExpedition(slot As Integer, goodsId As Integer, amount As Integer)
         For Each entry In ownedShips
@@ -1911,9 +1878,6 @@ Public Class FleetManager
 
         Next
 
-    End Sub
-    Public Sub dxo(slot As Integer, goodsId As Integer, amount As Integer)
-        SetShipExpedition(slot, goodsId, amount)
     End Sub
 
     Public Function GetStock(goodsId As Integer) As Integer
@@ -1944,9 +1908,6 @@ Public Class FleetManager
             End With
         Next
         Return result
-    End Function
-    Public Function dxq(goodsId As Integer, amount As Integer) As Boolean
-        Return IsExpeditionSatisfied(goodsId, amount)
     End Function
     Public Sub RemoveStock(goodsId As Integer, amount As Integer)
         Dim remaining As Integer = amount
@@ -2604,9 +2565,6 @@ Public Class FleetManager
         result = Join(parts, "/")
         Return result
     End Function
-    Public Function dyx() As String
-        Return SerializeState()
-    End Function
 
     Public Sub DeserializeState(data As String)
         Dim sections() As String = data.Split("/"c)
@@ -2711,9 +2669,6 @@ Public Class FleetManager
         retreatCounter.SetValue(CInt(sections(12)))
         expeditionCounter.SetValue(CInt(sections(13)))
 
-    End Sub
-    Public Sub dyy(data As String)
-        DeserializeState(data)
     End Sub
 
     Public Sub InitializeMap(seed As Integer)

@@ -50,7 +50,7 @@ Public Class FleetRegistry
         Dim before() As Integer, fleetIds() As Integer, counts() As Integer, newGuilds() As Integer
         Dim report As String
         Dim attempts As Integer, changes As Integer
-        Dim seed As Integer = Screens.Game.gmu + Screens.Game.gmr + Screens.Game.gna
+        Dim seed As Integer = Screens.Game.VoyageCount + Screens.Game.ActionPoints + Screens.Game.ShipCount
         Dim entry As Nation
         Dim oldGuild As Integer
 
@@ -182,9 +182,9 @@ Public Class FleetRegistry
                         ' Category, Weight and Cost are filled only when the slot has a secondary
                         ' value above 0. Otherwise they keep their defaults.
                         If .GetSecondaryStat(slot) > 0 Then
-                            record.Category = Screens.Islands.dfg(.GetSecondaryStat(slot))
+                            record.Category = Screens.Islands.GetGoodName(.GetSecondaryStat(slot))
                             record.Weight = .GetTertiaryStat(slot)
-                            record.Cost = Screens.Islands.den(.GetSecondaryStat(slot), .NationId, True)
+                            record.Cost = Screens.Islands.CalcTradeVolume(.GetSecondaryStat(slot), .NationId, True)
                         End If
                         list.Add(record)
                     Next
@@ -281,7 +281,7 @@ Public Class FleetRegistry
                 pairInfo = Screens.ShipItems.GetFleetRecord(.Wealth)
                 row.SetText(0, pairInfo.Label)
                 row.SetText(1, Screens.Calendar.GetRegionName(CType(.Province, GuildManager.RegionId)))
-                row.SetText(2, Screens.Islands.dge(.NationId))
+                row.SetText(2, Screens.Islands.GetPlaceName(.NationId))
                 row.SetText(3, CStr(.Harvest))
                 row.SetText(4, CStr(.Tactics))
                 row.SetText(5, CStr(.Wealth))
@@ -310,13 +310,13 @@ Public Class FleetRegistry
         For Each entry In fleets
             With entry
                 pairInfo = Screens.ShipItems.GetFleetRecord(.Wealth)
-                islandName = Screens.Islands.dge(.NationId)
+                islandName = Screens.Islands.GetPlaceName(.NationId)
                 For slot = 1 To 6
                     If .GetSecondaryStat(slot) > 0 Then
                         segment = Screens.ShipItems.GetGood(.GetSecondaryStat(slot))
                         row = New CaptainRecord(5)
-                        row.SetText(0, Screens.Islands.dfg(.GetSecondaryStat(slot)))
-                        row.SetText(1, Screens.Islands.dfq(segment.Depth))
+                        row.SetText(0, Screens.Islands.GetGoodName(.GetSecondaryStat(slot)))
+                        row.SetText(1, Screens.Islands.GetGoodCategoryName(segment.Depth))
                         row.SetText(2, CStr(.GetTertiaryStat(slot)))
                         row.SetText(3, pairInfo.Label)
                         row.SetText(4, islandName)
@@ -374,9 +374,6 @@ Public Class FleetRegistry
         result = Join(parts, "/")
         Return result
     End Function
-    Public Function drd() As String
-        Return Serialize()
-    End Function
 
     ''' <summary>
     ''' Replaces every fleet with those in data. Records are split on "/" and ":", so a record
@@ -399,9 +396,6 @@ Public Class FleetRegistry
                 fleets.Add(entry, "ID" & CStr(entry.Wealth))
             Next
         End If
-    End Sub
-    Public Sub dre(data As String)
-        Load(data)
     End Sub
 
     ''' <summary>

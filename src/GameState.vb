@@ -716,11 +716,6 @@ Public Class GameState
         End Get
     End Property
     '乱数の種や行動力を残した航海のアルバイトで使う別名
-    Public ReadOnly Property gmr() As Integer
-        Get
-            Return ActionPoints
-        End Get
-    End Property
     Public ReadOnly Property TradeCount() As Integer
         Get
             Return ActionPoints
@@ -746,11 +741,6 @@ Public Class GameState
 
 
             Return voyageCountCell.GetValue
-        End Get
-    End Property
-    Public ReadOnly Property gmu() As Integer
-        Get
-            Return VoyageCount
         End Get
     End Property
     Public ReadOnly Property Days() As Integer
@@ -785,11 +775,6 @@ Public Class GameState
 
 
             Return goldCell.GetValue
-        End Get
-    End Property
-    Public ReadOnly Property gmv() As Integer
-        Get
-            Return Gold
         End Get
     End Property
     Public ReadOnly Property Money() As Integer
@@ -976,11 +961,6 @@ Public Class GameState
             Return ShipCount
         End Get
     End Property
-    Public ReadOnly Property gna() As Integer
-        Get
-            Return ShipCount
-        End Get
-    End Property
     Public ReadOnly Property BattleCount() As Integer
         Get
             Return ShipCount
@@ -1113,9 +1093,6 @@ Public Class GameState
         Return joined
 
     End Function
-    Public Function dnb() As String
-        Return GetProfileData()
-    End Function
 
     Public Function GetSaveData() As String
         Dim astr() As String
@@ -1169,9 +1146,6 @@ Public Class GameState
 
         Return joined
 
-    End Function
-    Public Function dnc() As String
-        Return GetSaveData()
     End Function
 
     Public Sub LoadSaveData(ByVal data As String)
@@ -1232,9 +1206,6 @@ Public Class GameState
         lastUpdateTime = Now
 
     End Sub
-    Public Sub dnd(ByVal data As String)
-        LoadSaveData(data)
-    End Sub
 
     Public Property IsEventSeen() As Boolean
         Get
@@ -1270,11 +1241,6 @@ Public Class GameState
             stageCell.SetValue(value)
         End Set
     End Property
-    Public ReadOnly Property gnc() As Integer
-        Get
-            Return Stage
-        End Get
-    End Property
     Public ReadOnly Property Difficulty() As Integer
         Get
             Return Stage
@@ -1294,11 +1260,6 @@ Public Class GameState
 
             Me.playerNameText = value
         End Set
-    End Property
-    Public ReadOnly Property gnd() As String
-        Get
-            Return PlayerName
-        End Get
     End Property
 
 

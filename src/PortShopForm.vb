@@ -152,7 +152,7 @@ Public Class PortShopForm
         Me.goodsOffers = Screens.Islands.GetVillageOffers(Screens.Game.ShipCount)
         Me.DrawGoods()
 
-        Me.shipList = Screens.TradeGoods.dxl()
+        Me.shipList = Screens.TradeGoods.GetShipSummaryList()
         For cnt = 0 To 5
             Me.shipPanels(cnt).Visible = False
         Next
@@ -907,7 +907,7 @@ Public Class PortShopForm
             For cnt = 0 To Me.shipList.Count - 1
                 l3 = Me.cargoPlans("ID" & cnt)
                 If l3.ThirdValue = 1 Then
-                    n9 += Screens.TradeGoods.dxn(cnt)
+                    n9 += Screens.TradeGoods.HarvestShipSupply(cnt)
                 End If
 
                 If l3.FirstValue <> 0 Then
@@ -915,9 +915,9 @@ Public Class PortShopForm
                     If n8 >= l3.SecondValue Then
                         Dim ju1 As ItemRecord2 = Me.shipList("ID" & cnt)
                         If l3.FirstValue = ju1.Slots Then
-                            Screens.TradeGoods.dxo(cnt, l3.FirstValue, l3.SecondValue + ju1.Rarity)
+                            Screens.TradeGoods.SetShipExpedition(cnt, l3.FirstValue, l3.SecondValue + ju1.Rarity)
                         Else
-                            Screens.TradeGoods.dxo(cnt, l3.FirstValue, l3.SecondValue)
+                            Screens.TradeGoods.SetShipExpedition(cnt, l3.FirstValue, l3.SecondValue)
                         End If
                         Screens.Islands.SetListingStock(l3.FirstValue, l3.SecondValue)
                         num3 += Screens.Islands.GetAdjustedGoodPrice(l3.FirstValue) * l3.SecondValue
@@ -1939,7 +1939,7 @@ Public Class PortShopForm
                 Next
                 Me.goodsOffers = Screens.Islands.GetVillageOffers(Screens.Game.ShipCount)
                 Me.DrawGoods()
-                Me.shipList = Screens.TradeGoods.dxl()
+                Me.shipList = Screens.TradeGoods.GetShipSummaryList()
                 Me.DrawShips()
                 Me.UpdateTradeStatus()
         End Select

@@ -204,7 +204,7 @@ Public Class ShipyardScreen2
 
 					''船を再保存
 					For i = 0 To ship_width - 1
-						Call Screens.TradeGoods.dwj(sendNo, i + 1, CInt(iLatestItemSlot(i).GetValue()))
+						Call Screens.TradeGoods.SetEquipmentId(sendNo, i + 1, CInt(iLatestItemSlot(i).GetValue()))
 					Next
 
 					pDisp.Enabled = False
@@ -401,7 +401,7 @@ Public Class ShipyardScreen2
 			If iLatestItemSlot(s).GetValue() > 0 Then
 
 				''装備中のアイテムの情報を登録
-				iLatestName = Screens.TradeGoods.dwl(CInt(iLatestItemSlot(s).GetValue()))
+				iLatestName = Screens.TradeGoods.GetEquipmentImageName(CInt(iLatestItemSlot(s).GetValue()))
 
 				''ドラッグ開始
 				Dim DE As System.Windows.Forms.DragDropEffects
@@ -492,7 +492,7 @@ Public Class ShipyardScreen2
 				Helpers.DrawRectangleBorder(gr, New Rectangle(0, 0, iIconFrame.Width, iIconFrame.Height), 1, Color.Gold)
 
 				Dim s1 As String
-				s1 = Screens.TradeGoods.dwm(CInt(iLatestItemSlot(s).GetValue())) & vbCrLf & Screens.TradeGoods.dwv(CInt(iLatestItemSlot(s).GetValue()), False)
+				s1 = Screens.TradeGoods.GetEquipmentName(CInt(iLatestItemSlot(s).GetValue())) & vbCrLf & Screens.TradeGoods.GetEquipmentEffectText(CInt(iLatestItemSlot(s).GetValue()), False)
 
 				Dim ft As New Font("MS UI Gothic", 12)
 				Helpers.DrawAlignedText(gr, s1, ft, New RectangleF(0, 0, iIconFrame.Width, iIconFrame.Height), Color.White, StringAlignment.Center, StringAlignment.Center, False)
@@ -521,7 +521,7 @@ Public Class ShipyardScreen2
 		cnt = CInt(cList.GetCellValueByHeader(iRow, "所持数"))
 
 		If cnt > 0 Then
-			iLatestName = Screens.TradeGoods.dwl(itm)
+			iLatestName = Screens.TradeGoods.GetEquipmentImageName(itm)
 
 			Dim bm As Bitmap = New Bitmap(56, 56)
 			Dim mCursor As Cursor
@@ -631,7 +631,7 @@ Public Class ShipyardScreen2
 
 				If iLatestItemSlot(i).GetValue() > 0 Then
 					gr.DrawImage(
-					Screens.Images.pf(Screens.TradeGoods.dwl(CInt(iLatestItemSlot(i).GetValue()))),
+					Screens.Images.pf(Screens.TradeGoods.GetEquipmentImageName(CInt(iLatestItemSlot(i).GetValue()))),
 					3,
 					3,
 					New Rectangle(0, 0, 50, 50),
@@ -685,20 +685,20 @@ Public Class ShipyardScreen2
 		sendNo = sh
 		ship_width = sSize
 
-		sendItem = Screens.TradeGoods.dwz(sendNo, False)
+		sendItem = Screens.TradeGoods.BuildShipInfoRow(sendNo, False)
 
 		''装備スロットを準備
 		For i = 0 To lItemMini.Count - 1
 			If i <= ship_width - 1 Then
 				lItemMini(i).Visible = True
-				iLatestItemSlot(i).SetValue(Screens.TradeGoods.dwi(sendNo, i + 1))
+				iLatestItemSlot(i).SetValue(Screens.TradeGoods.GetEquipmentId(sendNo, i + 1))
 			Else
 				lItemMini(i).Visible = False
 			End If
 		Next
 
 		''船装備の一覧
-		Tnam = Screens.TradeGoods.dwt(sendNo)
+		Tnam = Screens.TradeGoods.GetItemsForShip(sendNo)
 		If Tnam.Count > 0 Then
 			Helpers.SortListWithDuplicates(Tnam, 3, False)
 			cList.LoadGrid(Screens.Tables.GetTable("船アイテム装備"), Tnam, True)

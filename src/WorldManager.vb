@@ -469,7 +469,7 @@ Public Class WorldManager
                             unit = Screens.ShipItems.GetItem(.Counter4)
                             row.SetText(5, unit.Name)
                         ElseIf .Counter3 = 3 Then
-                            row.SetText(5, Screens.TradeGoods.dww(.Counter4))
+                            row.SetText(5, Screens.TradeGoods.GetShipTypeName(.Counter4))
                         End If
                     Else
                         row.SetText(5, "")
@@ -759,7 +759,7 @@ Public Class WorldManager
                         Dim goodInfo As SegmentRecord
                         goodInfo = Screens.ShipItems.GetGood(.Counter0)
                         If isSelling = False Then
-                            Select Case Screens.Game.gnc
+                            Select Case Screens.Game.Stage
                                 Case 0
                                     rate = rate * 3
                                 Case 1
@@ -772,7 +772,7 @@ Public Class WorldManager
                                     rate = rate * 0.9
                             End Select
                         Else
-                            Select Case Screens.Game.gnc
+                            Select Case Screens.Game.Stage
                                 Case 0
                                     rate = rate * 1.5
                                 Case 1
@@ -827,10 +827,6 @@ Public Class WorldManager
     End Function
 
     Public Function GetGoodsPrice(ByVal goodId As Integer, ByVal placeId As Integer, Optional ByVal isSelling As Boolean = False) As Integer
-        Return CalcTradeVolume(goodId, placeId, isSelling)
-    End Function
-
-    Public Function den(ByVal goodId As Integer, ByVal placeId As Integer, Optional ByVal isSelling As Boolean = False) As Integer
         Return CalcTradeVolume(goodId, placeId, isSelling)
     End Function
 
@@ -1106,7 +1102,7 @@ Public Class WorldManager
         For Each listing In listings
             With listing
                 If .Flag4 = True Then
-                    If .Counter1 <> Screens.Game.gna Then
+                    If .Counter1 <> Screens.Game.ShipCount Then
                         If kind = GuildManager.RequestKind.Sale Or .Counter9 = 0 Then
                             skip = False
                             For Each excludedRow In excluded
@@ -1220,10 +1216,6 @@ Public Class WorldManager
         Return GetGoodName(goodId)
     End Function
 
-    Public Function dfg(ByVal goodId As Integer) As String
-        Return GetGoodName(goodId)
-    End Function
-
     Public Function GetPromotionRows(ByVal kindName As String) As ArrayList
         Dim rows As ArrayList
         rows = New ArrayList
@@ -1231,7 +1223,7 @@ Public Class WorldManager
         For Each listing In listings
             With listing
                 If .Flag4 = True Then
-                    If .Counter1 <> Screens.Game.gna Then
+                    If .Counter1 <> Screens.Game.ShipCount Then
                         Dim eligible As Boolean
                         eligible = False
                         If kindName = "安売り" Then
@@ -1257,7 +1249,7 @@ Public Class WorldManager
                             If kindName = "安売り" Then
                                 fee = CalcSaleFee(.Counter0)
                                 row.SetText(2, CStr(fee))
-                                If Screens.Game.gmv < fee Then
+                                If Screens.Game.Gold < fee Then
                                     row.SetColor(2, "ff0000")
                                 End If
                                 row.SetText(3, CStr(CalcSaleIncome(.Counter0)))
@@ -1269,7 +1261,7 @@ Public Class WorldManager
                             ElseIf kindName = "流行" Then
                                 fee = CalcTrendFee(.Counter0)
                                 row.SetText(2, CStr(fee))
-                                If Screens.Game.gmv < fee Then
+                                If Screens.Game.Gold < fee Then
                                     row.SetColor(2, "ff0000")
                                 End If
                                 row.SetText(3, CStr(CalcTrendIncome(.Counter0)))
@@ -1279,7 +1271,7 @@ Public Class WorldManager
                                     row.SetText(4, "×")
                                 End If
                             End If
-                            If Screens.TradeGoods.dxq(.Counter0, 1) = True Then
+                            If Screens.TradeGoods.IsExpeditionSatisfied(.Counter0, 1) = True Then
                                 row.SetText(5, "○")
                             Else
                                 row.SetText(5, "×")
@@ -1309,7 +1301,7 @@ Public Class WorldManager
             Dim priceFactor As Double
             priceFactor = 1 + (goodInfo.Height / 10)
             Dim distance As Integer
-            distance = CalcPlaceDistance(Screens.Game.gna, listing.Counter1)
+            distance = CalcPlaceDistance(Screens.Game.ShipCount, listing.Counter1)
             Dim distanceFactor As Double
             distanceFactor = distance / 400
             Dim baseValue As Double
@@ -1335,7 +1327,7 @@ Public Class WorldManager
             Dim priceFactor As Double
             priceFactor = 1 + (goodInfo.Height / 8)
             Dim distance As Integer
-            distance = CalcPlaceDistance(Screens.Game.gna, listing.Counter1)
+            distance = CalcPlaceDistance(Screens.Game.ShipCount, listing.Counter1)
             Dim baseFee As Double
             baseFee = (12 - (distance / 500)) * 100
             fee = baseFee * priceFactor * villageFactor
@@ -1363,7 +1355,7 @@ Public Class WorldManager
             Dim priceFactor As Double
             priceFactor = 1 + (goodInfo.Height / 4)
             Dim distance As Integer
-            distance = CalcPlaceDistance(Screens.Game.gna, listing.Counter1)
+            distance = CalcPlaceDistance(Screens.Game.ShipCount, listing.Counter1)
             Dim baseFee As Double
             baseFee = (21 - (distance / 500)) * 300
             fee = baseFee * priceFactor * villageFactor
@@ -1388,7 +1380,7 @@ Public Class WorldManager
             Dim priceFactor As Double
             priceFactor = 1 + (goodInfo.Height / 8)
             Dim distance As Integer
-            distance = CalcPlaceDistance(Screens.Game.gna, listing.Counter1)
+            distance = CalcPlaceDistance(Screens.Game.ShipCount, listing.Counter1)
             Dim distanceFactor As Double
             distanceFactor = distance / 300
             Dim baseValue As Double
@@ -1538,10 +1530,6 @@ Public Class WorldManager
                 name = "金属加工"
         End Select
         Return name
-    End Function
-
-    Public Function dfq(ByVal category As Integer) As String
-        Return GetGoodCategoryName(category)
     End Function
 
     Public Function FindGoodIdByName(ByVal goodName As String) As Integer
@@ -1824,7 +1812,7 @@ Public Class WorldManager
                 row.SetText(4, CStr(.Counter05))
                 row.SetText(5, CStr(.Counter03))
                 If .Flag06 = True Then
-                    row.SetText(6, CStr(Screens.Ships.dzp(.Counter01)) & "人")
+                    row.SetText(6, CStr(Screens.Ships.CountUnjoinedAtPort(.Counter01)) & "人")
                 Else
                     row.SetText(6, "不明")
                 End If
@@ -1844,10 +1832,6 @@ Public Class WorldManager
     End Function
 
     Public Function IslandName(ByVal placeId As Integer) As String
-        Return GetPlaceName(placeId)
-    End Function
-
-    Public Function dge(ByVal placeId As Integer) As String
         Return GetPlaceName(placeId)
     End Function
 
@@ -1911,13 +1895,13 @@ Public Class WorldManager
         advanced = False
         Try
             Dim village As EightSettingStore
-            village = villages("ID" & Screens.Game.gna)
+            village = villages("ID" & Screens.Game.ShipCount)
             With village
                 .RaiseCounter07(amount)
                 If .Counter07 >= CalcVillageUpgradeCost(.Counter04) Then
                     .Counter07 = 0
                     newGoodId = 0
-                    newGoodId = ActivateNextListing(Screens.Game.gna)
+                    newGoodId = ActivateNextListing(Screens.Game.ShipCount)
                     advanced = True
                 End If
             End With
@@ -2048,7 +2032,7 @@ Public Class WorldManager
         bonus = 0
         Try
             Dim village As EightSettingStore
-            village = villages("ID" & Screens.Game.gna)
+            village = villages("ID" & Screens.Game.ShipCount)
             bonus = village.Counter02 ^ 2 * 5000
         Catch ex As Exception
         End Try
@@ -2300,10 +2284,6 @@ Public Class WorldManager
         Return result
     End Function
 
-    Public Function dgy() As String
-        Return SerializeState()
-    End Function
-
     Public Sub LoadState(ByVal data As String)
         Dim sections() As String
         sections = data.Split("/"c)
@@ -2376,10 +2356,6 @@ Public Class WorldManager
                 Next
             End If
         End If
-    End Sub
-
-    Public Sub dgz(ByVal data As String)
-        LoadState(data)
     End Sub
 
     Public Sub GenerateWorld(ByVal seed As Integer)

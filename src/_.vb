@@ -37,12 +37,12 @@ Public Class SaveLoadMenu
         ' other count leaves the current game untouched. No section string may contain a comma.
         If UBound(datall) = 5 Then
             ' The order must match the tmp(0) to tmp(5) order in WriteSave.
-            Screens.Game.dnd(datall(0))
+            Screens.Game.LoadSaveData(datall(0))
             Screens.Calendar.Deserialize(datall(1))
-            Screens.Islands.dgz(datall(2))
-            Screens.Ships.ebx(datall(3))
-            Screens.Crew.dre(datall(4))
-            Screens.TradeGoods.dyy(datall(5))
+            Screens.Islands.LoadState(datall(2))
+            Screens.Ships.Load(datall(3))
+            Screens.Crew.Load(datall(4))
+            Screens.TradeGoods.DeserializeState(datall(5))
         End If
     End Sub
     ''' <summary>
@@ -54,14 +54,14 @@ Public Class SaveLoadMenu
 
         ' The header text must fit in 150 bytes (75 UTF-16 characters). Unused header bytes stay
         ' zero.
-        Dim head() As Byte = Text.Encoding.Unicode.GetBytes(Screens.Game.dnb)
+        Dim head() As Byte = Text.Encoding.Unicode.GetBytes(Screens.Game.GetProfileData)
         Dim tmp(5) As String
-        tmp(0) = Screens.Game.dnc
+        tmp(0) = Screens.Game.GetSaveData
         tmp(1) = Screens.Calendar.Serialize
-        tmp(2) = Screens.Islands.dgy
-        tmp(3) = Screens.Ships.ebw
-        tmp(4) = Screens.Crew.drd
-        tmp(5) = Screens.TradeGoods.dyx
+        tmp(2) = Screens.Islands.SerializeState
+        tmp(3) = Screens.Ships.Save
+        tmp(4) = Screens.Crew.Serialize
+        tmp(5) = Screens.TradeGoods.SerializeState
         ' ReadSave splits on this comma, so no section may contain one.
         Dim joint As String = String.Join(",", tmp)
         Dim bodynon() As Byte = Text.Encoding.Unicode.GetBytes(joint)
@@ -364,7 +364,7 @@ Public Class StoryScreen
         Dim htm As String = ""
 
         htm &= "ロンデール王国暦256年" & vbCrLf
-        htm &= "ロンデール王国領ローフェ諸島に<color=#ffd700>" & Screens.Game.gnd & "</color>は住んでいた" & vbCrLf & vbCrLf
+        htm &= "ロンデール王国領ローフェ諸島に<color=#ffd700>" & Screens.Game.PlayerName & "</color>は住んでいた" & vbCrLf & vbCrLf
         htm &= "商人戦争と呼ばれたロンデール王国と王国御用達商人に端を発する経済戦争は、" & vbCrLf
         htm &= "世界各国と有力商人を巻き込んだ争いに発展した" & vbCrLf & vbCrLf
         htm &= "国民を味方につけ優勢だったロンデール王国は、国王の死を起点に雪崩のように崩れ、" & vbCrLf
@@ -378,15 +378,15 @@ Public Class StoryScreen
         htm &= "いつしか大型船の設計図は失われ、船大工の腕も落ち、船の生産速度は加速度的に遅くなっていた" & vbCrLf & vbCrLf
         htm &= "船を失った者は島で生産者となり、船を持つものは商人となった" & vbCrLf
         htm &= "一部の船を持つ者が商人を襲う海賊になると、商人はギルドを作って対抗した" & vbCrLf & vbCrLf & vbCrLf
-        htm &= "<color=#ffd700>" & Screens.Game.gnd & "</color>には夢があった" & vbCrLf & vbCrLf
-        htm &= "ロンデール王国を飛び出し、ローフェ諸島で力を蓄え王国御用達商人に挑んだ" & vbCrLf & "交易王<color=#ffd700>" & Screens.Game.gnd & "</color>" & vbCrLf
+        htm &= "<color=#ffd700>" & Screens.Game.PlayerName & "</color>には夢があった" & vbCrLf & vbCrLf
+        htm &= "ロンデール王国を飛び出し、ローフェ諸島で力を蓄え王国御用達商人に挑んだ" & vbCrLf & "交易王<color=#ffd700>" & Screens.Game.PlayerName & "</color>" & vbCrLf
         htm &= "自分と同じ名前を持つこの王のようにローフェ諸島から世界に挑みたい！" & vbCrLf & vbCrLf
         htm &= "そのためには島の生産物を支配するギルドに入会しなければならない" & vbCrLf
         htm &= "ギルドに入会するには商人にならなければならず、商人になるには船が要る" & vbCrLf
-        htm &= "生産者の息子である<color=#ffd700>" & Screens.Game.gnd & "</color>には高価な船を手に入れる術はない" & vbCrLf & vbCrLf
+        htm &= "生産者の息子である<color=#ffd700>" & Screens.Game.PlayerName & "</color>には高価な船を手に入れる術はない" & vbCrLf & vbCrLf
         htm &= "ある日、海賊に襲われたのか、いまにも沈没しそうなほどダメージを受けた、" & vbCrLf
-        htm &= "無人の小型船が<color=#ffd700>" & Screens.Game.gnd & "</color>のいる島に流れ着いた" & vbCrLf & vbCrLf
-        htm &= "無人の船は発見者のもの、ローフェ諸島の古来からのルールにより、" & vbCrLf & "船を手に入れた<color=#ffd700>" & Screens.Game.gnd & "</color>は、"
+        htm &= "無人の小型船が<color=#ffd700>" & Screens.Game.PlayerName & "</color>のいる島に流れ着いた" & vbCrLf & vbCrLf
+        htm &= "無人の船は発見者のもの、ローフェ諸島の古来からのルールにより、" & vbCrLf & "船を手に入れた<color=#ffd700>" & Screens.Game.PlayerName & "</color>は、"
         htm &= "５年の歳月をかけて船を修理し、晴れて商人になった" & vbCrLf
         ' The guild name comes from the current region index, cast to GuildManager.RegionId.
         htm &= "<color=#ffd700>" & Screens.Calendar.GetRegionName(CType(Screens.Calendar.GetCurrentRegionIndex(), GuildManager.RegionId)) & "</color>への入会を認められると幼馴染を誘い、海へでた"
@@ -399,18 +399,18 @@ Public Class StoryScreen
     Private Sub PlayEnding()
         Dim htm As String = ""
         Screens.Sounds.qw("エンディング")
-        htm &= "すべてのギルドでトップを取った<color=#ffd700>" & Screens.Game.gnd & "</color>は、ローフェ諸島で最も尊敬を集める存在となった" & vbCrLf
+        htm &= "すべてのギルドでトップを取った<color=#ffd700>" & Screens.Game.PlayerName & "</color>は、ローフェ諸島で最も尊敬を集める存在となった" & vbCrLf
         htm &= "ロンデール王国を支配する王国御用達商人はこれを危険視し、あの手この手の妨害を仕掛けてきた" & vbCrLf
         htm &= "地理的に離れていることも幸いし、散発的な妨害にとどまり、致命傷には到らなかった" & vbCrLf & vbCrLf
         htm &= "しかしローフェ諸島で生産した特産品の売買には、" & vbCrLf
         htm &= "２０％の税金がかけられることがロンデール議会で制定されると、" & vbCrLf
-        htm &= "ローフェ諸島で<color=#ffd700>" & Screens.Game.gnd & "</color>に反抗してきた勢力も彼を支持し、" & vbCrLf & vbCrLf
+        htm &= "ローフェ諸島で<color=#ffd700>" & Screens.Game.PlayerName & "</color>に反抗してきた勢力も彼を支持し、" & vbCrLf & vbCrLf
         htm &= "ローフェ諸島はロンデール王国から独立を宣言した" & vbCrLf & vbCrLf
         htm &= "独立を認めないロンデール王国は艦隊を差し向けたが、錬度、士気ともに低く、" & vbCrLf
-        htm &= "<color=#ffd700>" & Screens.Game.gnd & "</color>の寝返り工作などの計略で艦隊は、ローフェ諸島側に吸収された" & vbCrLf
+        htm &= "<color=#ffd700>" & Screens.Game.PlayerName & "</color>の寝返り工作などの計略で艦隊は、ローフェ諸島側に吸収された" & vbCrLf
         htm &= "戦力を増したローフェ諸島の艦隊が、ロンデール王国の港に現れ、" & vbCrLf
         htm &= "首都ロンデリアに向け砲撃を開始すると、すぐさまロンデール王国は講和条約を締結、独立を承認した" & vbCrLf & vbCrLf
-        htm &= "独立すると、<color=#ffd700>" & Screens.Game.gnd & "</color>は特定のギルドを優遇することなく、また生産者にも平等な改革に着手し、" & vbCrLf
+        htm &= "独立すると、<color=#ffd700>" & Screens.Game.PlayerName & "</color>は特定のギルドを優遇することなく、また生産者にも平等な改革に着手し、" & vbCrLf
         htm &= "ローフェ諸島は５０年前と同じように世界各国と渡り合えるようになり、" & vbCrLf
         htm &= "ローフェの奇跡と呼ばれるようになった" & vbCrLf & vbCrLf & vbCrLf
         htm &= "　スタッフロール" & vbCrLf & vbCrLf

@@ -96,8 +96,8 @@ Public Class FleetTests
         Assert.Equal(4, Screens.Game.GetSeaPoints())
 
         Dim loaded As New FleetManager
-        loaded.dyy(fleet.dyx())
-        Assert.Equal(fleet.dyx(), loaded.dyx())
+        loaded.DeserializeState(fleet.SerializeState())
+        Assert.Equal(fleet.SerializeState(), loaded.SerializeState())
         Assert.Equal(4, loaded.GetBattlePoints())
         Assert.Equal(1, loaded.GetBattleWins())
         Assert.Equal(1, loaded.GetBattleDraws())
@@ -130,7 +130,7 @@ Public Class FleetTests
         crew.SetFleetLinkValue(CType(2, GameState.UpgradeKind), 1, 4, 2)
 
         Dim loaded As New CrewManager
-        loaded.ebx(crew.ebw())
+        loaded.Load(crew.Save())
         Assert.Equal(1, loaded.GetItemCount(121))
         Assert.Equal(2, loaded.GetFleetLinkValue(CType(2, GameState.UpgradeKind), 1, 4))
         Assert.Equal(command + Screens.ShipItems.GetItem(1).Defense, loaded.GetAbilityValue(1, DeviceRegisters.RegisterIndex.統率))
@@ -215,8 +215,8 @@ Public Class FleetTests
         Assert.Equal(before + 500, rivals.GetRegularProfit(guild) + rivals.GetRegularMaxStability(guild))
 
         Dim loaded As New FleetRegistry
-        loaded.dre(rivals.drd())
-        Assert.Equal(rivals.drd(), loaded.drd())
+        loaded.Load(rivals.Serialize())
+        Assert.Equal(rivals.Serialize(), loaded.Serialize())
         Assert.Equal(rivals.GetRegularProfit(guild), loaded.GetRegularProfit(guild))
     End Sub
 End Class

@@ -46,10 +46,10 @@ Public Class GameStateTests
         game.RollEvent()
         game.AddRecord(1, GameState.RecordKind.Coins, 40)
         game.AddRecord(2, GameState.RecordKind.SeaPoints, 9)
-        Dim saved As String = game.dnc
+        Dim saved As String = game.GetSaveData
 
         Dim loaded As New GameState
-        loaded.dnd(saved)
+        loaded.LoadSaveData(saved)
         Assert.Equal(saved, loaded.GetSaveData())
         Assert.Equal("ルーク", loaded.PlayerName)
         Assert.Equal(2750, loaded.Gold)

@@ -62,7 +62,7 @@ Public Class ShipyardTests
         Next
         Assert.Equal(4, stocked.Count)
         Dim offered As New List(Of String)
-        For Each row As CaptainRecord In fleet.dwt(shipId)
+        For Each row As CaptainRecord In fleet.GetItemsForShip(shipId)
             offered.Add(row.Value(3))
         Next
         For kind As Integer = 1 To 4

@@ -25,7 +25,7 @@ Public Class TradeTests
         Dim offer As TimedState = Screens.Islands.GetVillageOffers(1)("ID0")
         Dim gold As Integer = Screens.Game.Gold
         Answering(shop, "cMSG", "cMSG_Closed", Sub() Handle(shop, "MenuButton_Click", "確定"))
-        Dim ship As ItemRecord2 = Screens.TradeGoods.dxl()("ID0")
+        Dim ship As ItemRecord2 = Screens.TradeGoods.GetShipSummaryList()("ID0")
         Assert.Equal(offer.Tag, ship.Tag)
         Assert.True(ship.Rarity > 0)
         Assert.Equal(gold - offer.Min * ship.Rarity, Screens.Game.Gold)
@@ -34,13 +34,13 @@ Public Class TradeTests
         shop.ShowTradeHome()
         ChooseCrew(shop)
         Handle(shop, "MenuButton_Click", "すべて売却")
-        ship = Screens.TradeGoods.dxl()("ID0")
+        ship = Screens.TradeGoods.GetShipSummaryList()("ID0")
         Dim sale As Integer = Screens.Islands.GetGoodsPrice(ship.Slots, 2, False) * ship.Rarity
         gold = Screens.Game.Gold
         Answering(shop, "cMSG", "cMSG_Closed", Sub() Handle(shop, "MenuButton_Click", "確定"))
         ' The guild takes a tenth of the sale as its fee.
         Assert.Equal(gold + sale - sale \ 10, Screens.Game.Gold)
-        Assert.Equal(0, Screens.TradeGoods.dxl()("ID0").Rarity)
+        Assert.Equal(0, Screens.TradeGoods.GetShipSummaryList()("ID0").Rarity)
     End Sub
 
     <Fact>
