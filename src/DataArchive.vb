@@ -5,17 +5,17 @@
 Public Class DataArchive
 
     '存在確認
-    Public Function os(ByVal path As String) As Boolean
+    Public Function FileExists(ByVal path As String) As Boolean
         Return IO.File.Exists(path)
     End Function
 
     '全体読込
-    Public Function ow(ByVal path As String) As Byte()
+    Public Function ReadFile(ByVal path As String) As Byte()
         Return IO.File.ReadAllBytes(path)
     End Function
 
     '先頭からcountバイト読込（短いファイルは残りが0）
-    Public Function ov(ByVal path As String, ByVal count As Integer) As Byte()
+    Public Function ReadHead(ByVal path As String, ByVal count As Integer) As Byte()
         Using stream As IO.FileStream = IO.File.OpenRead(path)
             Dim head(count - 1) As Byte
             stream.Read(head, 0, count)
@@ -24,19 +24,19 @@ Public Class DataArchive
     End Function
 
     ''' <summary>
-    ''' Creates the folder of the path, so that op can write a file into it.
+    ''' Creates the folder of the path, so that WriteFile can write a file into it.
     ''' </summary>
-    Public Sub oq(ByVal path As String)
+    Public Sub CreateFolder(ByVal path As String)
         IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(path))
     End Sub
 
     '書込（上書き）
-    Public Sub op(ByVal path As String, ByVal data() As Byte)
+    Public Sub WriteFile(ByVal path As String, ByVal data() As Byte)
         IO.File.WriteAllBytes(path, data)
     End Sub
 
     'ログ追記
-    Public Sub om(ByVal path As String, ByVal text As String)
+    Public Sub AppendLog(ByVal path As String, ByVal text As String)
         IO.File.AppendAllText(path, text & vbCrLf)
     End Sub
 

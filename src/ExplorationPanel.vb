@@ -11,7 +11,7 @@ Partial Public Class ExplorationPanel
         Dim sFont As New Font("MS UI Gothic", 12)
         Using g As Graphics = Graphics.FromImage(ptMapLeft.Image)
             With g
-                .DrawImage(Screens.Images.pf("探検"), 0, 0, New Rectangle(ptMapLeft.Left, ptMapLeft.Top, ptMapLeft.Width, ptMapLeft.Height), GraphicsUnit.Pixel)
+                .DrawImage(Screens.Images.GetImage("探検"), 0, 0, New Rectangle(ptMapLeft.Left, ptMapLeft.Top, ptMapLeft.Width, ptMapLeft.Height), GraphicsUnit.Pixel)
 
                 'ベースの黒塗り
                 Helpers.FillTransparentRectangle(g, New Point(0, 0), New Size(ptMapLeft.Width, ptMapLeft.Height), Color.Black, 30)
@@ -26,11 +26,11 @@ Partial Public Class ExplorationPanel
                 Dim spot As MediumSettings = Screens.Islands.GetSpot(Screens.Game.ShipCount, areaIndex + 1)
                 For i As Integer = 1 To spot.Counter3
                     If i <= 4 Then
-                        g.DrawImage(Screens.Images.pf("星bronze15"), 2 + (i - 1) * 20, 30, New Rectangle(0, 0, 15, 15), GraphicsUnit.Pixel)
+                        g.DrawImage(Screens.Images.GetImage("星bronze15"), 2 + (i - 1) * 20, 30, New Rectangle(0, 0, 15, 15), GraphicsUnit.Pixel)
                     ElseIf i <= 8 Then
-                        g.DrawImage(Screens.Images.pf("星silver15"), 2 + (i - 1) * 20, 30, New Rectangle(0, 0, 15, 15), GraphicsUnit.Pixel)
+                        g.DrawImage(Screens.Images.GetImage("星silver15"), 2 + (i - 1) * 20, 30, New Rectangle(0, 0, 15, 15), GraphicsUnit.Pixel)
                     Else
-                        g.DrawImage(Screens.Images.pf("星gold15"), 2 + (i - 1) * 20, 30, New Rectangle(0, 0, 15, 15), GraphicsUnit.Pixel)
+                        g.DrawImage(Screens.Images.GetImage("星gold15"), 2 + (i - 1) * 20, 30, New Rectangle(0, 0, 15, 15), GraphicsUnit.Pixel)
                     End If
                 Next
 
@@ -112,7 +112,7 @@ Partial Public Class ExplorationPanel
                     '#1 英雄の技術力上昇
                     If rolls(0) <= Screens.Ships.GetTrainingCost(members(i), rolls(0)) Then
                         leadershipValue = leadershipValue * (1 + Screens.Ships.GetLevel(members(i), False, 1) / 10)
-                        memberTexts(i) = Helpers.tc(memberTexts(i), Screens.Ships.GetSkillName(CrewManager.Specialty.Hero) & "が発動")
+                        memberTexts(i) = Helpers.AppendLine(memberTexts(i), Screens.Ships.GetSkillName(CrewManager.Specialty.Hero) & "が発動")
 
                         If Screens.Ships.TryRandomLevelUp(members(i), rolls(0)) Then
                             memberTexts(i) = memberTexts(i) & " (Lv" & Screens.Ships.GetLevel(members(i), False, 1) & "になった)"
@@ -124,7 +124,7 @@ Partial Public Class ExplorationPanel
                     '#2 戦の天才上昇
                     If rolls(1) <= Screens.Ships.GetTrainingCost(members(i), rolls(1)) Then
                         combatValue = combatValue * (1 + Screens.Ships.GetLevel(members(i), False, 1) / 10)
-                        memberTexts(i) = Helpers.tc(memberTexts(i), Screens.Ships.GetSkillName(CrewManager.Specialty.WarGenius) & "が発動")
+                        memberTexts(i) = Helpers.AppendLine(memberTexts(i), Screens.Ships.GetSkillName(CrewManager.Specialty.WarGenius) & "が発動")
 
                         If Screens.Ships.TryRandomLevelUp(members(i), rolls(1)) Then
                             memberTexts(i) = memberTexts(i) & " (Lv" & Screens.Ships.GetLevel(members(i), False, 1) & "になった)"
@@ -135,7 +135,7 @@ Partial Public Class ExplorationPanel
                 ElseIf Screens.Ships.GetSpecialty(members(i)) = CrewManager.Specialty.Entertainer AndAlso rolls(2) <= 10 + Screens.Ships.GetLevel(members(i), True, rolls(2)) * 4 Then
                     '#7 宴会芸人
                     banquetLevel = banquetLevel + Screens.Ships.GetLevel(members(i), False, 1)
-                    memberTexts(i) = Helpers.tc(memberTexts(i), Screens.Ships.GetSkillName(CrewManager.Specialty.Entertainer) & "が発動")
+                    memberTexts(i) = Helpers.AppendLine(memberTexts(i), Screens.Ships.GetSkillName(CrewManager.Specialty.Entertainer) & "が発動")
 
                     If Screens.Ships.TryRandomLevelUp(members(i), rolls(2)) Then
                         memberTexts(i) = memberTexts(i) & " (Lv" & Screens.Ships.GetLevel(members(i), False, 1) & "になった)"
@@ -231,7 +231,7 @@ Partial Public Class ExplorationPanel
         Dim treasureId As Integer = 0
         Dim completed As Boolean = Screens.Islands.TryWorkSpot(Screens.Game.ShipCount, SelectedSlot + 1, totalLeadership, treasureId)
         If completed Then
-            resultText = Helpers.tc(resultText, AreaNames(SelectedSlot) & "Lv" & spotLevel & "の探検が終わりました")
+            resultText = Helpers.AppendLine(resultText, AreaNames(SelectedSlot) & "Lv" & spotLevel & "の探検が終わりました")
 
             'エリア限定アイテムの獲得
             Dim itemId As Integer = 0
@@ -251,7 +251,7 @@ Partial Public Class ExplorationPanel
             End If
 
         Else
-            resultText = Helpers.tc(resultText, "探検値 " & spot.Counter2 & "/" & Screens.Islands.GetSpotCost(Screens.Game.ShipCount, SelectedSlot + 1))
+            resultText = Helpers.AppendLine(resultText, "探検値 " & spot.Counter2 & "/" & Screens.Islands.GetSpotCost(Screens.Game.ShipCount, SelectedSlot + 1))
         End If
 
         '名声
@@ -262,29 +262,29 @@ Partial Public Class ExplorationPanel
 
         fame = Fix(fame * Screens.Game.GetSpeedFactor())
         If fame < 1 Then fame = 1
-        resultText = Helpers.tc(resultText, "名声" & fame & "を獲得")
+        resultText = Helpers.AppendLine(resultText, "名声" & fame & "を獲得")
         Dim leveledUp As Boolean = Screens.Game.GainExperience(fame)
         If leveledUp Then
-            resultText = Helpers.tc(resultText, "レベルアップしました　Lv" & Screens.Game.Level)
+            resultText = Helpers.AppendLine(resultText, "レベルアップしました　Lv" & Screens.Game.Level)
         End If
-        resultText = Helpers.tc(resultText, Screens.Game.GetLevelUpMessage())
+        resultText = Helpers.AppendLine(resultText, Screens.Game.GetLevelUpMessage())
 
         If teambonus = True Then
-            resultText = Helpers.tc(resultText, "チームボーナス発動" & " 統率値と戦闘値+" & teamHosei & "%")
+            resultText = Helpers.AppendLine(resultText, "チームボーナス発動" & " 統率値と戦闘値+" & teamHosei & "%")
         End If
 
         '#3あいてつ結果
         If battle Then
             If aitetsu Then
-                resultText = Helpers.tc(resultText, "")
+                resultText = Helpers.AppendLine(resultText, "")
             Else
-                resultText = Helpers.tc(resultText, "")
+                resultText = Helpers.AppendLine(resultText, "")
             End If
         End If
 
         'お宝
         If treasureId > 0 Then
-            resultText = Helpers.tc(resultText, Screens.Islands.GetIslandName(treasureId) & "を発見しました")
+            resultText = Helpers.AppendLine(resultText, Screens.Islands.GetIslandName(treasureId) & "を発見しました")
         End If
 
         '経験値追加　探検値最大*7+繰り返し値
@@ -315,11 +315,11 @@ Partial Public Class ExplorationPanel
                     If growthText <> "" Then growthText = growthText & "なった"
                 End If
                 If learnedLeadership Or learnedCombat Then
-                    growthText = Helpers.tc(growthText, Screens.Ships.GetSkillName(Screens.Ships.GetSpecialty(members(i))) & "を覚えた")
+                    growthText = Helpers.AppendLine(growthText, Screens.Ships.GetSkillName(Screens.Ships.GetSpecialty(members(i))) & "を覚えた")
                 End If
 
                 If leadershipGain > 0 OrElse combatGain > 0 Then
-                    memberTexts(i) = Helpers.tc(memberTexts(i), growthText)
+                    memberTexts(i) = Helpers.AppendLine(memberTexts(i), growthText)
                 End If
 
 

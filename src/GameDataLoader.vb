@@ -35,9 +35,9 @@ Public Class GameDataLoader
         Dim path As String
         path = Application.StartupPath & "\Data\krpe2gamedatatrial.yrt"
         ' When this returns False nothing is read, no message is shown and False is returned.
-        loaded = Screens.Archive.os(path)
+        loaded = Screens.Archive.FileExists(path)
         If loaded = True Then
-            Dim encrypted() As Byte = Screens.Archive.ow(path)
+            Dim encrypted() As Byte = Screens.Archive.ReadFile(path)
             Dim sections() As String
             Dim decoded() As Byte = Helpers.DecodeBytes(encrypted, key)
             ' The decoded bytes are read as UTF-16 little-endian (Encoding.Unicode), so

@@ -452,8 +452,8 @@ Public Class GraphicalGridControl
         logEnabled = LogUse
         ' Logging writes to log.txt in the startup folder, and only when LogUse is True.
         If logEnabled Then
-            Screens.Archive.om(logPath, Now.ToString("yyyy\/MM\/dd HH\:mm\:ss") & " LoggingStart")
-            Screens.Archive.om(logPath, "New")
+            Screens.Archive.AppendLog(logPath, Now.ToString("yyyy\/MM\/dd HH\:mm\:ss") & " LoggingStart")
+            Screens.Archive.AppendLog(logPath, "New")
         End If
         Me.Location = Location
         state.BaseImage = Target             'ここでベース画像を持つ
@@ -461,7 +461,7 @@ Public Class GraphicalGridControl
         ' Location in DisplayBox coordinates. The drag code and RenderedImage both rely on that.
         Me.DisplayBox.Controls.Add(ScrollBarBox) 'スクロール用パネルを親paneに
         If logEnabled Then
-            Screens.Archive.om(logPath, "Init")
+            Screens.Archive.AppendLog(logPath, "Init")
         End If
         ' Defaults are applied after the base image is stored. Properties set later override them.
         Call InitializeDefaults()      '初期化処理
@@ -490,7 +490,7 @@ Public Class GraphicalGridControl
         headerItems = Item
         dataRows = Data
         If logEnabled Then
-            Screens.Archive.om(logPath, "GridInit")
+            Screens.Archive.AppendLog(logPath, "GridInit")
         End If
         '情報を得る
         state.LastRowIndex = dataRows.Count - 1                   '(表示対象)行数
@@ -551,7 +551,7 @@ Public Class GraphicalGridControl
             Me.Size = New Size(state.GridWidth, state.VisibleRowCount * state.RowPixelHeight)                   'スクロールがないときのサイズ
         End If
         If logEnabled Then
-            Screens.Archive.om(logPath, "SizeInit")          'ログ
+            Screens.Archive.AppendLog(logPath, "SizeInit")          'ログ
         End If
         ' The control size must be final before this line, because DisplayBox.Image, BaseBitmap
         ' and GraphBitmap are all sized from it.
@@ -565,7 +565,7 @@ Public Class GraphicalGridControl
         End If
         state.BaseImageStyle.BaseBitmap = New Bitmap(Me.Width, Me.Height)
         If logEnabled Then
-            Screens.Archive.om(logPath, "BaseTruns")          'ログ
+            Screens.Archive.AppendLog(logPath, "BaseTruns")          'ログ
         End If
         ' BaseBitmap is the background cut from state.BaseImage at the control's own Location and
         ' Size. Moving the control afterwards leaves this background unchanged until LoadGrid runs
@@ -577,7 +577,7 @@ Public Class GraphicalGridControl
         End If
         state.GraphStyle.GraphBitmap = New Bitmap(Me.Width, Me.Height)
         If logEnabled Then
-            Screens.Archive.om(logPath, "GraphTruns")          'ログ
+            Screens.Archive.AppendLog(logPath, "GraphTruns")          'ログ
         End If
         Call Helpers.OverlayImageWithColorMatrix(state.BaseImage, state.GraphStyle.GraphBitmap, Me.Location, Me.Size, state.GraphStyle.GraphKeyColorValue, state.GraphStyle.GraphToleranceValue)        'ベース画像をセット
         '１行目が選択にある場合すること
@@ -592,7 +592,7 @@ Public Class GraphicalGridControl
             Next
         End If
         If logEnabled Then
-            Screens.Archive.om(logPath, "SortInit")
+            Screens.Archive.AppendLog(logPath, "SortInit")
         End If
         'データのソートを行う（先頭行のみ変化がないため
         If ResetRow Then
@@ -601,17 +601,17 @@ Public Class GraphicalGridControl
         '枠の描画
         G = Graphics.FromImage(state.BaseImageStyle.BaseBitmap)   '描画元をdataImageに設置
         If logEnabled Then
-            Screens.Archive.om(logPath, "DrawFrame")
+            Screens.Archive.AppendLog(logPath, "DrawFrame")
         End If
         Call DrawFrame(G)     '枠を描く
         'ヘッダー作る
         If logEnabled Then
-            Screens.Archive.om(logPath, "DrawHeader")
+            Screens.Archive.AppendLog(logPath, "DrawHeader")
         End If
         Call DrawHeader(G)                 '項目作る
         'スクロールバーの初期設定
         If logEnabled Then
-            Screens.Archive.om(logPath, "DrawScroll")
+            Screens.Archive.AppendLog(logPath, "DrawScroll")
         End If
         Call DrawScrollBar(G)
         '使用したら破棄をすること　ちらつきのため
@@ -621,7 +621,7 @@ Public Class GraphicalGridControl
         G2.DrawImage(state.BaseImageStyle.BaseBitmap, 0, 0, New Rectangle(0, 0, Me.Width, Me.Height), GraphicsUnit.Pixel)
         G2.Dispose()
         If logEnabled Then
-            Screens.Archive.om(logPath, "DrawGrid")
+            Screens.Archive.AppendLog(logPath, "DrawGrid")
         End If
         ' Draws display rows from HeaderRows down, starting at data row 0. Example: with 1 header
         ' row and 21 visible rows, display rows 1 to 20 show data rows 0 to 19.
@@ -676,15 +676,15 @@ Public Class GraphicalGridControl
         'calcrect
         rect = New Rectangle(drawRect.Left + Fix((drawRect.Width - pImage.Width) / 2), drawRect.Top + Fix(((drawRect.Height - pImage.Height \ 2) / 2)), pImage.Width, Fix(pImage.Height / 2))
         If logEnabled Then
-            Screens.Archive.om(logPath, "RectLeft=" & CStr(rect.Left) & " RectTop=" & CStr(rect.Top) & " RectWidth=" & CStr(rect.Width) & " RectHeight=" & CStr(rect.Height))
-            Screens.Archive.om(logPath, "BaseImage=" & CStr(IsNothing(state.BaseImageStyle.BaseBitmap)))
+            Screens.Archive.AppendLog(logPath, "RectLeft=" & CStr(rect.Left) & " RectTop=" & CStr(rect.Top) & " RectWidth=" & CStr(rect.Width) & " RectHeight=" & CStr(rect.Height))
+            Screens.Archive.AppendLog(logPath, "BaseImage=" & CStr(IsNothing(state.BaseImageStyle.BaseBitmap)))
         End If
         ' Clears the old mark with the background before drawing the unchecked top half.
         G.DrawImage(state.BaseImageStyle.BaseBitmap, rect.Left, rect.Top, rect, GraphicsUnit.Pixel)
         rxxt = New Rectangle(0, 0, pImage.Width, pImage.Height \ 2)
         If logEnabled Then
-            Screens.Archive.om(logPath, "ImageRectLeft=" & CStr(rxxt.Left) & " ImageRectTop=" & CStr(rxxt.Top) & " ImageRectWidth=" & CStr(rxxt.Width) & " ImageRectHeight=" & CStr(rxxt.Height))
-            Screens.Archive.om(logPath, "pImage=" & CStr(IsNothing(pImage)))
+            Screens.Archive.AppendLog(logPath, "ImageRectLeft=" & CStr(rxxt.Left) & " ImageRectTop=" & CStr(rxxt.Top) & " ImageRectWidth=" & CStr(rxxt.Width) & " ImageRectHeight=" & CStr(rxxt.Height))
+            Screens.Archive.AppendLog(logPath, "pImage=" & CStr(IsNothing(pImage)))
         End If
         G.DrawImage(pImage, rect.Left, rect.Top, rxxt, GraphicsUnit.Pixel)
     End Sub
@@ -723,7 +723,7 @@ Public Class GraphicalGridControl
                         '各列ごと
                         Case ColumnHeader.ColumnKind.Check            'チェック
                             If logEnabled Then
-                                Screens.Archive.om(logPath, "GridCheck")
+                                Screens.Archive.AppendLog(logPath, "GridCheck")
                             End If
                             If record.GetText(col) = "0" Then
                                 Call DrawCheckOff(G, header.GetPicture(), basePrint)
@@ -732,7 +732,7 @@ Public Class GraphicalGridControl
                             End If
                         Case ColumnHeader.ColumnKind.Image  '画像
                             If logEnabled Then
-                                Screens.Archive.om(logPath, "GridImage")
+                                Screens.Archive.AppendLog(logPath, "GridImage")
                             End If
                             Dim Sizefix As Integer
                             Dim pointFix As Point
@@ -766,7 +766,7 @@ Public Class GraphicalGridControl
                             G.DrawImage(header.GetPicture(), posX, basePrint.Top + xx, range, GraphicsUnit.Pixel)
                         Case ColumnHeader.ColumnKind.Graph      'ゲージ
                             If logEnabled Then
-                                Screens.Archive.om(logPath, "GridGraph")
+                                Screens.Archive.AppendLog(logPath, "GridGraph")
                             End If
                             '位置情報
                             rangeX.Location = basePrint.Location
@@ -787,7 +787,7 @@ Public Class GraphicalGridControl
                     Select Case header.Kind
                         Case ColumnHeader.ColumnKind.Text, ColumnHeader.ColumnKind.Graph
                             If logEnabled Then
-                                Screens.Archive.om(logPath, "GridText=" & record.GetText(col))
+                                Screens.Archive.AppendLog(logPath, "GridText=" & record.GetText(col))
                             End If
                             ' Continue For moves on to the next column, so an empty value skips
                             ' only this cell's text.
@@ -802,7 +802,7 @@ Public Class GraphicalGridControl
                                 calc = state.CellBackColorValue
                             Else
                                 If logEnabled Then
-                                    Screens.Archive.om(logPath, "ColorTranslator=" & record.GetColor(col))
+                                    Screens.Archive.AppendLog(logPath, "ColorTranslator=" & record.GetColor(col))
                                 End If
                                 calc = ColorTranslator.FromHtml("#" & record.GetColor(col))
                             End If

@@ -307,9 +307,6 @@ Module Helpers
         If text = "" Then Return line
         Return text & vbCrLf & line
     End Function
-    Public Function tc(text As String, line As String) As String
-        Return AppendLine(text, line)
-    End Function
     Public Function AddLine(text As String, line As String) As String
         Return AppendLine(text, line)
     End Function

@@ -15,9 +15,6 @@ Public Class ImageStore
         Return images(name)
     End Function
 
-    Public Function pf(ByVal name As String) As Bitmap
-        Return GetImage(name)
-    End Function
     Public Function LoadImage(ByVal name As String) As Bitmap
         Return GetImage(name)
     End Function

@@ -44,7 +44,7 @@ Public Class MainWindow
         saveMenu = New SaveLoadMenu(Me)
         story = New StoryScreen(Me)
 
-        title = New PictureBox With {.Location = New Point(0, 0), .Size = ClientSize, .Image = New Bitmap(Screens.Images.pf("設定"))}
+        title = New PictureBox With {.Location = New Point(0, 0), .Size = ClientSize, .Image = New Bitmap(Screens.Images.GetImage("設定"))}
         Using g As Graphics = Graphics.FromImage(title.Image), font As New Font("MS UI Gothic", 40, FontStyle.Bold)
             Helpers.DrawAlignedText(g, Screens.GameTitle, font, New RectangleF(0, 150, ClientSize.Width, 100), Color.White, StringAlignment.Center, StringAlignment.Center, False)
         End Using

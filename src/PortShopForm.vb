@@ -110,7 +110,7 @@ Public Class PortShopForm
 
 
         Using g As Graphics = Graphics.FromImage(Me.investPanel.Image)
-            g.DrawImage(Screens.Images.pf("商店街"), 0, 0, New Rectangle(Me.investPanel.Left, Me.investPanel.Top, Me.investPanel.Width, Me.investPanel.Height), GraphicsUnit.Pixel)
+            g.DrawImage(Screens.Images.GetImage("商店街"), 0, 0, New Rectangle(Me.investPanel.Left, Me.investPanel.Top, Me.investPanel.Width, Me.investPanel.Height), GraphicsUnit.Pixel)
             Helpers.FillTransparentRectangle(g, New Point(0, 0), New Size(Me.investPanel.Width, Me.investPanel.Height), Color.Black, 30)
             Helpers.DrawBorder(g, Me.investPanel.Width, Me.investPanel.Height, 1, Color.Gold)
             Helpers.DrawAlignedText(g, "投資Lv." & su, font14, New RectangleF(2, 2, Me.investPanel.Width, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
@@ -248,7 +248,7 @@ Public Class PortShopForm
 
         For cnt = 0 To Screens.Game.GetUpgradeLevel(GameState.UpgradeKind.手番分割数) - 1
             Using g As Graphics = Graphics.FromImage(Me.crewSlots(cnt).Image)
-                g.DrawImage(Screens.Images.pf("枠空欄"), 0, 0, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
+                g.DrawImage(Screens.Images.GetImage("枠空欄"), 0, 0, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
             End Using
             Me.crewSlots(cnt).Visible = True
         Next
@@ -261,13 +261,13 @@ Public Class PortShopForm
             Dim si As ItemRecord2 = Me.shipList("ID" & cnt)
             With Me.shipPanels(cnt)
                 Using g As Graphics = Graphics.FromImage(Me.shipPanels(cnt).Image)
-                    g.DrawImage(Screens.Images.pf("商店街"), 0, 0, New Rectangle(.Left, .Top, 120, 160), GraphicsUnit.Pixel)
-                    g.DrawImage(Screens.Images.pf("船情報"), 0, 0, New Rectangle(0, 0, 120, 160), GraphicsUnit.Pixel)
+                    g.DrawImage(Screens.Images.GetImage("商店街"), 0, 0, New Rectangle(.Left, .Top, 120, 160), GraphicsUnit.Pixel)
+                    g.DrawImage(Screens.Images.GetImage("船情報"), 0, 0, New Rectangle(0, 0, 120, 160), GraphicsUnit.Pixel)
                     Helpers.DrawAlignedText(g, si.Label, font12, New RectangleF(2, 3, 116, 20), Color.White, StringAlignment.Center, StringAlignment.Center, False)
-                    g.DrawImage(Screens.Images.pf(si.Description), 7, 27, New Rectangle(0, 0, 50, 50), GraphicsUnit.Pixel)
+                    g.DrawImage(Screens.Images.GetImage(si.Description), 7, 27, New Rectangle(0, 0, 50, 50), GraphicsUnit.Pixel)
                     Helpers.DrawAlignedText(g, si.Weight, font14, New RectangleF(80, 29, 30, 18), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                     Helpers.DrawAlignedText(g, si.Durability, font14, New RectangleF(65, 65, 40, 18), Color.White, StringAlignment.Far, StringAlignment.Center, False)
-                    g.DrawImage(Screens.Images.pf("耐久バー"), 10, 82, New Rectangle(0, 0, si.Durability, 9), GraphicsUnit.Pixel)
+                    g.DrawImage(Screens.Images.GetImage("耐久バー"), 10, 82, New Rectangle(0, 0, si.Durability, 9), GraphicsUnit.Pixel)
 
                     Dim l1 As StatBlock3 = Me.cargoPlans("ID" & cnt)
                     Dim str As String = ""
@@ -335,20 +335,20 @@ Public Class PortShopForm
 
 
                     If b1 = True Then
-                        g.DrawImage(Screens.Images.pf("枠特産品"), 4, 100, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
-                        g.DrawImage(Screens.Images.pf(str), 8, 104, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                        g.DrawImage(Screens.Images.GetImage("枠特産品"), 4, 100, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
+                        g.DrawImage(Screens.Images.GetImage(str), 8, 104, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
                         Helpers.DrawAlignedText(g, n1, font12, New RectangleF(75, 105, 40, 18), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                         Helpers.DrawAlignedText(g, n2, font12, New RectangleF(75, 131, 40, 18), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                         If n3 > 0 Then
                             If b21 = True Then
-                                g.DrawImage(Screens.Images.pf("流行"), 4, 103, New Rectangle(0, 0, 17, 11), GraphicsUnit.Pixel)
+                                g.DrawImage(Screens.Images.GetImage("流行"), 4, 103, New Rectangle(0, 0, 17, 11), GraphicsUnit.Pixel)
                             End If
                             If b22 = True Then
-                                g.DrawImage(Screens.Images.pf("安売り"), 36, 103, New Rectangle(0, 0, 17, 11), GraphicsUnit.Pixel)
+                                g.DrawImage(Screens.Images.GetImage("安売り"), 36, 103, New Rectangle(0, 0, 17, 11), GraphicsUnit.Pixel)
                             End If
                         End If
                         If str2 <> "" Then
-                            g.DrawImage(Screens.Images.pf(str2), 7, 103, New Rectangle(0, 0, 50, 50), GraphicsUnit.Pixel)
+                            g.DrawImage(Screens.Images.GetImage(str2), 7, 103, New Rectangle(0, 0, 50, 50), GraphicsUnit.Pixel)
                         End If
                     End If
 
@@ -376,17 +376,17 @@ Public Class PortShopForm
             With bsg
                 cnt = .Max
                 Using g As Graphics = Graphics.FromImage(Me.goodsPanels(cnt).Image)
-                    g.DrawImage(Screens.Images.pf("商店街"), 0, 0, New Rectangle(Me.goodsPanels(cnt).Left, Me.goodsPanels(cnt).Top, 100, 100), GraphicsUnit.Pixel)
-                    g.DrawImage(Screens.Images.pf("特産品情報"), 0, 0, New Rectangle(0, 0, 100, 100), GraphicsUnit.Pixel)
-                    g.DrawImage(Screens.Images.pf(bsg.Tag), 26, 27, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                    g.DrawImage(Screens.Images.GetImage("商店街"), 0, 0, New Rectangle(Me.goodsPanels(cnt).Left, Me.goodsPanels(cnt).Top, 100, 100), GraphicsUnit.Pixel)
+                    g.DrawImage(Screens.Images.GetImage("特産品情報"), 0, 0, New Rectangle(0, 0, 100, 100), GraphicsUnit.Pixel)
+                    g.DrawImage(Screens.Images.GetImage(bsg.Tag), 26, 27, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
                     Helpers.DrawAlignedText(g, bsg.Tag, font9, New RectangleF(0, 3, 100, 18), Color.White, StringAlignment.Center, StringAlignment.Center, True)
                     Helpers.DrawAlignedText(g, bsg.Min, font12, New RectangleF(20, 80, 30, 16), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                     Helpers.DrawAlignedText(g, bsg.Secondary, font12, New RectangleF(65, 80, 40, 16), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                     If Screens.Islands.HasPromotion(WorldManager.PromotionKind.流行特産品, bsg.Primary) = True Then
-                        g.DrawImage(Screens.Images.pf("流行"), 26, 27, New Rectangle(0, 0, 17, 11), GraphicsUnit.Pixel)
+                        g.DrawImage(Screens.Images.GetImage("流行"), 26, 27, New Rectangle(0, 0, 17, 11), GraphicsUnit.Pixel)
                     End If
                     If Screens.Islands.HasPromotion(WorldManager.PromotionKind.安売り特産品, bsg.Primary) = True Then
-                        g.DrawImage(Screens.Images.pf("安売り"), 54, 27, New Rectangle(0, 0, 17, 11), GraphicsUnit.Pixel)
+                        g.DrawImage(Screens.Images.GetImage("安売り"), 54, 27, New Rectangle(0, 0, 17, 11), GraphicsUnit.Pixel)
                     End If
                     If cnt = Me.hoveredGoodIndex Then
                         g.DrawRectangle(Pens.Aqua, New Rectangle(0, 0, 99, 99))
@@ -412,7 +412,7 @@ Public Class PortShopForm
                 Me.crewSlots(cnt).Refresh()
             Else
                 Using g = Graphics.FromImage(Me.crewSlots(cnt).Image)
-                    g.DrawImage(Screens.Images.pf("枠空欄"), 0, 0, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
+                    g.DrawImage(Screens.Images.GetImage("枠空欄"), 0, 0, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
                 End Using
                 Me.crewSlots(cnt).Refresh()
             End If
@@ -440,7 +440,7 @@ Public Class PortShopForm
         Dim font12 As New Font("MS UI Gothic", 12)
 
         Using g As Graphics = Graphics.FromImage(Me.statusBar.Image)
-            g.DrawImage(Screens.Images.pf("商店街"), 0, 0, New Rectangle(Me.statusBar.Left, Me.statusBar.Top, Me.statusBar.Width, Me.statusBar.Height), GraphicsUnit.Pixel)
+            g.DrawImage(Screens.Images.GetImage("商店街"), 0, 0, New Rectangle(Me.statusBar.Left, Me.statusBar.Top, Me.statusBar.Width, Me.statusBar.Height), GraphicsUnit.Pixel)
             Helpers.FillTransparentRectangle(g, New Point(0, 0), New Size(Me.statusBar.Width, Me.statusBar.Height), Color.Black, 30)
             Helpers.DrawBorder(g, Me.statusBar.Width - 1, Me.statusBar.Height - 1, 1, Color.Gold)
             Helpers.DrawAlignedText(g, "売却額 = " & su, font12, New RectangleF(2, 2, 240, Me.statusBar.Height), Color.White, StringAlignment.Near, StringAlignment.Center, False)
@@ -487,7 +487,7 @@ Public Class PortShopForm
             Helpers.DrawAlignedText(g, num2 & "個の航海士アイテムを売却しました" & vbCrLf & "売却金額 = " & num1, font14, New RectangleF(dialogPos.X + 40, dialogPos.Y + 40, 560, 120), Color.White, StringAlignment.Near, StringAlignment.Center, False)
         End Using
 
-        Screens.Sounds.qw("お金")
+        Screens.Sounds.Play("お金")
         Me.waitingDialog = True
         cMSG = New ControlCapture.DialogOverlay(Screens.MainForm, dialogPos, dialogSize, bta1, "はい", "いいえ")
         cMSG.ShowMessage("", False, False, 10, "")
@@ -529,7 +529,7 @@ Public Class PortShopForm
         Dim font12 As New Font("MS UI Gothic", 12)
         Dim num4 As Integer = 2
         Using g As Graphics = Graphics.FromImage(Me.statusBar.Image)
-            g.DrawImage(Screens.Images.pf("商店街"), 0, 0, New Rectangle(Me.statusBar.Left, Me.statusBar.Top, Me.statusBar.Width, Me.statusBar.Height), GraphicsUnit.Pixel)
+            g.DrawImage(Screens.Images.GetImage("商店街"), 0, 0, New Rectangle(Me.statusBar.Left, Me.statusBar.Top, Me.statusBar.Width, Me.statusBar.Height), GraphicsUnit.Pixel)
             Helpers.FillTransparentRectangle(g, New Point(0, 0), New Size(Me.statusBar.Width, Me.statusBar.Height), Color.Black, 30)
             Helpers.DrawBorder(g, Me.statusBar.Width, Me.statusBar.Height, 1, Color.Gold)
 
@@ -561,13 +561,13 @@ Public Class PortShopForm
                 Me.errorMessage = "売買をする航海士がいません"
             End If
             If su5 > Screens.Game.ActionPoints Then
-                Me.errorMessage = Helpers.tc(Me.errorMessage, "政務力不足")
+                Me.errorMessage = Helpers.AppendLine(Me.errorMessage, "政務力不足")
             End If
             If su4 > Screens.Game.Gold Then
-                Me.errorMessage = Helpers.tc(Me.errorMessage, "所持金不足")
+                Me.errorMessage = Helpers.AppendLine(Me.errorMessage, "所持金不足")
             End If
             If su3 = 99 Then
-                Me.errorMessage = Helpers.tc(Me.errorMessage, "投資Lv上限")
+                Me.errorMessage = Helpers.AppendLine(Me.errorMessage, "投資Lv上限")
             End If
         End If
 
@@ -607,7 +607,7 @@ Public Class PortShopForm
         Dim font12 As New Font("MS UI Gothic", 12)
         Dim num5 As Integer = 2
         Using g As Graphics = Graphics.FromImage(Me.statusBar.Image)
-            g.DrawImage(Screens.Images.pf("商店街"), 0, 0, New Rectangle(Me.statusBar.Left, Me.statusBar.Top, Me.statusBar.Width, Me.statusBar.Height), GraphicsUnit.Pixel)
+            g.DrawImage(Screens.Images.GetImage("商店街"), 0, 0, New Rectangle(Me.statusBar.Left, Me.statusBar.Top, Me.statusBar.Width, Me.statusBar.Height), GraphicsUnit.Pixel)
             Helpers.FillTransparentRectangle(g, New Point(0, 0), New Size(Me.statusBar.Width, Me.statusBar.Height), Color.Black, 30)
             Helpers.DrawBorder(g, Me.statusBar.Width, Me.statusBar.Height, 1, Color.Gold)
 
@@ -641,13 +641,13 @@ Public Class PortShopForm
                 Me.errorMessage = "売買をする航海士がいません"
             End If
             If su > Screens.Game.ActionPoints Then
-                Me.errorMessage = Helpers.tc(Me.errorMessage, "政務力不足")
+                Me.errorMessage = Helpers.AppendLine(Me.errorMessage, "政務力不足")
             End If
             If num2 = 0 And num3 = 0 Then
-                Me.errorMessage = Helpers.tc(Me.errorMessage, "売買する特産品がない")
+                Me.errorMessage = Helpers.AppendLine(Me.errorMessage, "売買する特産品がない")
             End If
             If num3 + Screens.Game.Gold < num2 Then
-                Me.errorMessage = Helpers.tc(Me.errorMessage, "所持金不足")
+                Me.errorMessage = Helpers.AppendLine(Me.errorMessage, "所持金不足")
             End If
         End If
     End Sub
@@ -706,7 +706,7 @@ Public Class PortShopForm
                     astr6(cnt) = Screens.Ships.GetCrewName(Me.slotCrewIds(cnt))
                     If Screens.Ships.GetSpecialty(Me.slotCrewIds(cnt)) = CrewManager.Specialty.暗算 Then
                         If n10(0) <= Screens.Ships.GetTrainingCost(Me.slotCrewIds(cnt), n10(0)) Then
-                            astr6(cnt) = Helpers.tc(astr6(cnt), Screens.Ships.GetSkillName(CrewManager.Specialty.暗算) & "が発動")
+                            astr6(cnt) = Helpers.AppendLine(astr6(cnt), Screens.Ships.GetSkillName(CrewManager.Specialty.暗算) & "が発動")
                             n3 = CInt(n3 * (1.0# + Screens.Ships.GetLevel(Me.slotCrewIds(cnt), False, 1) / 10))
                             If Screens.Ships.TryRandomLevelUp(Me.slotCrewIds(cnt), n10(0)) = True Then
                                 astr6(cnt) &= " (Lv" & Screens.Ships.GetLevel(Me.slotCrewIds(cnt), False, 1) & "になった)"
@@ -749,21 +749,21 @@ Public Class PortShopForm
                 sug = "投資Lvアップ、Lv" & Screens.Islands.GetVillageLevel(Screens.Game.ShipCount) & "になりました"
 
                 If n13 > 0 Then
-                    sug = Helpers.tc(sug, Screens.Islands.GetGoodName(n13) & "が次のターンから購入できます")
+                    sug = Helpers.AppendLine(sug, Screens.Islands.GetGoodName(n13) & "が次のターンから購入できます")
                 End If
             End If
 
-            sug = Helpers.tc(sug, "名声" & n12 & "を獲得")
+            sug = Helpers.AppendLine(sug, "名声" & n12 & "を獲得")
 
             n8 = Screens.Game.Level
             b2 = Screens.Game.GainExperience(n12)
             If b2 = True Then
-                sug = Helpers.tc(sug, "レベルアップしました　Lv" & Screens.Game.Level)
+                sug = Helpers.AppendLine(sug, "レベルアップしました　Lv" & Screens.Game.Level)
             End If
-            sug = Helpers.tc(sug, Screens.Game.GetLevelUpMessage())
+            sug = Helpers.AppendLine(sug, Screens.Game.GetLevelUpMessage())
 
             If b3 = True Then
-                sug = Helpers.tc(sug, "チームボーナス発動 交渉値+" & n11 & "%")
+                sug = Helpers.AppendLine(sug, "チームボーナス発動 交渉値+" & n11 & "%")
             End If
 
             n2 = su1 * 2
@@ -778,9 +778,9 @@ Public Class PortShopForm
                     If n1 > 0 Then
                         [str] = "交渉が" & Screens.Ships.GetAbilityValue(Me.slotCrewIds(cnt), DeviceRegisters.RegisterIndex.操作, True, False) & "(+" & n1 & ")になった"
                         If b1 = True Then
-                            [str] = Helpers.tc([str], Screens.Ships.GetSkillName(Screens.Ships.GetSpecialty(Me.slotCrewIds(cnt))) & "を覚えた")
+                            [str] = Helpers.AppendLine([str], Screens.Ships.GetSkillName(Screens.Ships.GetSpecialty(Me.slotCrewIds(cnt))) & "を覚えた")
                         End If
-                        astr6(cnt) = Helpers.tc(astr6(cnt), [str])
+                        astr6(cnt) = Helpers.AppendLine(astr6(cnt), [str])
                     End If
                 End If
             Next
@@ -794,13 +794,13 @@ Public Class PortShopForm
                     Helpers.DrawAlignedText(g, s6(cnt), font14, New RectangleF(dialogPos.X + 20, dialogPos.Y + 40 + cnt * 20, 360, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                 Next
 
-                g.DrawImage(Screens.Images.pf("枠システム"), dialogPos.X + 20, dialogPos.Y + 300, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
-                g.DrawImage(Screens.Images.pf("AP"), dialogPos.X + 23, dialogPos.Y + 303, New Rectangle(0, 0, 50, 50), GraphicsUnit.Pixel)
+                g.DrawImage(Screens.Images.GetImage("枠システム"), dialogPos.X + 20, dialogPos.Y + 300, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
+                g.DrawImage(Screens.Images.GetImage("AP"), dialogPos.X + 23, dialogPos.Y + 303, New Rectangle(0, 0, 50, 50), GraphicsUnit.Pixel)
                 Helpers.DrawAlignedText(g, "AP獲得", font14, New RectangleF(dialogPos.X + 80, dialogPos.Y + 300, 130, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                 Helpers.DrawAlignedText(g, "+" & n4.ToString("0,#"), font14, New RectangleF(dialogPos.X + 80, dialogPos.Y + 320, 130, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                 If n13 > 0 Then
-                    g.DrawImage(Screens.Images.pf("枠特産品"), dialogPos.X + 210, dialogPos.Y + 300, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
-                    g.DrawImage(Screens.Images.pf(Screens.Islands.GetGoodName(n13)), dialogPos.X + 214, dialogPos.Y + 304, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                    g.DrawImage(Screens.Images.GetImage("枠特産品"), dialogPos.X + 210, dialogPos.Y + 300, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
+                    g.DrawImage(Screens.Images.GetImage(Screens.Islands.GetGoodName(n13)), dialogPos.X + 214, dialogPos.Y + 304, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
                     Helpers.DrawAlignedText(g, Screens.Islands.GetGoodName(n13), font12, New RectangleF(dialogPos.X + 270, dialogPos.Y + 300, 160, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                 End If
 
@@ -821,7 +821,7 @@ Public Class PortShopForm
 
         Me.Disp.Enabled = False
         RaiseEvent SaleCompleted()
-        Screens.Sounds.qw("お金")
+        Screens.Sounds.Play("お金")
         Me.waitingDialog = True
         cMSG = New ControlCapture.DialogOverlay(Screens.MainForm, dialogPos, dialogSize, bmp, "はい", "いいえ")
         cMSG.ShowMessage(Me.errorMessage, False, False, 10, "")
@@ -940,7 +940,7 @@ Public Class PortShopForm
                     astr6(cnt) = Screens.Ships.GetCrewName(Me.slotCrewIds(cnt))
                     If Screens.Ships.GetSpecialty(Me.slotCrewIds(cnt)) = CrewManager.Specialty.暗算 AndAlso n9 > 0 Then
                         If n10(0) <= Screens.Ships.GetTrainingCost(Me.slotCrewIds(cnt), n10(0)) Then
-                            astr6(cnt) = Helpers.tc(astr6(cnt), Screens.Ships.GetSkillName(CrewManager.Specialty.暗算) & "が発動")
+                            astr6(cnt) = Helpers.AppendLine(astr6(cnt), Screens.Ships.GetSkillName(CrewManager.Specialty.暗算) & "が発動")
                             n3 = CInt(n3 * (1.0# + Screens.Ships.GetLevel(Me.slotCrewIds(cnt), False, 1) / 10))
                             If Screens.Ships.TryRandomLevelUp(Me.slotCrewIds(cnt), n10(0)) = True Then
                                 astr6(cnt) &= " (Lv" & Screens.Ships.GetLevel(Me.slotCrewIds(cnt), False, 1) & "になった)"
@@ -951,7 +951,7 @@ Public Class PortShopForm
                     ElseIf Screens.Ships.GetSpecialty(Me.slotCrewIds(cnt)) = CrewManager.Specialty.吹っかけ名人 AndAlso n9 > 0 AndAlso n10(1) <= Screens.Ships.GetTrainingCost(Me.slotCrewIds(cnt), n10(1)) Then
                         num4 += Screens.Ships.GetLevel(Me.slotCrewIds(cnt), False, 1)
                         n4 += 1
-                        astr6(cnt) = Helpers.tc(astr6(cnt), Screens.Ships.GetSkillName(CrewManager.Specialty.吹っかけ名人) & "が発動")
+                        astr6(cnt) = Helpers.AppendLine(astr6(cnt), Screens.Ships.GetSkillName(CrewManager.Specialty.吹っかけ名人) & "が発動")
 
                         If Screens.Ships.TryRandomLevelUp(Me.slotCrewIds(cnt), n10(1)) = True Then
                             astr6(cnt) &= " (Lv" & Screens.Ships.GetLevel(Me.slotCrewIds(cnt), False, 1) & "になった)"
@@ -1022,16 +1022,16 @@ Public Class PortShopForm
 
             b2 = Screens.Game.GainExperience(n13)
             If b2 = True Then
-                sug = Helpers.tc(sug, "レベルアップしました　Lv" & Screens.Game.Level)
+                sug = Helpers.AppendLine(sug, "レベルアップしました　Lv" & Screens.Game.Level)
             End If
-            sug = Helpers.tc(sug, Screens.Game.GetLevelUpMessage())
+            sug = Helpers.AppendLine(sug, Screens.Game.GetLevelUpMessage())
 
             If b4 = True Then
-                sug = Helpers.tc(sug, "チームボーナス発動 交渉値+" & n12 & "%")
+                sug = Helpers.AppendLine(sug, "チームボーナス発動 交渉値+" & n12 & "%")
             End If
 
             If n14 > 0 Then
-                sug = Helpers.tc(sug, "ギルドに" & n14 & "の手数料を支払いました")
+                sug = Helpers.AppendLine(sug, "ギルドに" & n14 & "の手数料を支払いました")
             End If
 
             n6 = n9 \ (num1 * 10)
@@ -1047,9 +1047,9 @@ Public Class PortShopForm
                     If n2 > 0 Then
                         [str] = "交渉が" & Screens.Ships.GetAbilityValue(Me.slotCrewIds(cnt), DeviceRegisters.RegisterIndex.操作, True, False) & "(+" & n2 & ")になった"
                         If b1 = True Then
-                            [str] = Helpers.tc([str], Screens.Ships.GetSkillName(Screens.Ships.GetSpecialty(Me.slotCrewIds(cnt))) & "を覚えた")
+                            [str] = Helpers.AppendLine([str], Screens.Ships.GetSkillName(Screens.Ships.GetSpecialty(Me.slotCrewIds(cnt))) & "を覚えた")
                         End If
-                        astr6(cnt) = Helpers.tc(astr6(cnt), [str])
+                        astr6(cnt) = Helpers.AppendLine(astr6(cnt), [str])
                     End If
                 End If
             Next
@@ -1067,7 +1067,7 @@ Public Class PortShopForm
                 n16 += du1.Counter04
                 Screens.Calendar.UpdateCurrentTerritory(du1.Counter04)
 
-                sug = Helpers.tc(sug, "依頼　" & Screens.Islands.GetPlaceName(du1.Counter03) & "で金貨" & du1.Counter08 & "以上を" & vbCrLf & "売り上げろ達成(報酬" & du1.Counter04 & "GP)")
+                sug = Helpers.AppendLine(sug, "依頼　" & Screens.Islands.GetPlaceName(du1.Counter03) & "で金貨" & du1.Counter08 & "以上を" & vbCrLf & "売り上げろ達成(報酬" & du1.Counter04 & "GP)")
 
                 Screens.Calendar.RetreatCurrentRequest()
                 Screens.Calendar.RemoveActiveRequest(du1.Counter01)
@@ -1088,14 +1088,14 @@ Public Class PortShopForm
                     Helpers.DrawAlignedText(g, s6(cnt), font14, New RectangleF(dialogPos.X + 20, dialogPos.Y + 40 + cnt * 20, 360, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                 Next
 
-                g.DrawImage(Screens.Images.pf("枠システム"), dialogPos.X + 20, dialogPos.Y + 300, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
-                g.DrawImage(Screens.Images.pf("AP"), dialogPos.X + 23, dialogPos.Y + 303, New Rectangle(0, 0, 50, 50), GraphicsUnit.Pixel)
+                g.DrawImage(Screens.Images.GetImage("枠システム"), dialogPos.X + 20, dialogPos.Y + 300, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
+                g.DrawImage(Screens.Images.GetImage("AP"), dialogPos.X + 23, dialogPos.Y + 303, New Rectangle(0, 0, 50, 50), GraphicsUnit.Pixel)
                 Helpers.DrawAlignedText(g, "AP獲得", font14, New RectangleF(dialogPos.X + 80, dialogPos.Y + 300, 130, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                 Helpers.DrawAlignedText(g, "+" & n7.ToString("0,#"), font14, New RectangleF(dialogPos.X + 80, dialogPos.Y + 320, 130, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
 
 
-                g.DrawImage(Screens.Images.pf("枠システム"), dialogPos.X + 210, dialogPos.Y + 300, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
-                g.DrawImage(Screens.Images.pf("GP"), dialogPos.X + 213, dialogPos.Y + 303, New Rectangle(0, 0, 50, 50), GraphicsUnit.Pixel)
+                g.DrawImage(Screens.Images.GetImage("枠システム"), dialogPos.X + 210, dialogPos.Y + 300, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
+                g.DrawImage(Screens.Images.GetImage("GP"), dialogPos.X + 213, dialogPos.Y + 303, New Rectangle(0, 0, 50, 50), GraphicsUnit.Pixel)
                 Helpers.DrawAlignedText(g, "GP獲得", font14, New RectangleF(dialogPos.X + 270, dialogPos.Y + 300, 130, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
                 Helpers.DrawAlignedText(g, "+" & n16.ToString("0,#"), font14, New RectangleF(dialogPos.X + 270, dialogPos.Y + 320, 130, 20), Color.White, StringAlignment.Near, StringAlignment.Center, False)
 
@@ -1116,7 +1116,7 @@ Public Class PortShopForm
 
         Me.Disp.Enabled = False
         RaiseEvent SaleCompleted()
-        Screens.Sounds.qw("お金")
+        Screens.Sounds.Play("お金")
         Me.waitingDialog = True
         cMSG = New ControlCapture.DialogOverlay(Screens.MainForm, dialogPos, dialogSize, bmp, "はい", "いいえ")
         cMSG.ShowMessage(Me.errorMessage, False, False, 10, "")
@@ -1150,7 +1150,7 @@ Public Class PortShopForm
         Dim back As New Bitmap(form2.Width, form2.Height)
 
         Using g As Graphics = Graphics.FromImage(back)
-            g.DrawImage(Screens.Images.pf("商店街"), 0, 0, New Rectangle(0, 0, back.Width, back.Height), GraphicsUnit.Pixel)
+            g.DrawImage(Screens.Images.GetImage("商店街"), 0, 0, New Rectangle(0, 0, back.Width, back.Height), GraphicsUnit.Pixel)
         End Using
 
         With Me.Disp
@@ -1188,7 +1188,7 @@ Public Class PortShopForm
         sa7(6) = "取消"
         Me.menuButtons(0) = New MenuButton(New Point(10, 600), New Size(100, 25), MenuButton.ButtonStyle.数値表示, 0)
         With Me.menuButtons(0)
-            .amy(Me.Disp.Image, Screens.Images.pf("サブメニュbase"), Screens.Images.pf("サブメニュover"), 100, 25, sa6(0), sb6(0), sa7(0))
+            .amy(Me.Disp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, sa6(0), sb6(0), sa7(0))
             .Visible = True
             .Enabled = True
             .AllowDrop = True
@@ -1198,7 +1198,7 @@ Public Class PortShopForm
         Me.Disp.Controls.Add(Me.menuButtons(0))
         Me.menuButtons(1) = New MenuButton(New Point(1010, 600), New Size(100, 25), MenuButton.ButtonStyle.数値表示, 0)
         With Me.menuButtons(1)
-            .amy(Me.Disp.Image, Screens.Images.pf("サブメニュbase"), Screens.Images.pf("サブメニュover"), 100, 25, sa6(1), sb6(1), sa7(1))
+            .amy(Me.Disp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, sa6(1), sb6(1), sa7(1))
             .Visible = True
             .Enabled = True
             .AllowDrop = True
@@ -1208,7 +1208,7 @@ Public Class PortShopForm
         Me.Disp.Controls.Add(Me.menuButtons(1))
         Me.menuButtons(5) = New MenuButton(New Point(230, 600), New Size(100, 25), MenuButton.ButtonStyle.数値表示, 0)
         With Me.menuButtons(5)
-            .amy(Me.Disp.Image, Screens.Images.pf("サブメニュbase"), Screens.Images.pf("サブメニュover"), 100, 25, sa6(5), sb6(5), sa7(5))
+            .amy(Me.Disp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, sa6(5), sb6(5), sa7(5))
             .Visible = True
             .Enabled = True
             .AllowDrop = True
@@ -1218,7 +1218,7 @@ Public Class PortShopForm
         Me.Disp.Controls.Add(Me.menuButtons(5))
         Me.menuButtons(6) = New MenuButton(New Point(350, 600), New Size(100, 25), MenuButton.ButtonStyle.数値表示, 0)
         With Me.menuButtons(6)
-            .amy(Me.Disp.Image, Screens.Images.pf("サブメニュbase"), Screens.Images.pf("サブメニュover"), 100, 25, sa6(6), sb6(6), sa7(6))
+            .amy(Me.Disp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, sa6(6), sb6(6), sa7(6))
             .Visible = True
             .Enabled = True
             .AllowDrop = True
@@ -1229,7 +1229,7 @@ Public Class PortShopForm
         For cnt = 2 To 4
             Me.menuButtons(cnt) = New MenuButton(New Point(100 + cnt * 120, 80), New Size(100, 25), MenuButton.ButtonStyle.数値表示, 0)
             With Me.menuButtons(cnt)
-                .amy(Me.Disp.Image, Screens.Images.pf("サブメニュbase"), Screens.Images.pf("サブメニュover"), 100, 25, sa6(cnt), sb6(cnt), sa7(cnt))
+                .amy(Me.Disp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, sa6(cnt), sb6(cnt), sa7(cnt))
                 .Visible = True
                 .Enabled = True
                 .Tag = sa7(cnt)
@@ -1249,7 +1249,7 @@ Public Class PortShopForm
         For cnt As Integer = 0 To 5
             Me.saveLoadButtons(cnt) = New MenuButton(New Point(1050 - cnt \ 3 * 70, 125 + cnt Mod 3 * 20), New Size(60, 15), MenuButton.ButtonStyle.数値表示, 0)
             With Me.saveLoadButtons(cnt)
-                .amy(Me.Disp.Image, Screens.Images.pf("メンバーリストbase"), Screens.Images.pf("メンバーリストover"), 60, 15, cnt, 0, cnt)
+                .amy(Me.Disp.Image, Screens.Images.GetImage("メンバーリストbase"), Screens.Images.GetImage("メンバーリストover"), 60, 15, cnt, 0, cnt)
                 .Visible = False
                 .Enabled = True
                 .Tag = cnt
@@ -1269,7 +1269,7 @@ Public Class PortShopForm
             .RowHeight = 22
             .VisibleRows = 17
 
-            .SetScrollBarImage(Screens.Images.pf("スクロール"))
+            .SetScrollBarImage(Screens.Images.GetImage("スクロール"))
         End With
         Me.Disp.Controls.Add(Me.cList)
 
@@ -1278,7 +1278,7 @@ Public Class PortShopForm
             .MultiSelect = False
             .RowHeight = 22
             .VisibleRows = 21
-            .SetScrollBarImage(Screens.Images.pf("スクロール"))
+            .SetScrollBarImage(Screens.Images.GetImage("スクロール"))
         End With
         Me.Disp.Controls.Add(Me.cItemList)
 
@@ -1327,7 +1327,7 @@ Public Class PortShopForm
 
             Me.bulkButtons(cnt) = New MenuButton(New Point(Me.goodsPanels(cnt).Left + 30, 230), New Size(40, 20), MenuButton.ButtonStyle.数値表示, 0)
             With Me.bulkButtons(cnt)
-                .amy(Me.Disp.Image, Screens.Images.pf("一括base"), Screens.Images.pf("一括over"), 40, 20, 0, 0, cnt)
+                .amy(Me.Disp.Image, Screens.Images.GetImage("一括base"), Screens.Images.GetImage("一括over"), 40, 20, 0, 0, cnt)
                 .Visible = False
                 .Enabled = True
                 .Tag = cnt
@@ -1610,8 +1610,8 @@ Public Class PortShopForm
         bmp = New Bitmap(56, 56)
         Dim ico1 As Icon
         Using g As Graphics = Graphics.FromImage(bmp)
-            g.DrawImage(Screens.Images.pf("枠特産品"), 0, 0, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
-            g.DrawImage(Screens.Images.pf(Screens.Islands.GetGoodName(Me.draggedGoodId)), 4, 4, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+            g.DrawImage(Screens.Images.GetImage("枠特産品"), 0, 0, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
+            g.DrawImage(Screens.Images.GetImage(Screens.Islands.GetGoodName(Me.draggedGoodId)), 4, 4, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
         End Using
 
         If e.Effect = DragDropEffects.Copy Then
@@ -1644,8 +1644,8 @@ Public Class PortShopForm
 
                     Dim bmp As New Bitmap(56, 56)
                     Using g As Graphics = Graphics.FromImage(bmp)
-                        g.DrawImage(Screens.Images.pf("枠特産品"), 0, 0, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
-                        g.DrawImage(Screens.Images.pf(.Tag), 4, 4, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                        g.DrawImage(Screens.Images.GetImage("枠特産品"), 0, 0, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
+                        g.DrawImage(Screens.Images.GetImage(.Tag), 4, 4, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
                     End Using
 
                     Dim ico1 As Icon

@@ -31,13 +31,13 @@ Module Screens
         With Tables
             ' Every 不満 column below repeats the same image list and the same alignments and 5, so
             ' keep them matched when adding a crew table.
-            .SetCheckImage(Images.pf("check"), 20)
+            .SetCheckImage(Images.GetImage("check"), 20)
             .BeginTable("交易")
             .AddTextColumn("航海士", 120, StringAlignment.Center)
             .AddTextColumn("性格", 90, StringAlignment.Center)
             .AddTextColumn("交渉", 60, StringAlignment.Far)
             .AddTextColumn("特技", 140, StringAlignment.Center)
-            .AddImageColumn("不満", 40, Images.pf("不満リスト"), StringAlignment.Center, StringAlignment.Center, 5)
+            .AddImageColumn("不満", 40, Images.GetImage("不満リスト"), StringAlignment.Center, StringAlignment.Center, 5)
             .AddMemoColumn("ID")
             .BeginTable("探検")
             .AddTextColumn("航海士", 120, StringAlignment.Center)
@@ -45,7 +45,7 @@ Module Screens
             .AddTextColumn("統率", 60, StringAlignment.Far)
             .AddTextColumn("戦闘", 60, StringAlignment.Far)
             .AddTextColumn("特技", 140, StringAlignment.Center)
-            .AddImageColumn("不満", 40, Images.pf("不満リスト"), StringAlignment.Center, StringAlignment.Center, 5)
+            .AddImageColumn("不満", 40, Images.GetImage("不満リスト"), StringAlignment.Center, StringAlignment.Center, 5)
             .AddMemoColumn("ID")
             .BeginTable("調査")
             .AddTextColumn("航海士", 120, StringAlignment.Center)
@@ -53,7 +53,7 @@ Module Screens
             .AddTextColumn("観察", 60, StringAlignment.Far)
             .AddTextColumn("戦闘", 60, StringAlignment.Far)
             .AddTextColumn("特技", 140, StringAlignment.Center)
-            .AddImageColumn("不満", 40, Images.pf("不満リスト"), StringAlignment.Center, StringAlignment.Center, 5)
+            .AddImageColumn("不満", 40, Images.GetImage("不満リスト"), StringAlignment.Center, StringAlignment.Center, 5)
             .AddMemoColumn("ID")
             .BeginTable("発掘")
             .AddTextColumn("航海士", 120, StringAlignment.Center)
@@ -61,7 +61,7 @@ Module Screens
             .AddTextColumn("器用", 60, StringAlignment.Far)
             .AddTextColumn("戦闘", 60, StringAlignment.Far)
             .AddTextColumn("特技", 140, StringAlignment.Center)
-            .AddImageColumn("不満", 40, Images.pf("不満リスト"), StringAlignment.Center, StringAlignment.Center, 5)
+            .AddImageColumn("不満", 40, Images.GetImage("不満リスト"), StringAlignment.Center, StringAlignment.Center, 5)
             .AddMemoColumn("ID")
             .BeginTable("航海士装備売却")
             .AddTextColumn("アイテム名", 150, StringAlignment.Center)
@@ -77,7 +77,7 @@ Module Screens
             .AddTextColumn("性格", 90, StringAlignment.Center)
             .AddTextColumn("知略", 60, StringAlignment.Far)
             .AddTextColumn("特技", 140, StringAlignment.Center)
-            .AddImageColumn("不満", 40, Images.pf("不満リスト"), StringAlignment.Center, StringAlignment.Center, 5)
+            .AddImageColumn("不満", 40, Images.GetImage("不満リスト"), StringAlignment.Center, StringAlignment.Center, 5)
             .AddMemoColumn("ID")
             .BeginTable("計略特産品")
             .AddCheckColumn()
@@ -97,7 +97,7 @@ Module Screens
             .AddTextColumn("器用", 60, StringAlignment.Far)
             .AddTextColumn("交渉", 60, StringAlignment.Far)
             .AddTextColumn("特技", 140, StringAlignment.Center)
-            .AddImageColumn("不満", 40, Images.pf("不満リスト"), StringAlignment.Center, StringAlignment.Center, 5)
+            .AddImageColumn("不満", 40, Images.GetImage("不満リスト"), StringAlignment.Center, StringAlignment.Center, 5)
             .AddMemoColumn("ID")
             .BeginTable("航海士情報")
             .AddTextColumn("航海士", 120, StringAlignment.Center)
@@ -109,7 +109,7 @@ Module Screens
             .AddTextColumn("器用", 60, StringAlignment.Far)
             .AddTextColumn("交渉", 60, StringAlignment.Far)
             .AddTextColumn("特技", 140, StringAlignment.Center)
-            .AddImageColumn("不満", 40, Images.pf("不満リスト"), StringAlignment.Center, StringAlignment.Center, 5)
+            .AddImageColumn("不満", 40, Images.GetImage("不満リスト"), StringAlignment.Center, StringAlignment.Center, 5)
             .AddTextColumn("行動", 40, StringAlignment.Center)
             .AddMemoColumn("ID")
             .BeginTable("GP交換")
@@ -360,8 +360,8 @@ Module Screens
         End If
         Using g As Graphics = Graphics.FromImage(target.Image)
             g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
-            g.DrawImage(Images.pf(imageName), 0, 0, headerRect, GraphicsUnit.Pixel)
-            g.DrawImage(Images.pf("プレイヤー情報"), 0, 0, headerRect, GraphicsUnit.Pixel)
+            g.DrawImage(Images.GetImage(imageName), 0, 0, headerRect, GraphicsUnit.Pixel)
+            g.DrawImage(Images.GetImage("プレイヤー情報"), 0, 0, headerRect, GraphicsUnit.Pixel)
             ' Voyage count split into groups of 20, both shown from 1: a count of 45 gives group 3
             ' (44 \ 20 + 1) and step 5 (44 Mod 20 + 1). A count of 0 gives group 1 and step 0.
             Helpers.DrawAlignedText(g, (Game.VoyageCount - 1) \ 20 + 1, largeFont, New RectangleF(36, 0, 36, 35), Color.White, StringAlignment.Center, StringAlignment.Far)
@@ -371,7 +371,7 @@ Module Screens
             Helpers.DrawAlignedText(g, Game.Renown.ToString("#,0"), largeFont, New RectangleF(530, 0, 110, 35), Color.White, StringAlignment.Near, StringAlignment.Far)
             ' The region image is drawn at its own 64 x 36 size between the renown and guild point
             ' fields.
-            g.DrawImage(Images.pf(Calendar.GetCurrentRegionName), 652, 0, New Rectangle(0, 0, 64, 36), GraphicsUnit.Pixel)
+            g.DrawImage(Images.GetImage(Calendar.GetCurrentRegionName), 652, 0, New Rectangle(0, 0, 64, 36), GraphicsUnit.Pixel)
             Helpers.DrawAlignedText(g, Calendar.GetCurrentGuildPoints.ToString("#,0"), largeFont, New RectangleF(750, 0, 80, 35), Color.White, StringAlignment.Near, StringAlignment.Far)
             Helpers.DrawAlignedText(g, Crew.CountInGuildAbove, largeFont, New RectangleF(952, 0, 32, 35), Color.White, StringAlignment.Far, StringAlignment.Far)
             Helpers.DrawAlignedText(g, Calendar.GetCurrentPendingGold.ToString("#,0"), largeFont, New RectangleF(1040, 0, 70, 35), Color.White, StringAlignment.Near, StringAlignment.Far)
@@ -411,8 +411,8 @@ Module Screens
             g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
             ' Repaints the dock image over the panel area first, so text and bars from the
             ' previous place do not show through.
-            g.DrawImage(Images.pf("埠頭"), 0, 80, New Rectangle(0, 80, 307, 318), GraphicsUnit.Pixel)
-            g.DrawImage(Images.pf("島情報"), 0, 80, panelRect, GraphicsUnit.Pixel)
+            g.DrawImage(Images.GetImage("埠頭"), 0, 80, New Rectangle(0, 80, 307, 318), GraphicsUnit.Pixel)
+            g.DrawImage(Images.GetImage("島情報"), 0, 80, panelRect, GraphicsUnit.Pixel)
             Helpers.DrawAlignedText(g, Islands.GetPlaceName(place), titleFont, New RectangleF(65, 83, 150, 32), Color.White, StringAlignment.Center, StringAlignment.Center)
             Helpers.DrawAlignedText(g, Islands.GetVillageLevel(place), titleFont, New RectangleF(265, 83, 40, 32), Color.White, StringAlignment.Near, StringAlignment.Center)
             Dim offers As Collection = Islands.GetVillageOffers(place)
@@ -421,15 +421,15 @@ Module Screens
             ' would start at x 311.
             For Each offer As TimedState In offers
                 With offer
-                    g.DrawImage(Images.pf(.Tag), 11 + index * 60, 117, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                    g.DrawImage(Images.GetImage(.Tag), 11 + index * 60, 117, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
                     Helpers.DrawAlignedText(g, .Secondary, largeFont, New RectangleF(11 + index * 60, 165, 60, 18), Color.White, StringAlignment.Center, StringAlignment.Far)
                     ' The trend and discount marks share one 11 px strip on top of each icon, 28
                     ' px apart, so both can show at once.
                     If Islands.HasPromotion(WorldManager.PromotionKind.流行, .Primary) = True Then
-                        g.DrawImage(Images.pf("流行"), 11 + index * 60, 118, New Rectangle(0, 0, 17, 11), GraphicsUnit.Pixel)
+                        g.DrawImage(Images.GetImage("流行"), 11 + index * 60, 118, New Rectangle(0, 0, 17, 11), GraphicsUnit.Pixel)
                     End If
                     If Islands.HasPromotion(WorldManager.PromotionKind.安売り, .Primary) = True Then
-                        g.DrawImage(Images.pf("安売り"), 11 + index * 60 + 28, 118, New Rectangle(0, 0, 17, 11), GraphicsUnit.Pixel)
+                        g.DrawImage(Images.GetImage("安売り"), 11 + index * 60 + 28, 118, New Rectangle(0, 0, 17, 11), GraphicsUnit.Pixel)
                     End If
                 End With
                 index += 1
@@ -441,7 +441,7 @@ Module Screens
                 ' Share is read as a percentage of a 200 px bar: 50 gives 100 px and 100 gives the
                 ' full 200 px.
                 Dim barWidth As Integer = Fix(share / 100 * 200)
-                g.DrawImage(Images.pf("ギルド影響力バー"), 70, 198 + index * 37, New Rectangle(0, 0, barWidth, 18), GraphicsUnit.Pixel)
+                g.DrawImage(Images.GetImage("ギルド影響力バー"), 70, 198 + index * 37, New Rectangle(0, 0, barWidth, 18), GraphicsUnit.Pixel)
                 Helpers.DrawAlignedText(g, share, largeFont, New RectangleF(268, 198 + index * 37, 28, 18), Color.White, StringAlignment.Far, StringAlignment.Far)
                 Helpers.DrawAlignedText(g, Islands.GetAllocationCurrent(place, index).ToString("#,0"), largeFont, New RectangleF(90, 180 + index * 37, 200, 18), Color.White, StringAlignment.Near, StringAlignment.Center)
             Next
@@ -452,11 +452,11 @@ Module Screens
             ' up gold, each 15 px wide: star 10 starts at x 175.
             For index = 1 To stage
                 If index <= 4 Then
-                    g.DrawImage(Images.pf("星Bronze15"), 40 + (index - 1) * 15, 370, New Rectangle(0, 0, 15, 15), GraphicsUnit.Pixel)
+                    g.DrawImage(Images.GetImage("星Bronze15"), 40 + (index - 1) * 15, 370, New Rectangle(0, 0, 15, 15), GraphicsUnit.Pixel)
                 ElseIf index <= 8 Then
-                    g.DrawImage(Images.pf("星Silver15"), 40 + (index - 1) * 15, 370, New Rectangle(0, 0, 15, 15), GraphicsUnit.Pixel)
+                    g.DrawImage(Images.GetImage("星Silver15"), 40 + (index - 1) * 15, 370, New Rectangle(0, 0, 15, 15), GraphicsUnit.Pixel)
                 Else
-                    g.DrawImage(Images.pf("星Gold15"), 40 + (index - 1) * 15, 370, New Rectangle(0, 0, 15, 15), GraphicsUnit.Pixel)
+                    g.DrawImage(Images.GetImage("星Gold15"), 40 + (index - 1) * 15, 370, New Rectangle(0, 0, 15, 15), GraphicsUnit.Pixel)
                 End If
             Next
         End Using
@@ -473,7 +473,7 @@ Module Screens
         Using g As Graphics = Graphics.FromImage(target.Image)
             ' Repaints the card strip from y 460 to 630 from the dock image, so cards of ships no
             ' longer listed are erased.
-            g.DrawImage(Images.pf("埠頭"), 0, 460, New Rectangle(0, 460, 1120, 170), GraphicsUnit.Pixel)
+            g.DrawImage(Images.GetImage("埠頭"), 0, 460, New Rectangle(0, 460, 1120, 170), GraphicsUnit.Pixel)
 
             '船データ取得
             Dim rows As Collection
@@ -484,7 +484,7 @@ Module Screens
             ' Empty card frames are drawn for as many slots as the cargo upgrade level gives. The
             ' ship rows are then drawn into the same 150 px slots from x 125.
             For slot As Integer = 0 To Game.GetUpgradeLevel(GameState.UpgradeKind.積荷) - 1
-                g.DrawImage(Images.pf("船情報"), 125 + slot * 150, 460, New Rectangle(0, 0, 120, 160), GraphicsUnit.Pixel)
+                g.DrawImage(Images.GetImage("船情報"), 125 + slot * 150, 460, New Rectangle(0, 0, 120, 160), GraphicsUnit.Pixel)
             Next
 
             Dim index As Integer = 0
@@ -498,7 +498,7 @@ Module Screens
                     .SetText(0, text)
 
                     '国籍マーク
-                    g.DrawImage(Images.pf(.GetText(1)), 125 + index * 150 + 7, 487, New Rectangle(0, 0, 50, 50), GraphicsUnit.Pixel)
+                    g.DrawImage(Images.GetImage(.GetText(1)), 125 + index * 150 + 7, 487, New Rectangle(0, 0, 50, 50), GraphicsUnit.Pixel)
 
                     ' 積荷数
                     text = .GetText(5)
@@ -511,7 +511,7 @@ Module Screens
                     .SetText(6, text)
 
                     '耐久バー
-                    g.DrawImage(Images.pf("耐久バー"), 125 + index * 150 + 10, 542, New Rectangle(0, 0, .GetText(6), 9), GraphicsUnit.Pixel)
+                    g.DrawImage(Images.GetImage("耐久バー"), 125 + index * 150 + 10, 542, New Rectangle(0, 0, .GetText(6), 9), GraphicsUnit.Pixel)
 
                     Dim goodsId As Integer
 
@@ -519,8 +519,8 @@ Module Screens
                     ' price, marks and crash icon are all skipped.
                     If .GetText(2) <> "" Then
                         ' 特産品マーク
-                        g.DrawImage(Images.pf("枠特産品"), 125 + index * 150 + 4, 560, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
-                        g.DrawImage(Images.pf(.GetText(2)), 125 + index * 150 + 8, 564, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
+                        g.DrawImage(Images.GetImage("枠特産品"), 125 + index * 150 + 4, 560, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
+                        g.DrawImage(Images.GetImage(.GetText(2)), 125 + index * 150 + 8, 564, New Rectangle(0, 0, 48, 48), GraphicsUnit.Pixel)
 
                         ' 特産品名
                         text = .GetText(4)
@@ -536,10 +536,10 @@ Module Screens
                         ' lookup below.
                         goodsId = .GetText(11)
                         If Islands.HasPromotion(WorldManager.PromotionKind.流行, goodsId) = True Then
-                            g.DrawImage(Images.pf("流行"), 125 + index * 150 + 4, 563, New Rectangle(0, 0, 17, 11), GraphicsUnit.Pixel)
+                            g.DrawImage(Images.GetImage("流行"), 125 + index * 150 + 4, 563, New Rectangle(0, 0, 17, 11), GraphicsUnit.Pixel)
                         End If
                         If Islands.HasPromotion(WorldManager.PromotionKind.安売り, goodsId) = True Then
-                            g.DrawImage(Images.pf("安売り"), 125 + index * 150 + 4 + 32, 563, New Rectangle(0, 0, 17, 11), GraphicsUnit.Pixel)
+                            g.DrawImage(Images.GetImage("安売り"), 125 + index * 150 + 4 + 32, 563, New Rectangle(0, 0, 17, 11), GraphicsUnit.Pixel)
                         End If
 
                         '暴落状況を取得
@@ -567,13 +567,13 @@ Module Screens
                                 Case Else
                                     crashIcon = crashIcon & "5"
                             End Select
-                            g.DrawImage(Images.pf(crashIcon), 125 + index * 150 + 7, 563, New Rectangle(0, 0, 50, 50), GraphicsUnit.Pixel)
+                            g.DrawImage(Images.GetImage(crashIcon), 125 + index * 150 + 7, 563, New Rectangle(0, 0, 50, 50), GraphicsUnit.Pixel)
                         End If
                     End If
 
                     ' Drawn last so the ship number label lies on top of the nationality mark it
                     ' overlaps: 1番艦 for the first row, 2番艦 for the second.
-                    g.DrawImage(Images.pf(index + 1 & "番艦"), 125 + index * 150 + 4, 484, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
+                    g.DrawImage(Images.GetImage(index + 1 & "番艦"), 125 + index * 150 + 4, 484, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
                 End With
                 index += 1
             Next
@@ -672,15 +672,15 @@ Module Screens
                     Helpers.DrawAlignedText(g, Ships.GetAbilityName(ability) & " " & Ships.GetAbilityValue(crewId, ability, True, False), largeFont, New RectangleF(2 + (ability Mod 2) * 115, 60 + (ability \ 2) * 30, 110, 20), Color.White, StringAlignment.Near, StringAlignment.Center)
                     ' The growth icon key is 成長 followed by the rate, so every rate value returned
                     ' needs a matching image.
-                    g.DrawImage(Images.pf("成長" & Ships.GetAbilityRate(crewId, ability)), (ability Mod 2) * 110 + 82, (ability \ 2) * 30 + 60, New Rectangle(0, 0, 17, 20), GraphicsUnit.Pixel)
+                    g.DrawImage(Images.GetImage("成長" & Ships.GetAbilityRate(crewId, ability)), (ability Mod 2) * 110 + 82, (ability \ 2) * 30 + 60, New Rectangle(0, 0, 17, 20), GraphicsUnit.Pixel)
 
                     ' Used as the bar width in pixels against a 100 px base, so 75 fills three
                     ' quarters of the base.
                     Dim percent As Integer = Ships.GetTrainingPercent(crewId, ability)
                     '耐久力バーbase
-                    g.DrawImage(Images.pf("耐久バーbase"), 10 + (ability Mod 2) * 115, 80 + (ability \ 2) * 30, New Rectangle(0, 0, 100, 9), GraphicsUnit.Pixel)
+                    g.DrawImage(Images.GetImage("耐久バーbase"), 10 + (ability Mod 2) * 115, 80 + (ability \ 2) * 30, New Rectangle(0, 0, 100, 9), GraphicsUnit.Pixel)
                     '耐久力バー
-                    g.DrawImage(Images.pf("耐久バー"), 10 + (ability Mod 2) * 115, 80 + (ability \ 2) * 30, New Rectangle(0, 0, percent, 9), GraphicsUnit.Pixel)
+                    g.DrawImage(Images.GetImage("耐久バー"), 10 + (ability Mod 2) * 115, 80 + (ability \ 2) * 30, New Rectangle(0, 0, percent, 9), GraphicsUnit.Pixel)
                 Next
 
                 Dim specialty As Integer = Ships.GetSpecialty(crewId)
@@ -706,9 +706,9 @@ Module Screens
                     Dim stats As UnitStats = ShipItems.GetStage(itemId)
 
                     '航海士アイテム装備枠
-                    g.DrawImage(Images.pf("枠航海士アイテム"), 2, 152, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
+                    g.DrawImage(Images.GetImage("枠航海士アイテム"), 2, 152, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
                     '航海士アイテムアイコン
-                    g.DrawImage(Images.pf(Ships.GetIconKey(itemId)), 5, 155, New Rectangle(0, 0, 50, 50), GraphicsUnit.Pixel)
+                    g.DrawImage(Images.GetImage(Ships.GetIconKey(itemId)), 5, 155, New Rectangle(0, 0, 50, 50), GraphicsUnit.Pixel)
 
                     '航海士アイテム名
                     Helpers.DrawAlignedText(g, stats.Name, largeFont, New RectangleF(60, 152, 170, 20), Color.White, StringAlignment.Near, StringAlignment.Center)
@@ -716,7 +716,7 @@ Module Screens
                     Helpers.DrawAlignedText(g, Ships.FormatEffect(stats.Attack, stats.Defense), smallFont, New RectangleF(60, 172, 170, 20), Color.White, StringAlignment.Near, StringAlignment.Center)
                 Else
                     '航海士アイテム装備枠
-                    g.DrawImage(Images.pf("枠航海士アイテム"), 2, 152, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
+                    g.DrawImage(Images.GetImage("枠航海士アイテム"), 2, 152, New Rectangle(0, 0, 56, 56), GraphicsUnit.Pixel)
                 End If
             End Using
 
@@ -759,8 +759,8 @@ Module Screens
                 Using g As Graphics = Graphics.FromImage(icons(slot).Image)
                     ' The frame goes down first and the item icon is drawn over it, both at 25 x
                     ' 25.
-                    g.DrawImage(Images.pf(frameName), 0, 0, New Rectangle(0, 0, 25, 25), GraphicsUnit.Pixel)
-                    g.DrawImage(Images.pf(iconName), 0, 0, New Rectangle(0, 0, 25, 25), GraphicsUnit.Pixel)
+                    g.DrawImage(Images.GetImage(frameName), 0, 0, New Rectangle(0, 0, 25, 25), GraphicsUnit.Pixel)
+                    g.DrawImage(Images.GetImage(iconName), 0, 0, New Rectangle(0, 0, 25, 25), GraphicsUnit.Pixel)
                 End Using
                 With icons(slot)
                     .Refresh()
@@ -782,27 +782,27 @@ Module Screens
     Public Class SoundTrackLoader
 
         ''' <summary>
-        ''' Returns False and registers no sound when Archive.os returns False for the file.
+        ''' Returns False and registers no sound when Archive.FileExists returns False for the file.
         ''' </summary>
         Public Function LoadSoundTracks() As Boolean
             Dim loaded As Boolean = False
 
             Dim path As String = Application.StartupPath & "\Data\krpe2soundtrial.yrt"
-            loaded = Archive.os(path)
+            loaded = Archive.FileExists(path)
             If loaded = True Then
-                Dim data = Archive.ow(path)
+                Dim data = Archive.ReadFile(path)
                 ' The byte ranges are back to back, each starting one past the previous end. For
                 ' the tracks with mode 1 the last argument equals the range length: 0 to 1530171
                 ' is 1530172 bytes, and 1530172 to 3238763 is 1708592. The tracks with mode 2 pass
                 ' 0 instead.
-                Sounds.qx("島", Helpers.TransformByteRange(data, 0, 1530171), 1, 1530172)
-                Sounds.qx("航海", Helpers.TransformByteRange(data, 1530172, 3238763), 1, 1708592)
-                Sounds.qx("海戦", Helpers.TransformByteRange(data, 3238764, 4431667), 1, 1192904)
-                Sounds.qx("お金", Helpers.TransformByteRange(data, 4431668, 4551571), 2, 0)
-                Sounds.qx("レベルアップ", Helpers.TransformByteRange(data, 4551572, 4618889), 2, 0)
-                Sounds.qx("警報", Helpers.TransformByteRange(data, 4618890, 4661399), 2, 0)
-                Sounds.qx("白兵", Helpers.TransformByteRange(data, 4661400, 4692631), 2, 0)
-                Sounds.qx("発射", Helpers.TransformByteRange(data, 4692632, 4748557), 2, 0)
+                Sounds.Register("島", Helpers.TransformByteRange(data, 0, 1530171), 1, 1530172)
+                Sounds.Register("航海", Helpers.TransformByteRange(data, 1530172, 3238763), 1, 1708592)
+                Sounds.Register("海戦", Helpers.TransformByteRange(data, 3238764, 4431667), 1, 1192904)
+                Sounds.Register("お金", Helpers.TransformByteRange(data, 4431668, 4551571), 2, 0)
+                Sounds.Register("レベルアップ", Helpers.TransformByteRange(data, 4551572, 4618889), 2, 0)
+                Sounds.Register("警報", Helpers.TransformByteRange(data, 4618890, 4661399), 2, 0)
+                Sounds.Register("白兵", Helpers.TransformByteRange(data, 4661400, 4692631), 2, 0)
+                Sounds.Register("発射", Helpers.TransformByteRange(data, 4692632, 4748557), 2, 0)
             End If
             Return loaded
         End Function

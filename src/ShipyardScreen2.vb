@@ -58,7 +58,7 @@ Public Class ShipyardScreen2
 		Using gr As Graphics = Graphics.FromImage(tImg)
 
 			gr.DrawImage(
-			Screens.Images.pf("造船所"),
+			Screens.Images.GetImage("造船所"),
 			0,
 			0,
 			New Rectangle(0, 0, tImg.Width, tImg.Height),
@@ -85,7 +85,7 @@ Public Class ShipyardScreen2
 
 		btn(0) = New MenuButton(New Point(10, 600), New Size(100, 25), 3, 0)
 		With btn(0)
-			.amy(pDisp.Image, Screens.Images.pf("サブメニュbase"), Screens.Images.pf("サブメニュover"), 100, 25, iSelectmode(0), iSavemode(0), iBtnStr(0))
+			.amy(pDisp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, iSelectmode(0), iSavemode(0), iBtnStr(0))
 			.Visible = True
 			.Enabled = True
 			.AllowDrop = True
@@ -96,7 +96,7 @@ Public Class ShipyardScreen2
 
 		btn(1) = New MenuButton(New Point(1010, 600), New Size(100, 25), 3, 0)
 		With btn(1)
-			.amy(pDisp.Image, Screens.Images.pf("サブメニュbase"), Screens.Images.pf("サブメニュover"), 100, 25, iSelectmode(1), iSavemode(1), iBtnStr(1))
+			.amy(pDisp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, iSelectmode(1), iSavemode(1), iBtnStr(1))
 			.Visible = True
 			.Enabled = True
 			.AllowDrop = True
@@ -112,7 +112,7 @@ Public Class ShipyardScreen2
 			.MultiSelect = True
 			.RowHeight = 21
 			.VisibleRows = 21
-			.SetScrollBarImage(Screens.Images.pf("スクロール"))
+			.SetScrollBarImage(Screens.Images.GetImage("スクロール"))
 			.Visible = False
 		End With
 		pDisp.Controls.Add(cList)
@@ -351,7 +351,7 @@ Public Class ShipyardScreen2
 
 		Using gr As Graphics = Graphics.FromImage(bm)
 
-			gr.DrawImage(Screens.Images.pf("枠船アイテム"),
+			gr.DrawImage(Screens.Images.GetImage("枠船アイテム"),
 			0,
 			0,
 			New Rectangle(0, 0, 56, 56),
@@ -359,7 +359,7 @@ Public Class ShipyardScreen2
 			)
 
 			gr.DrawImage(
-			Screens.Images.pf(iLatestName),
+			Screens.Images.GetImage(iLatestName),
 			3,
 			3,
 			New Rectangle(0, 0, 50, 50),
@@ -412,7 +412,7 @@ Public Class ShipyardScreen2
 
 				Using gr As Graphics = Graphics.FromImage(bm)
 
-					gr.DrawImage(Screens.Images.pf("枠船アイテム"),
+					gr.DrawImage(Screens.Images.GetImage("枠船アイテム"),
 					0,
 					0,
 					New Rectangle(0, 0, 56, 56),
@@ -420,7 +420,7 @@ Public Class ShipyardScreen2
 					)
 
 					gr.DrawImage(
-					Screens.Images.pf(iLatestName),
+					Screens.Images.GetImage(iLatestName),
 					3,
 					3,
 					New Rectangle(0, 0, 50, 50),
@@ -482,7 +482,7 @@ Public Class ShipyardScreen2
 			Using gr As Graphics = Graphics.FromImage(iIconFrame.Image)
 
 				gr.DrawImage(
-				Screens.Images.pf("造船所"),
+				Screens.Images.GetImage("造船所"),
 				0,
 				0,
 				New Rectangle(iIconFrame.Left, iIconFrame.Top, iIconFrame.Width, iIconFrame.Height),
@@ -530,7 +530,7 @@ Public Class ShipyardScreen2
 
 			Using gr As Graphics = Graphics.FromImage(bm)
 
-				gr.DrawImage(Screens.Images.pf("枠船アイテム"),
+				gr.DrawImage(Screens.Images.GetImage("枠船アイテム"),
 				0,
 				0,
 				New Rectangle(0, 0, 56, 56),
@@ -538,7 +538,7 @@ Public Class ShipyardScreen2
 				)
 
 				gr.DrawImage(
-				Screens.Images.pf(iLatestName),
+				Screens.Images.GetImage(iLatestName),
 				3,
 				3,
 				New Rectangle(0, 0, 50, 50),
@@ -569,7 +569,7 @@ Public Class ShipyardScreen2
 
 		Using gr As Graphics = Graphics.FromImage(bm)
 
-			gr.DrawImage(Screens.Images.pf("枠船アイテム"),
+			gr.DrawImage(Screens.Images.GetImage("枠船アイテム"),
 			0,
 			0,
 			New Rectangle(0, 0, 56, 56),
@@ -577,7 +577,7 @@ Public Class ShipyardScreen2
 			)
 
 			gr.DrawImage(
-			Screens.Images.pf(iLatestName),
+			Screens.Images.GetImage(iLatestName),
 			3,
 			3,
 			New Rectangle(0, 0, 50, 50),
@@ -622,7 +622,7 @@ Public Class ShipyardScreen2
 		For i = 0 To (ship_width - 1)
 			Using gr As Graphics = Graphics.FromImage(lItemMini(i).Image)
 
-				gr.DrawImage(Screens.Images.pf("枠船アイテム"),
+				gr.DrawImage(Screens.Images.GetImage("枠船アイテム"),
 				0,
 				0,
 				New Rectangle(0, 0, 56, 56),
@@ -631,7 +631,7 @@ Public Class ShipyardScreen2
 
 				If iLatestItemSlot(i).GetValue() > 0 Then
 					gr.DrawImage(
-					Screens.Images.pf(Screens.TradeGoods.GetEquipmentImageName(CInt(iLatestItemSlot(i).GetValue()))),
+					Screens.Images.GetImage(Screens.TradeGoods.GetEquipmentImageName(CInt(iLatestItemSlot(i).GetValue()))),
 					3,
 					3,
 					New Rectangle(0, 0, 50, 50),
@@ -653,7 +653,7 @@ Public Class ShipyardScreen2
 		Using gr As Graphics = Graphics.FromImage(iItemD.Image)
 
 			gr.DrawImage(
-			Screens.Images.pf("造船所"),
+			Screens.Images.GetImage("造船所"),
 			0,
 			0,
 			New Rectangle(iItemD.Left, iItemD.Top, iItemD.Width, iItemD.Height),
@@ -769,7 +769,7 @@ Public Class ShipyardScreen2
 			Using gr As Graphics = Graphics.FromImage(iLatestItem.Image)
 
 				gr.DrawImage(
-				Screens.Images.pf("造船所"),
+				Screens.Images.GetImage("造船所"),
 				0,
 				0,
 				New Rectangle(.Left, .Top, 120, 160),
@@ -777,7 +777,7 @@ Public Class ShipyardScreen2
 				)
 
 				gr.DrawImage(
-				Screens.Images.pf("船情報2"),
+				Screens.Images.GetImage("船情報2"),
 				0,
 				0,
 				New Rectangle(0, 0, 120, 160),
@@ -789,7 +789,7 @@ Public Class ShipyardScreen2
 				rec.SetText(0, txt)
 
 				gr.DrawImage(
-				Screens.Images.pf(rec.GetText(1)),
+				Screens.Images.GetImage(rec.GetText(1)),
 				7,
 				27,
 				New Rectangle(0, 0, 50, 50),

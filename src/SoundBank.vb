@@ -12,7 +12,7 @@ Public Class SoundBank
     ''' Registers a named track. Mode 1 is music and mode 2 an effect; length is the byte count
     ''' of music tracks (0 for effects). Neither is needed while nothing plays.
     ''' </summary>
-    Public Sub qx(ByVal name As String, ByVal data() As Byte, ByVal mode As Integer, ByVal length As Integer)
+    Public Sub Register(ByVal name As String, ByVal data() As Byte, ByVal mode As Integer, ByVal length As Integer)
         tracks(name) = data
     End Sub
 
@@ -23,14 +23,11 @@ Public Class SoundBank
     Public Sub PlaySound(ByVal name As String)
         Play(name)
     End Sub
-    Public Sub qw(ByVal name As String)
-        Play(name)
-    End Sub
     Public Sub ワープ操作(ByVal name As String)
         Play(name)
     End Sub
 
     '停止
-    Public Sub qu()
+    Public Sub StopAll()
     End Sub
 End Class

@@ -1659,7 +1659,7 @@ Public Class WorldManager
                         ElseIf kind = PromotionKind.Sale Then
                             kindName = "安売り"
                         End If
-                        message = Helpers.tc(message, GetGoodName(.Counter1) & "の" & kindName & "が終わりました")
+                        message = Helpers.AppendLine(message, GetGoodName(.Counter1) & "の" & kindName & "が終わりました")
                         promotions.Remove("ID" & .Counter0)
                     End If
                 End With

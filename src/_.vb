@@ -22,7 +22,7 @@ Public Class SaveLoadMenu
         ' Layout shared with WriteSave: the first 150 bytes are a plain header for the slot list,
         ' and everything after them is the encoded body.
         Dim filename As String = Application.StartupPath & "\Save\krpe2_" & id & ".sav"
-        Dim tmp() As Byte = Screens.Archive.ow(filename)
+        Dim tmp() As Byte = Screens.Archive.ReadFile(filename)
 
         ' The upper bound is Length - 151, so the body holds exactly Length - 150 bytes. For
         ' example, a 410-byte file gives a 260-byte body.
@@ -75,8 +75,8 @@ Public Class SaveLoadMenu
         Helpers.MoveMemory(datall(150), body(0), UBound(body) + 1)
 
         '書き込み
-        Screens.Archive.oq(filename)
-        Screens.Archive.op(filename, datall)
+        Screens.Archive.CreateFolder(filename)
+        Screens.Archive.WriteFile(filename, datall)
 
     End Sub
     ''' <summary>
@@ -120,10 +120,10 @@ Public Class SaveLoadMenu
                 .SetText(0, 0)
                 .SetText(1, did)
 
-                If Screens.Archive.os(filename) Then
+                If Screens.Archive.FileExists(filename) Then
                     ' The zero padding of a short header decodes as NUL characters at the end of
                     ' the last field, which is never displayed.
-                    Dim dettmp() As Byte = Screens.Archive.ov(filename, 150)
+                    Dim dettmp() As Byte = Screens.Archive.ReadHead(filename, 150)
                     Dim detstr As String = Text.Encoding.Unicode.GetString(dettmp, 0, dettmp.Length)
                     Dim datall() As String = detstr.Split("\")
                     ' The header must have exactly 11 backslash-separated fields.
@@ -194,7 +194,7 @@ Public Class SaveLoadMenu
         ' to draw from.
         Dim mapBase As New Bitmap(master.Width, master.Height)
         With Graphics.FromImage(mapBase)
-            .DrawImage(Screens.Images.pf("設定"), 0, 0, New Rectangle(0, 0, mapBase.Width, mapBase.Height), GraphicsUnit.Pixel)
+            .DrawImage(Screens.Images.GetImage("設定"), 0, 0, New Rectangle(0, 0, mapBase.Width, mapBase.Height), GraphicsUnit.Pixel)
             .Dispose()
         End With
         With Disp
@@ -211,7 +211,7 @@ Public Class SaveLoadMenu
             .CheckEnabled = False
             .SortOnClick = False
             .VisibleRows = 21
-            .SetScrollBarImage(Screens.Images.pf("スクロール"))
+            .SetScrollBarImage(Screens.Images.GetImage("スクロール"))
         End With
         Disp.Controls.Add(cList)
         cBack = New ImageButton(New Point(850, 550), New Size(150, 25))
@@ -246,7 +246,7 @@ Public Class SaveLoadMenu
         ' Leaving for the title happens only after a "yes" in the dialog.
         If Confirm("タイトルに戻っていいですか？") Then
             Disp.Enabled = False
-            Screens.Sounds.qu()
+            Screens.Sounds.StopAll()
             RaiseEvent TitleRequested()
         End If
     End Sub
@@ -398,7 +398,7 @@ Public Class StoryScreen
     End Sub
     Private Sub PlayEnding()
         Dim htm As String = ""
-        Screens.Sounds.qw("エンディング")
+        Screens.Sounds.Play("エンディング")
         htm &= "すべてのギルドでトップを取った<color=#ffd700>" & Screens.Game.PlayerName & "</color>は、ローフェ諸島で最も尊敬を集める存在となった" & vbCrLf
         htm &= "ロンデール王国を支配する王国御用達商人はこれを危険視し、あの手この手の妨害を仕掛けてきた" & vbCrLf
         htm &= "地理的に離れていることも幸いし、散発的な妨害にとどまり、致命傷には到らなかった" & vbCrLf & vbCrLf
@@ -466,7 +466,7 @@ Public Class StoryScreen
         mapTemp.SetResolution(96.012, 96.012)
         Dim mapGraphics As Graphics = Graphics.FromImage(mapTemp)
         With mapGraphics
-            .DrawImage(Screens.Images.pf("設定"), 0, 0, New Rectangle(0, 0, 1120, 630), GraphicsUnit.Pixel)
+            .DrawImage(Screens.Images.GetImage("設定"), 0, 0, New Rectangle(0, 0, 1120, 630), GraphicsUnit.Pixel)
             Helpers.FillTransparentRectangle(mapGraphics, New Point(0, 0), mapTemp.Size, Color.Black, 50)
             .Dispose()
         End With

@@ -61,7 +61,7 @@ Public Class SaveDataTests
 
     <Fact>
     Public Sub MessagesJoinOnNewLinesWithoutLeadingBlankLine()
-        Dim message As String = Helpers.tc("", "a")
+        Dim message As String = Helpers.AppendLine("", "a")
         Assert.Equal("a" & vbCrLf & "b", Helpers.AppendLine(message, "b"))
     End Sub
 End Class

@@ -2,19 +2,19 @@ Imports Xunit
 
 Public Class ServicesTests
 
-    ' A save slot is written as SaveLoadMenu does (oq, then op) into a folder that does not exist
-    ' yet, and read back whole with ow and as its header with ov.
+    ' A save slot is written as SaveLoadMenu does (CreateFolder, then WriteFile) into a folder that
+    ' does not exist yet, and read back whole with ReadFile and as its header with ReadHead.
     <Fact>
     Public Sub WrittenFileReadsBackWholeAndAsHeader()
         Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "svc" & Guid.NewGuid().ToString("N"))
         Dim path As String = folder & "\Save\krpe2_1.sav"
         Dim data() As Byte = {1, 2, 3, 4, 5, 6}
         Dim archive As New DataArchive
-        archive.oq(path)
-        archive.op(path, data)
-        Assert.True(archive.os(path))
-        Assert.Equal(data, archive.ow(path))
-        Assert.Equal(New Byte() {1, 2, 3}, archive.ov(path, 3))
+        archive.CreateFolder(path)
+        archive.WriteFile(path, data)
+        Assert.True(archive.FileExists(path))
+        Assert.Equal(data, archive.ReadFile(path))
+        Assert.Equal(New Byte() {1, 2, 3}, archive.ReadHead(path, 3))
         IO.Directory.Delete(folder, True)
     End Sub
 
@@ -22,7 +22,7 @@ Public Class ServicesTests
     <Fact>
     Public Sub MissingImageGivesFullScreenPlaceholder()
         Dim store As New ImageStore
-        Dim picture As Bitmap = store.pf("無い画像")
+        Dim picture As Bitmap = store.GetImage("無い画像")
         Assert.True(picture.Width >= 1120 AndAlso picture.Height >= 630)
         Assert.Equal(Color.Gray.ToArgb(), picture.GetPixel(1119, 629).ToArgb())
         Assert.Same(picture, store.GetImage("無い画像"))
