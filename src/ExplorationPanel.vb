@@ -379,7 +379,7 @@ Partial Public Class ExplorationPanel
         '操作対象の操作部分にObjectを代入する（ただしPictureBoxはフォーム上から代入してよい）
         Me.cExcute = MenuButtons(1)
         ptMapLeft = SidePanel
-        AddHandler cExcute.gbt, AddressOf bxv
+        AddHandler cExcute.eClick, AddressOf bxv
     End Sub
 
     Private Sub cMap_AreaFound(ByVal areaIndex As Integer) Handles cMap.AreaFound

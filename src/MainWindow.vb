@@ -52,12 +52,12 @@ Public Class MainWindow
         cNew = New ImageButton(New Point(485, 380), New Size(150, 25))
         cLoad = New ImageButton(New Point(485, 430), New Size(150, 25))
         For Each button As ImageButton In {cNew, cLoad}
-            button.fxe = 14
-            button.yb(title.Image)
+            button.FontSize = 14
+            button.DrawOnto(title.Image)
             title.Controls.Add(button)
         Next
-        cNew.fxc = "ニューゲーム"
-        cLoad.fxc = "ロード"
+        cNew.Caption = "ニューゲーム"
+        cLoad.Caption = "ロード"
         ShowTitle()
     End Sub
 
@@ -101,7 +101,7 @@ Public Class MainWindow
         waiting = False
     End Sub
 
-    Private Sub NewGameClicked(ByVal caption As String) Handles cNew.fxo
+    Private Sub NewGameClicked(ByVal caption As String) Handles cNew.ButtonClick
         Dim name As String = Ask(Sub(d) d.ShowMessage("名前を入力してください", True, True, 10, ""))
         If name = "" Then Return
         Dim styles As New ArrayList
@@ -143,7 +143,7 @@ Public Class MainWindow
         Screens.Calendar.StartNewGame(seed, region)
     End Sub
 
-    Private Sub LoadClicked(ByVal caption As String) Handles cLoad.fxo
+    Private Sub LoadClicked(ByVal caption As String) Handles cLoad.ButtonClick
         saveMenu.Show("title")
     End Sub
 

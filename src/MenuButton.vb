@@ -39,7 +39,6 @@ Public Class MenuButton
     Public Event ButtonClicked As ButtonEventHandler
     Public Event Clicked As ButtonEventHandler
     Public Event lClicked As ButtonEventHandler
-    Public Event gbt As ButtonEventHandler
     Public Event eClick As ButtonEventHandler
     Public Event pub_Click As ButtonEventHandler
     Public Event Choice As ButtonEventHandler
@@ -48,13 +47,11 @@ Public Class MenuButton
     Public Event ButtonValue As ButtonEventHandler
     Public Event lSelected As ButtonEventHandler
     Public Event ButtonEntered As ButtonEventHandler
-    Public Event gbq As ButtonEventHandler
     'カーソルが離れた
     Public Event HoverEnded As HoverEndedHandler
     Public Event ButtonHover As HoverEndedHandler
     Public Event lCanceled As HoverEndedHandler
     Public Event ButtonLeft As HoverEndedHandler
-    Public Event gbp As HoverEndedHandler
     ''' <summary>Raised when Checked changes, whether by a click or by code.</summary>
     Public Event ActiveChanged As EventHandler
 
@@ -178,9 +175,6 @@ Public Class MenuButton
     Public Sub lLoadRes(ByVal backImage As Image, ByVal baseImage As Image, ByVal overImage As Image, ByVal w As Integer, ByVal h As Integer, ByVal x As Integer, ByVal y As Integer, ByVal caption As String)
         SetImages(backImage, baseImage, overImage, w, h, x, y, caption)
     End Sub
-    Public Sub amy(ByVal backImage As Image, ByVal baseImage As Image, ByVal overImage As Image, ByVal w As Integer, ByVal h As Integer, ByVal x As Integer, ByVal y As Integer, ByVal caption As String)
-        SetImages(backImage, baseImage, overImage, w, h, x, y, caption)
-    End Sub
     Public Sub bAryLocate(ByVal backImage As Image, ByVal baseImage As Image, ByVal overImage As Image, ByVal w As Integer, ByVal h As Integer, ByVal x As Integer, ByVal y As Integer, ByVal caption As String)
         SetImages(backImage, baseImage, overImage, w, h, x, y, caption)
     End Sub
@@ -261,7 +255,6 @@ Public Class MenuButton
         RaiseEvent ButtonClicked(captionText)
         RaiseEvent Clicked(captionText)
         RaiseEvent lClicked(captionText)
-        RaiseEvent gbt(captionText)
         RaiseEvent eClick(captionText)
         RaiseEvent pub_Click(captionText)
         RaiseEvent Choice(captionText)
@@ -274,7 +267,6 @@ Public Class MenuButton
         RaiseEvent ButtonValue(captionText)
         RaiseEvent lSelected(captionText)
         RaiseEvent ButtonEntered(captionText)
-        RaiseEvent gbq(captionText)
     End Sub
 
     Private Sub MenuButton_MouseLeave(ByVal sender As Object, ByVal e As EventArgs) Handles Me.MouseLeave
@@ -284,7 +276,6 @@ Public Class MenuButton
         RaiseEvent ButtonHover()
         RaiseEvent lCanceled()
         RaiseEvent ButtonLeft()
-        RaiseEvent gbp()
     End Sub
 #End Region
 

@@ -1188,52 +1188,52 @@ Public Class PortShopForm
         sa7(6) = "取消"
         Me.menuButtons(0) = New MenuButton(New Point(10, 600), New Size(100, 25), MenuButton.ButtonStyle.数値表示, 0)
         With Me.menuButtons(0)
-            .amy(Me.Disp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, sa6(0), sb6(0), sa7(0))
+            .SetImages(Me.Disp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, sa6(0), sb6(0), sa7(0))
             .Visible = True
             .Enabled = True
             .AllowDrop = True
             .Tag = sa7(0)
-            AddHandler .gbt, AddressOf Me.MenuButton_Click
+            AddHandler .eClick, AddressOf Me.MenuButton_Click
         End With
         Me.Disp.Controls.Add(Me.menuButtons(0))
         Me.menuButtons(1) = New MenuButton(New Point(1010, 600), New Size(100, 25), MenuButton.ButtonStyle.数値表示, 0)
         With Me.menuButtons(1)
-            .amy(Me.Disp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, sa6(1), sb6(1), sa7(1))
+            .SetImages(Me.Disp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, sa6(1), sb6(1), sa7(1))
             .Visible = True
             .Enabled = True
             .AllowDrop = True
             .Tag = sa7(1)
-            AddHandler .gbt, AddressOf Me.MenuButton_Click
+            AddHandler .eClick, AddressOf Me.MenuButton_Click
         End With
         Me.Disp.Controls.Add(Me.menuButtons(1))
         Me.menuButtons(5) = New MenuButton(New Point(230, 600), New Size(100, 25), MenuButton.ButtonStyle.数値表示, 0)
         With Me.menuButtons(5)
-            .amy(Me.Disp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, sa6(5), sb6(5), sa7(5))
+            .SetImages(Me.Disp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, sa6(5), sb6(5), sa7(5))
             .Visible = True
             .Enabled = True
             .AllowDrop = True
             .Tag = sa7(5)
-            AddHandler .gbt, AddressOf Me.MenuButton_Click
+            AddHandler .eClick, AddressOf Me.MenuButton_Click
         End With
         Me.Disp.Controls.Add(Me.menuButtons(5))
         Me.menuButtons(6) = New MenuButton(New Point(350, 600), New Size(100, 25), MenuButton.ButtonStyle.数値表示, 0)
         With Me.menuButtons(6)
-            .amy(Me.Disp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, sa6(6), sb6(6), sa7(6))
+            .SetImages(Me.Disp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, sa6(6), sb6(6), sa7(6))
             .Visible = True
             .Enabled = True
             .AllowDrop = True
             .Tag = sa7(6)
-            AddHandler .gbt, AddressOf Me.MenuButton_Click
+            AddHandler .eClick, AddressOf Me.MenuButton_Click
         End With
         Me.Disp.Controls.Add(Me.menuButtons(6))
         For cnt = 2 To 4
             Me.menuButtons(cnt) = New MenuButton(New Point(100 + cnt * 120, 80), New Size(100, 25), MenuButton.ButtonStyle.数値表示, 0)
             With Me.menuButtons(cnt)
-                .amy(Me.Disp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, sa6(cnt), sb6(cnt), sa7(cnt))
+                .SetImages(Me.Disp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, sa6(cnt), sb6(cnt), sa7(cnt))
                 .Visible = True
                 .Enabled = True
                 .Tag = sa7(cnt)
-                AddHandler .gbt, AddressOf Me.MenuButton_Click
+                AddHandler .eClick, AddressOf Me.MenuButton_Click
                 .AllowDrop = True
             End With
             Me.Disp.Controls.Add(Me.menuButtons(cnt))
@@ -1249,13 +1249,13 @@ Public Class PortShopForm
         For cnt As Integer = 0 To 5
             Me.saveLoadButtons(cnt) = New MenuButton(New Point(1050 - cnt \ 3 * 70, 125 + cnt Mod 3 * 20), New Size(60, 15), MenuButton.ButtonStyle.数値表示, 0)
             With Me.saveLoadButtons(cnt)
-                .amy(Me.Disp.Image, Screens.Images.GetImage("メンバーリストbase"), Screens.Images.GetImage("メンバーリストover"), 60, 15, cnt, 0, cnt)
+                .SetImages(Me.Disp.Image, Screens.Images.GetImage("メンバーリストbase"), Screens.Images.GetImage("メンバーリストover"), 60, 15, cnt, 0, cnt)
                 .Visible = False
                 .Enabled = True
                 .Tag = cnt
-                AddHandler .gbt, AddressOf Me.SaveLoadButton_Click
-                AddHandler .gbq, AddressOf Me.SaveLoadButton_Hover
-                AddHandler .gbp, AddressOf Me.SaveLoadButton_Leave
+                AddHandler .eClick, AddressOf Me.SaveLoadButton_Click
+                AddHandler .ButtonEntered, AddressOf Me.SaveLoadButton_Hover
+                AddHandler .ButtonLeft, AddressOf Me.SaveLoadButton_Leave
                 .AllowDrop = True
             End With
             Me.Disp.Controls.Add(Me.saveLoadButtons(cnt))
@@ -1327,12 +1327,12 @@ Public Class PortShopForm
 
             Me.bulkButtons(cnt) = New MenuButton(New Point(Me.goodsPanels(cnt).Left + 30, 230), New Size(40, 20), MenuButton.ButtonStyle.数値表示, 0)
             With Me.bulkButtons(cnt)
-                .amy(Me.Disp.Image, Screens.Images.GetImage("一括base"), Screens.Images.GetImage("一括over"), 40, 20, 0, 0, cnt)
+                .SetImages(Me.Disp.Image, Screens.Images.GetImage("一括base"), Screens.Images.GetImage("一括over"), 40, 20, 0, 0, cnt)
                 .Visible = False
                 .Enabled = True
                 .Tag = cnt
                 .AllowDrop = True
-                AddHandler .gbt, AddressOf Me.BulkButton_Click
+                AddHandler .eClick, AddressOf Me.BulkButton_Click
             End With
             Me.Disp.Controls.Add(Me.bulkButtons(cnt))
 

@@ -85,23 +85,23 @@ Public Class ShipyardScreen2
 
 		btn(0) = New MenuButton(New Point(10, 600), New Size(100, 25), 3, 0)
 		With btn(0)
-			.amy(pDisp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, iSelectmode(0), iSavemode(0), iBtnStr(0))
+			.SetImages(pDisp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, iSelectmode(0), iSavemode(0), iBtnStr(0))
 			.Visible = True
 			.Enabled = True
 			.AllowDrop = True
 			.Tag = iBtnStr(0)
-			AddHandler btn(0).gbt, AddressOf btnsend
+			AddHandler btn(0).eClick, AddressOf btnsend
 		End With
 		pDisp.Controls.Add(btn(0))
 
 		btn(1) = New MenuButton(New Point(1010, 600), New Size(100, 25), 3, 0)
 		With btn(1)
-			.amy(pDisp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, iSelectmode(1), iSavemode(1), iBtnStr(1))
+			.SetImages(pDisp.Image, Screens.Images.GetImage("サブメニュbase"), Screens.Images.GetImage("サブメニュover"), 100, 25, iSelectmode(1), iSavemode(1), iBtnStr(1))
 			.Visible = True
 			.Enabled = True
 			.AllowDrop = True
 			.Tag = iBtnStr(1)
-			AddHandler btn(1).gbt, AddressOf btnsend
+			AddHandler btn(1).eClick, AddressOf btnsend
 		End With
 		pDisp.Controls.Add(btn(1))
 

@@ -167,20 +167,20 @@ Public Class SaveLoadMenu
         ' The "title" and "load" modes both label the command as loading. Any other mode labels it
         ' as saving.
         If currentMode = "title" Then
-            cBack.fxi = False
-            cCmd.fxc = "ロード"
+            cBack.Enabled = False
+            cCmd.Caption = "ロード"
         Else
-            cBack.fxi = True
+            cBack.Enabled = True
             If currentMode = "load" Then
-                cCmd.fxc = "ロード"
+                cCmd.Caption = "ロード"
             Else
-                cCmd.fxc = "セーブ"
+                cCmd.Caption = "セーブ"
             End If
         End If
 
         RefreshList()
-        ' fxi is set True again only in ListRowSelected, once a usable row is checked.
-        cCmd.fxi = False
+        ' Enabled is set True again only in ListRowSelected, once a usable row is checked.
+        cCmd.Enabled = False
 
 
         ' The panel is created disabled and is only enabled here.
@@ -216,33 +216,33 @@ Public Class SaveLoadMenu
         Disp.Controls.Add(cList)
         cBack = New ImageButton(New Point(850, 550), New Size(150, 25))
         With cBack
-            .fxe = 14
-            .yb(Disp.Image)
-            .fxc = "戻る"
+            .FontSize = 14
+            .DrawOnto(Disp.Image)
+            .Caption = "戻る"
         End With
         Disp.Controls.Add(cBack)
         cTitle = New ImageButton(New Point(50, 550), New Size(150, 25))
         With cTitle
-            .fxe = 14
-            .yb(Disp.Image)
-            .fxc = "タイトルへ"
+            .FontSize = 14
+            .DrawOnto(Disp.Image)
+            .Caption = "タイトルへ"
         End With
         Disp.Controls.Add(cTitle)
         cCmd = New ImageButton(New Point(425, 550), New Size(200, 25))
         With cCmd
-            .fxe = 14
-            .yb(Disp.Image)
+            .FontSize = 14
+            .DrawOnto(Disp.Image)
         End With
         Disp.Controls.Add(cCmd)
     End Sub
     ''' <summary>
     ''' The panel is disabled before the event so it takes no input until Show runs again.
     ''' </summary>
-    Private Sub BackClicked() Handles cBack.fxo
+    Private Sub BackClicked() Handles cBack.ButtonClick
         Disp.Enabled = False
         RaiseEvent BackRequested()
     End Sub
-    Private Sub TitleClicked() Handles cTitle.fxo
+    Private Sub TitleClicked() Handles cTitle.ButtonClick
         ' Leaving for the title happens only after a "yes" in the dialog.
         If Confirm("タイトルに戻っていいですか？") Then
             Disp.Enabled = False
@@ -260,26 +260,26 @@ Public Class SaveLoadMenu
             If currentMode = "load" OrElse currentMode = "title" Then
                 If cList.GetCellValue(idx, 2) <> "No DATA" Then
                     selectedSlot = idx + 1
-                    cCmd.fxi = True
+                    cCmd.Enabled = True
                 Else
                     selectedSlot = 0
-                    cCmd.fxi = False
+                    cCmd.Enabled = False
                 End If
             Else
                 selectedSlot = idx + 1
-                cCmd.fxi = True
+                cCmd.Enabled = True
             End If
         Else
             selectedSlot = 0
-            cCmd.fxi = False
+            cCmd.Enabled = False
         End If
     End Sub
     Private Sub ListSoundRequested(ByVal rb As String) Handles cList.SoundRequested
 
     End Sub
-    Private Sub BackNotified(ByVal rb As String) Handles cBack.fxm
+    Private Sub BackNotified(ByVal rb As String) Handles cBack.HoverStarted
     End Sub
-    Private Sub TitleNotified(ByVal rb As String) Handles cTitle.fxm
+    Private Sub TitleNotified(ByVal rb As String) Handles cTitle.HoverStarted
 
     End Sub
 
@@ -328,7 +328,7 @@ Public Class SaveLoadMenu
         Return iorn
 
     End Function
-    Private Sub CommandClicked() Handles cCmd.fxo
+    Private Sub CommandClicked() Handles cCmd.ButtonClick
         Disp.Enabled = False
         ' Only the mode "save" writes. Every other mode loads.
         If currentMode = "save" Then

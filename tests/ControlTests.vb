@@ -65,16 +65,16 @@ Public Class ControlTests
     Public Sub ImageButtonRaisesItsClicksWithTheCaption()
         Dim disp As New PictureBox With {.Size = New Size(300, 50), .Image = New Bitmap(300, 50)}
         Dim btn As New ImageButton(New Point(10, 10), New Size(150, 25))
-        btn.fxe = 14
-        btn.yb(disp.Image)
-        btn.fxc = "戻る"
+        btn.FontSize = 14
+        btn.DrawOnto(disp.Image)
+        btn.Caption = "戻る"
         disp.Controls.Add(btn)
         Dim got As New List(Of String)
-        AddHandler btn.fxo, Sub(s) got.Add("fxo " & s)
+        AddHandler btn.ButtonClick, Sub(s) got.Add("click " & s)
         AddHandler btn.Clicked, Sub(s) got.Add("clicked " & s)
 
         Send(btn, "OnClick", EventArgs.Empty)
-        Assert.Equal({"clicked 戻る", "fxo 戻る"}, got.OrderBy(Function(s) s))
+        Assert.Equal({"click 戻る", "clicked 戻る"}, got.OrderBy(Function(s) s))
     End Sub
 
     <Fact>
