@@ -112,7 +112,7 @@ Public Class FullSettings
         rCounter6.Change(Value)
     End Sub
 
-    Public Sub bhp(ByVal Value As Integer)
+    Public Sub AddToCounter6(ByVal Value As Integer)
         rCounter6.Add(Value)
     End Sub
 
@@ -402,7 +402,7 @@ Public Class MediumSettings
         End Set
     End Property
 
-    Public Sub bjl(ByVal Value As Integer)
+    Public Sub AddToCounter3(ByVal Value As Integer)
         rCounter3.Add(Value)
     End Sub
 

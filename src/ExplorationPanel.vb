@@ -379,7 +379,7 @@ Partial Public Class ExplorationPanel
         '操作対象の操作部分にObjectを代入する（ただしPictureBoxはフォーム上から代入してよい）
         Me.cExcute = MenuButtons(1)
         ptMapLeft = SidePanel
-        AddHandler cExcute.eClick, AddressOf bxv
+        AddHandler cExcute.eClick, AddressOf ConfirmClicked
     End Sub
 
     Private Sub cMap_AreaFound(ByVal areaIndex As Integer) Handles cMap.AreaFound
@@ -387,7 +387,7 @@ Partial Public Class ExplorationPanel
     End Sub
 
     '確定ボタン（実行できない理由は基底クラスが表示する）
-    Private Sub bxv(ByVal ID As String)
+    Private Sub ConfirmClicked(ByVal ID As String)
         If CanConfirm Then FinishExpedition()
     End Sub
 

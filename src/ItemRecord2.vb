@@ -103,7 +103,7 @@ Partial Public Class ItemRecord2
     ''' <summary>
     ''' Creates the seven numeric cells at 0 with the given key. The text fields stay Nothing.
     ''' </summary>
-    Private Sub fgb(ByRef key As String)
+    Private Sub InitializeCells(ByRef key As String)
         _weight = New Cell(key, 0L, "")
         _price = New Cell(key, 0L, "")
         _durability = New Cell(key, 0L, "")
@@ -113,8 +113,8 @@ Partial Public Class ItemRecord2
         _quantity = New Cell(key, 0L, "")
     End Sub
     Public Sub New(ByRef key As String)
-        ' The same key goes to fgb in both constructors.
-        fgb(key)
+        ' The same key goes to InitializeCells in both constructors.
+        InitializeCells(key)
     End Sub
     ''' <summary>
     ''' Ten fields, indices 0 to 9, joined with ";". The loading constructor reads the same indices,
@@ -139,11 +139,11 @@ Partial Public Class ItemRecord2
     '********************************************************************************
     Public Sub New(ByRef key As String, ByVal data As String)
         ' A line with fewer than ten fields throws IndexOutOfRangeException when the missing index
-        ' is read. By then fgb and the earlier assignments have already run. Extra fields are
-        ' ignored.
+        ' is read. By then InitializeCells and the earlier assignments have already run. Extra fields
+        ' are ignored.
         Dim parts As String() = data.Split(";")
-        ' fgb(key) runs before any SetValue call, as in the one-argument constructor.
-        fgb(key)
+        ' InitializeCells(key) runs before any SetValue call, as in the one-argument constructor.
+        InitializeCells(key)
         _label = parts(0)
         _description = parts(1)
         _weight.SetValue(parts(2))

@@ -38,15 +38,15 @@ Partial Public Class QuadBlock
             _fourth.SetValue(value)
         End Set
     End Property
-    Private Sub ekt(ByRef owner As String)
+    Private Sub InitializeCells(ByRef owner As String)
         _first = New Cell(owner, 0L, "")
         _second = New Cell(owner, 0L, "")
         _third = New Cell(owner, 0L, "")
         _fourth = New Cell(owner, 0L, "")
     End Sub
     Public Sub New(ByRef owner As String)
-        ' ekt must have created _first to _fourth before any property is read.
-        ekt(owner)
+        ' InitializeCells must have created _first to _fourth before any property is read.
+        InitializeCells(owner)
     End Sub
     Public Function Serialize() As String
         Dim parts(3) As String
@@ -63,7 +63,7 @@ Partial Public Class QuadBlock
     Public Sub New(ByRef owner As String, data As String)
         Dim parts = data.Split(New Char() {";"c})
         ' This runs before the writes below, which need all four cells to exist.
-        ekt(owner)
+        InitializeCells(owner)
         _first.SetValue(CInt(parts(0)))
         _second.SetValue(CInt(parts(1)))
         _third.SetValue(CInt(parts(2)))

@@ -273,7 +273,7 @@ Public Class ShipyardScreen2
 			End If
 
 			''表示を再構成
-			Call ehi()
+			Call DrawUsedItems()
 			Call fship()
 		End If
 	End Sub
@@ -468,7 +468,7 @@ Public Class ShipyardScreen2
 
 				Next
 
-				Call ehi()
+				Call DrawUsedItems()
 				Call fship()
 			End If
 		End If
@@ -617,7 +617,7 @@ Public Class ShipyardScreen2
 
 
 	''使われているアイテムを表示
-	Private Sub ehi()
+	Private Sub DrawUsedItems()
 		Dim i As Integer
 		For i = 0 To (ship_width - 1)
 			Using gr As Graphics = Graphics.FromImage(lItemMini(i).Image)
@@ -704,7 +704,7 @@ Public Class ShipyardScreen2
 			cList.LoadGrid(Screens.Tables.GetTable("船アイテム装備"), Tnam, True)
 		End If
 
-		Call ehi()
+		Call DrawUsedItems()
 		Call fship()
 		Call DrawGuide()
 

@@ -29,14 +29,14 @@ Partial Public Class TripleBlock
             _third.SetValue(value)
         End Set
     End Property
-    Private Sub elu(ByRef owner As String)
+    Private Sub InitializeCells(ByRef owner As String)
         _first = New Cell(owner, 0L, "")
         _second = New Cell(owner, 0L, "")
         _third = New Cell(owner, 0L, "")
     End Sub
     Public Sub New(ByRef owner As String)
-        ' elu must have created _first to _third before any property is read.
-        elu(owner)
+        ' InitializeCells must have created _first to _third before any property is read.
+        InitializeCells(owner)
     End Sub
     Public Function Serialize() As String
         Dim parts(2) As String
@@ -47,12 +47,12 @@ Partial Public Class TripleBlock
         Return result
     End Function
     ''' <summary>
-    ''' Needs at least three numeric fields in Serialize order. elu runs before the writes so that
-    ''' the cells exist.
+    ''' Needs at least three numeric fields in Serialize order. InitializeCells runs before the writes
+    ''' so that the cells exist.
     ''' </summary>
     Public Sub New(ByRef owner As String, data As String)
         Dim parts = data.Split(New Char() {";"c})
-        elu(owner)
+        InitializeCells(owner)
         _first.SetValue(CInt(parts(0)))
         _second.SetValue(CInt(parts(1)))
         _third.SetValue(CInt(parts(2)))

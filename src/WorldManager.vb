@@ -366,7 +366,7 @@ Public Class WorldManager
             If .Counter3 <= 10 Then
                 If .Counter2 < CalcSpotLevelCost(10, spot.Counter4) Then
                     If GetSpotCost(regionId, spotIndex) <= progress Then
-                        .bjl(1)
+                        .AddToCounter3(1)
                         If hadRuin = False Then
                             If HasRuinAt(regionId, spotIndex) = True Then
                                 foundRuinId = FindRuinIdAt(regionId, spotIndex)
@@ -1980,7 +1980,7 @@ Public Class WorldManager
         Try
             Dim listing As FullSettings
             listing = listings("ID" & goodId)
-            listing.bhp(value)
+            listing.AddToCounter6(value)
         Catch ex As Exception
         End Try
     End Sub
