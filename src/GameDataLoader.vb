@@ -6,20 +6,20 @@ Option Strict On
 ''' the first duplicate.
 ''' </summary>
 Public Class GameDataLoader
-    Private itemRecords As New Collection
+    Private shipDefinitionRecords As New Collection
     Private skillRecords As New Collection
     Private questRecords As New Collection
     Private mapRecords As New Collection
-    Private monsterRecords As New Collection
-    Private shopRecords As New Collection
-    Private eventRecords As New Collection
-    Private dialogRecords As New Collection
-    Private characterRecords As New Collection
+    Private shipItemRecords As New Collection
+    Private crewRecords As New Collection
+    Private fleetRecords As New Collection
+    Private ruinRecords As New Collection
+    Private islandRecords As New Collection
     Private terrainRecords As New Collection
     Private itemEffectRecords As New Collection
-    Private stageRecords As New Collection
+    Private itemStatRecords As New Collection
     Private trophyRecords As New Collection
-    Private recipeRecords As New Collection
+    Private goodRecords As New Collection
     Private zoneRecords As New Collection
     Private weaponRecords As New Collection
     Private levelRecords As New Collection
@@ -51,20 +51,20 @@ Public Class GameDataLoader
             ' The section index alone decides the table, so this order must match the order of
             ' sections in the file.
             If sections.Length = 18 Then
-                LoadItemRecords(sections(0))
+                LoadShipDefinitionRecords(sections(0))
                 LoadSkillRecords(sections(1))
                 LoadQuestRecords(sections(2))
                 LoadMapRecords(sections(3))
-                LoadMonsterRecords(sections(4))
-                LoadShopRecords(sections(5))
-                LoadEventRecords(sections(6))
-                LoadDialogRecords(sections(7))
-                LoadCharacterRecords(sections(8))
+                LoadShipItemRecords(sections(4))
+                LoadCrewRecords(sections(5))
+                LoadFleetRecords(sections(6))
+                LoadRuinRecords(sections(7))
+                LoadIslandRecords(sections(8))
                 LoadTerrainRecords(sections(9))
                 LoadItemEffectRecords(sections(10))
-                LoadStageRecords(sections(11))
+                LoadItemStatRecords(sections(11))
                 LoadTrophyRecords(sections(12))
-                LoadRecipeRecords(sections(13))
+                LoadGoodRecords(sections(13))
                 LoadZoneRecords(sections(14))
                 LoadWeaponRecords(sections(15))
                 LoadLevelRecords(sections(16))
@@ -83,7 +83,7 @@ Public Class GameDataLoader
     ''' bare LF does not end a line. Empty lines, such as a trailing line break, are skipped,
     ''' but a line of only spaces is parsed.
     ''' </summary>
-    Private Sub LoadItemRecords(ByVal data As String)
+    Private Sub LoadShipDefinitionRecords(ByVal data As String)
         Dim normalized As String = data.Replace(vbCrLf, vbCr)
         Dim lines() As String
         lines = normalized.Split(CChar(vbCr))
@@ -93,7 +93,7 @@ Public Class GameDataLoader
                 record.Parse(lines(i))
                 ' The key is "ID" plus the record's Id, so Id 12 gives "ID12". A repeated Id
                 ' throws ArgumentException and stops the load.
-                itemRecords.Add(record, "ID" & record.Id)
+                shipDefinitionRecords.Add(record, "ID" & record.Id)
                 record = Nothing
             End If
         Next
@@ -140,7 +140,7 @@ Public Class GameDataLoader
             End If
         Next
     End Sub
-    Private Sub LoadMonsterRecords(ByVal data As String)
+    Private Sub LoadShipItemRecords(ByVal data As String)
         Dim normalized As String = data.Replace(vbCrLf, vbCr)
         Dim lines() As String
         lines = normalized.Split(CChar(vbCr))
@@ -148,12 +148,12 @@ Public Class GameDataLoader
             If lines(i) <> "" Then
                 Dim record As New ItemRecord
                 record.Parse(lines(i))
-                monsterRecords.Add(record, "ID" & record.Id)
+                shipItemRecords.Add(record, "ID" & record.Id)
                 record = Nothing
             End If
         Next
     End Sub
-    Private Sub LoadShopRecords(ByVal data As String)
+    Private Sub LoadCrewRecords(ByVal data As String)
         Dim normalized As String = data.Replace(vbCrLf, vbCr)
         Dim lines() As String
         lines = normalized.Split(CChar(vbCr))
@@ -162,12 +162,12 @@ Public Class GameDataLoader
                 Dim record As New MixedRecord
                 record.Parse(lines(i))
                 ' Keyed by Code, which GetCrewInfo takes as its id.
-                shopRecords.Add(record, "ID" & record.Code)
+                crewRecords.Add(record, "ID" & record.Code)
                 record = Nothing
             End If
         Next
     End Sub
-    Private Sub LoadEventRecords(ByVal data As String)
+    Private Sub LoadFleetRecords(ByVal data As String)
         Dim normalized As String = data.Replace(vbCrLf, vbCr)
         Dim lines() As String
         lines = normalized.Split(CChar(vbCr))
@@ -176,12 +176,12 @@ Public Class GameDataLoader
                 Dim record As New Pair
                 record.ParseLine(lines(i))
                 ' Keyed by Index, which GetFleetRecord takes as its id.
-                eventRecords.Add(record, "ID" & record.Index)
+                fleetRecords.Add(record, "ID" & record.Index)
                 record = Nothing
             End If
         Next
     End Sub
-    Private Sub LoadDialogRecords(ByVal data As String)
+    Private Sub LoadRuinRecords(ByVal data As String)
         Dim normalized As String = data.Replace(vbCrLf, vbCr)
         Dim lines() As String
         lines = normalized.Split(CChar(vbCr))
@@ -190,12 +190,12 @@ Public Class GameDataLoader
                 Dim record As New ShortRecord
                 record.Parse(lines(i))
                 ' Keyed by Code, which GetRuinRecord takes as its id.
-                dialogRecords.Add(record, "ID" & record.Code)
+                ruinRecords.Add(record, "ID" & record.Code)
                 record = Nothing
             End If
         Next
     End Sub
-    Private Sub LoadCharacterRecords(ByVal data As String)
+    Private Sub LoadIslandRecords(ByVal data As String)
         Dim normalized As String = data.Replace(vbCrLf, vbCr)
         Dim lines() As String
         lines = normalized.Split(CChar(vbCr))
@@ -203,7 +203,7 @@ Public Class GameDataLoader
             If lines(i) <> "" Then
                 Dim record As New PairRecord
                 record.Parse(lines(i))
-                characterRecords.Add(record, "ID" & record.Id)
+                islandRecords.Add(record, "ID" & record.Id)
                 record = Nothing
             End If
         Next
@@ -235,7 +235,7 @@ Public Class GameDataLoader
             End If
         Next
     End Sub
-    Private Sub LoadStageRecords(ByVal data As String)
+    Private Sub LoadItemStatRecords(ByVal data As String)
         Dim normalized As String = data.Replace(vbCrLf, vbCr)
         Dim lines() As String
         lines = normalized.Split(CChar(vbCr))
@@ -243,7 +243,7 @@ Public Class GameDataLoader
             If lines(i) <> "" Then
                 Dim record As New UnitStats
                 record.Parse(lines(i))
-                stageRecords.Add(record, "ID" & record.Id)
+                itemStatRecords.Add(record, "ID" & record.Id)
                 record = Nothing
             End If
         Next
@@ -263,7 +263,7 @@ Public Class GameDataLoader
             End If
         Next
     End Sub
-    Private Sub LoadRecipeRecords(ByVal data As String)
+    Private Sub LoadGoodRecords(ByVal data As String)
         Dim normalized As String = data.Replace(vbCrLf, vbCr)
         Dim lines() As String
         lines = normalized.Split(CChar(vbCr))
@@ -272,7 +272,7 @@ Public Class GameDataLoader
                 Dim record As New SegmentRecord
                 record.Parse(lines(i))
                 ' Keyed by Ordinal, which GetGood takes as its id.
-                recipeRecords.Add(record, "ID" & record.Ordinal)
+                goodRecords.Add(record, "ID" & record.Ordinal)
                 record = Nothing
             End If
         Next
@@ -340,7 +340,7 @@ Public Class GameDataLoader
     ''' what the lookups below find, and the same holds for every getter in this group.
     ''' </summary>
     Public Function GetShipDefinitions() As Collection
-        Dim records As Collection = itemRecords
+        Dim records As Collection = shipDefinitionRecords
         Return records
     End Function
     Public Function GetBonusTable() As Collection
@@ -356,23 +356,23 @@ Public Class GameDataLoader
         Return records
     End Function
     Public Function GetItems() As Collection
-        Dim records As Collection = monsterRecords
+        Dim records As Collection = shipItemRecords
         Return records
     End Function
     Public Function GetCrewList() As Collection
-        Dim records As Collection = shopRecords
+        Dim records As Collection = crewRecords
         Return records
     End Function
     Public Function GetFleetRecords() As Collection
-        Dim records As Collection = eventRecords
+        Dim records As Collection = fleetRecords
         Return records
     End Function
     Public Function GetRuinRecords() As Collection
-        Dim records As Collection = dialogRecords
+        Dim records As Collection = ruinRecords
         Return records
     End Function
     Public Function GetIslands() As Collection
-        Dim records As Collection = characterRecords
+        Dim records As Collection = islandRecords
         Return records
     End Function
     Public Function GetRoutePoints() As Collection
@@ -384,7 +384,7 @@ Public Class GameDataLoader
         Return records
     End Function
     Public Function GetItemStats() As Collection
-        Dim records As Collection = stageRecords
+        Dim records As Collection = itemStatRecords
         Return records
     End Function
     Public Function GetTrophyRecords() As Collection
@@ -392,7 +392,7 @@ Public Class GameDataLoader
         Return records
     End Function
     Public Function GetGoodRecords() As Collection
-        Dim records As Collection = recipeRecords
+        Dim records As Collection = goodRecords
         Return records
     End Function
     Public Function GetUpgradeTable() As Collection
@@ -422,7 +422,7 @@ Public Class GameDataLoader
         Try
             ' Collection string keys compare without regard to case, and the id is turned into
             ' text the same way as when loading, e.g. 7 becomes "ID7".
-            record = CType(itemRecords(CType("ID" & id, String)), ShipDefinition)
+            record = CType(shipDefinitionRecords(CType("ID" & id, String)), ShipDefinition)
         Catch
             record = New ShipDefinition
         End Try
@@ -449,7 +449,7 @@ Public Class GameDataLoader
     Public Function GetShipItem(ByVal id As Integer) As ItemRecord
         Dim record As ItemRecord
         Try
-            record = CType(monsterRecords(CType("ID" & id, String)), ItemRecord)
+            record = CType(shipItemRecords(CType("ID" & id, String)), ItemRecord)
         Catch
             record = New ItemRecord
         End Try
@@ -458,7 +458,7 @@ Public Class GameDataLoader
     Public Function GetCrewInfo(ByVal id As Integer) As MixedRecord
         Dim record As MixedRecord
         Try
-            record = CType(shopRecords(CType("ID" & id, String)), MixedRecord)
+            record = CType(crewRecords(CType("ID" & id, String)), MixedRecord)
         Catch
             record = New MixedRecord
         End Try
@@ -467,7 +467,7 @@ Public Class GameDataLoader
     Public Function GetFleetRecord(ByVal id As Integer) As Pair
         Dim record As Pair
         Try
-            record = CType(eventRecords(CType("ID" & id, String)), Pair)
+            record = CType(fleetRecords(CType("ID" & id, String)), Pair)
         Catch
             record = New Pair
         End Try
@@ -476,7 +476,7 @@ Public Class GameDataLoader
     Public Function GetRuinRecord(ByVal id As Integer) As ShortRecord
         Dim record As ShortRecord
         Try
-            record = CType(dialogRecords(CType("ID" & id, String)), ShortRecord)
+            record = CType(ruinRecords(CType("ID" & id, String)), ShortRecord)
         Catch
             record = New ShortRecord
         End Try
@@ -485,7 +485,7 @@ Public Class GameDataLoader
     Public Function GetPort(ByVal id As Integer) As PairRecord
         Dim record As PairRecord
         Try
-            record = CType(characterRecords(CType("ID" & id, String)), PairRecord)
+            record = CType(islandRecords(CType("ID" & id, String)), PairRecord)
         Catch
             record = New PairRecord
         End Try
@@ -503,7 +503,7 @@ Public Class GameDataLoader
     Public Function GetItem(ByVal id As Integer) As UnitStats
         Dim record As UnitStats
         Try
-            record = CType(stageRecords(CType("ID" & id, String)), UnitStats)
+            record = CType(itemStatRecords(CType("ID" & id, String)), UnitStats)
         Catch
             record = New UnitStats
         End Try
@@ -521,7 +521,7 @@ Public Class GameDataLoader
     Public Function GetGood(ByVal id As Integer) As SegmentRecord
         Dim record As SegmentRecord
         Try
-            record = CType(recipeRecords(CType("ID" & id, String)), SegmentRecord)
+            record = CType(goodRecords(CType("ID" & id, String)), SegmentRecord)
         Catch
             record = New SegmentRecord
         End Try
