@@ -840,19 +840,19 @@ Public Class HarborScreen
                 Screens.TradeGoods.AdvanceDay()
                 Screens.Calendar.GenerateOffers()
                 Screens.Islands.UpdateListingPrices()
-                If noAutoSave = False AndAlso CBool(Screens.TradeRoutes("autosave1")) Then
+                If noAutoSave = False AndAlso CBool(Screens.Settings("autosave1")) Then
                     autoSaveRequested = True
                 Else
                     autoSaveRequested = False
                 End If
                 returns = Screens.Islands.CollectVoyageReturns()
-                If returns.Count > 0 AndAlso CBool(Screens.TradeRoutes("showdropproduct")) Then
+                If returns.Count > 0 AndAlso CBool(Screens.Settings("showdropproduct")) Then
                     turnResult = False
                     priceCrashShown = True
                     seasonEndShown = False
                     ShowPriceCrashes(returns)
                     waiting = False
-                ElseIf (returns.Count = 0 OrElse CBool(Screens.TradeRoutes("showdropproduct")) = False) AndAlso Screens.Game.VoyageCount Mod 20 = 1 Then
+                ElseIf (returns.Count = 0 OrElse CBool(Screens.Settings("showdropproduct")) = False) AndAlso Screens.Game.VoyageCount Mod 20 = 1 Then
                     turnResult = False
                     priceCrashShown = False
                     seasonEndShown = True

@@ -450,7 +450,7 @@ Partial Public Class SailingMap
                 ' Disp stays disabled after the choice so no second click goes through; ShowMap
                 ' enables it again.
                 Disp.Enabled = False
-                If CBool(Screens.TradeRoutes("autocoin")) Then
+                If CBool(Screens.Settings("autocoin")) Then
                     ' The cost is 25 per crew member, so 8 crew are charged 200, and only when the
                     ' autocoin setting is true.
                     Screens.Game.ChargeCost(Screens.Game.CrewCount * 25)

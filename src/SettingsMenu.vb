@@ -13,7 +13,7 @@ Partial Public Class SettingsMenu
     ''' disabled from construction until this runs.
     ''' </summary>
     Public Sub LoadSettings()
-        With Screens.TradeRoutes
+        With Screens.Settings
             ' CInt and CBool throw InvalidCastException if the stored value cannot be converted.
             cBGM.Value = CInt(!bgm)
             cSE.Value = CInt(!se)
@@ -181,7 +181,7 @@ Partial Public Class SettingsMenu
     ''' </summary>
     Private Sub SEScroll(ByRef v As Integer, ByRef sync As Boolean) Handles cSE.ValueChanged
         log2.Text = v
-        Screens.TradeRoutes!se = v
+        Screens.Settings!se = v
         Screens.Sounds.SeVolume = v
     End Sub
     ''' <summary>
@@ -189,15 +189,15 @@ Partial Public Class SettingsMenu
     ''' </summary>
     Private Sub BGMScroll(ByRef v As Integer, ByRef sync As Boolean) Handles cBGM.ValueChanged
         log1.Text = v
-        Screens.TradeRoutes!bgm = v
+        Screens.Settings!bgm = v
         Screens.Sounds.BgmVolume = v
     End Sub
     Private Sub cAutoSave1_ActiveChanged(sender As Object, e As System.EventArgs)
-        Screens.TradeRoutes!autosave1 = cAutoSave1.Checked
+        Screens.Settings!autosave1 = cAutoSave1.Checked
     End Sub
     Private Sub cAutoSave2_ActiveChanged(sender As Object, e As System.EventArgs) Handles cAutoSave2.ActiveChanged
         ' The value is still stored while the checkbox is hidden.
-        Screens.TradeRoutes!autosave2 = cAutoSave2.Checked
+        Screens.Settings!autosave2 = cAutoSave2.Checked
     End Sub
     Private Sub cPlay_Click() Handles cPlay.Clicked
 
@@ -210,10 +210,10 @@ Partial Public Class SettingsMenu
         RaiseEvent ReturnRequested()
     End Sub
     Private Sub cShowDropProduct_ActiveChanged(sender As Object, e As System.EventArgs) Handles cShowDropProduct.ActiveChanged
-        Screens.TradeRoutes!showdropproduct = cShowDropProduct.Checked
+        Screens.Settings!showdropproduct = cShowDropProduct.Checked
     End Sub
     Private Sub cAutoCoin_ActiveChanged(sender As Object, e As System.EventArgs) Handles cAutoCoin.ActiveChanged
-        Screens.TradeRoutes!autocoin = cAutoCoin.Checked
+        Screens.Settings!autocoin = cAutoCoin.Checked
     End Sub
     ''' <summary>
     ''' The handler takes no arguments. Listeners only learn that the player asked to return to
