@@ -1190,7 +1190,7 @@ Public Class BattleScreen
         With pirate
           If .Bonus = position Then
             If .Durability <= 0 OrElse .Icon <= 0 Then
-              .Bonus = .MaxDurability + 10
+              .Bonus = .FleetSlot + 10
               removed = True
             Else
               anyAlive = True

@@ -406,7 +406,7 @@ Public Class FleetManager
             With ship
                 .ItemId = pirate.Health
                 .Bonus = index + 1
-                .MaxDurability = index + 1
+                .FleetSlot = index + 1
                 .Quantity = shipType
                 .Weight = definition.Accuracy
                 .Durability = definition.Torpedo
@@ -493,7 +493,7 @@ Public Class FleetManager
                 With ship
                     .ItemId = pirate.Health
                     .Bonus = shipIndex + 1
-                    .MaxDurability = shipIndex + 1
+                    .FleetSlot = shipIndex + 1
                     .Quantity = shipType
                     .Weight = definition.Accuracy
                     .Durability = definition.Torpedo

@@ -427,7 +427,7 @@ Public Class HarborScreen
         Else
             For Each equipment As EquipmentState In equipments
                 With equipment
-                    .Bonus = .MaxDurability
+                    .Bonus = .FleetSlot
                 End With
             Next
             For slotNo = 6 To 1 Step -1
@@ -452,7 +452,7 @@ Public Class HarborScreen
                         With other
                             If .Bonus > slotNo AndAlso .Bonus < 10 Then
                                 .Bonus -= 1
-                                .MaxDurability -= 1
+                                .FleetSlot -= 1
                             End If
                         End With
                     Next

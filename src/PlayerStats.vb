@@ -285,7 +285,7 @@ End Class
 ''' Equipment record saved as 17 semicolon-separated fields, three of them free text.
 ''' </summary>
 Public Class EquipmentState
-    Private _itemId As Counter, _quantity As Counter, _durability As Counter, _rarity As Counter, _slot As Counter, _weight As Counter, _value As Counter, _tier As Counter, _power As Counter, _socket As Counter, _bonus As Counter, _prefix As String, _suffix As String, _icon As String, _requiredLevel As Counter, _stackLimit As Counter, _maxDurability As Counter
+    Private _itemId As Counter, _quantity As Counter, _durability As Counter, _rarity As Counter, _slot As Counter, _weight As Counter, _value As Counter, _tier As Counter, _power As Counter, _socket As Counter, _bonus As Counter, _prefix As String, _suffix As String, _icon As String, _requiredLevel As Counter, _stackLimit As Counter, _fleetSlot As Counter
     Public Property ItemId As Integer
         Get
             Return _itemId.取得
@@ -427,12 +427,12 @@ Public Class EquipmentState
             _stackLimit.代入(値)
         End Set
     End Property
-    Public Property MaxDurability As Integer
+    Public Property FleetSlot As Integer
         Get
-            Return _maxDurability.取得
+            Return _fleetSlot.取得
         End Get
         Set(値 As Integer)
-            _maxDurability.代入(値)
+            _fleetSlot.代入(値)
         End Set
     End Property
     ''' <summary>
@@ -453,7 +453,7 @@ Public Class EquipmentState
         _bonus = New Counter(代入元1, 0, "")
         _requiredLevel = New Counter(代入元1, 0, "")
         _stackLimit = New Counter(代入元1, 0, "")
-        _maxDurability = New Counter(代入元1, 0, "")
+        _fleetSlot = New Counter(代入元1, 0, "")
     End Sub
     Public Sub New(ByRef 代入元 As String)
         Me.初期化(代入元)
@@ -478,7 +478,7 @@ Public Class EquipmentState
         結合前(13) = _icon
         結合前(14) = _requiredLevel.取得
         結合前(15) = _stackLimit.取得
-        結合前(16) = _maxDurability.取得
+        結合前(16) = _fleetSlot.取得
         Return Join(結合前, ";")
     End Function
     Public Sub New(ByRef 代入元1 As String, 代入元2 As String)
@@ -502,12 +502,13 @@ Public Class EquipmentState
         _icon = 分割後(13)
         _requiredLevel.代入(CInt(分割後(14)))
         _stackLimit.代入(CInt(分割後(15)))
-        ' A 16-field line (indexes 0–15) has no MaxDurability, so it takes Bonus's value instead.
+        ' A 16-field line (indexes 0–15) has no FleetSlot, so it takes Bonus's value, the slot the
+        ' ship holds now.
         ' With 17 or more fields, index 16 is used and anything after it is ignored.
         If UBound(分割後) >= 16 Then
-            _maxDurability.代入(CInt(分割後(16)))
+            _fleetSlot.代入(CInt(分割後(16)))
         Else
-            _maxDurability.代入(_bonus.取得)
+            _fleetSlot.代入(_bonus.取得)
         End If
     End Sub
 End Class

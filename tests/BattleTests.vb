@@ -33,7 +33,7 @@ Public Class BattleTests
         pirate.Stamina = 1 : pirate.Mana = 10
         Dim raider As New EquipmentState(Screens.GameTitle)
         With raider
-            .Bonus = 1 : .MaxDurability = 1 : .Durability = 1 : .Rarity = 100 : .Icon = "100" : .Weight = 1 : .Tier = 10 : .StackLimit = 50 : .Prefix = "小型船" : .Suffix = "海賊船1"
+            .Bonus = 1 : .FleetSlot = 1 : .Durability = 1 : .Rarity = 100 : .Icon = "100" : .Weight = 1 : .Tier = 10 : .StackLimit = 50 : .Prefix = "小型船" : .Suffix = "海賊船1"
         End With
         Dim pirates As New Collection
         pirates.Add(raider)
@@ -88,7 +88,7 @@ Public Class BattleTests
         pirate.Stamina = 1 : pirate.Mana = 10
         Dim raider As New EquipmentState(Screens.GameTitle)
         With raider
-            .Bonus = 1 : .MaxDurability = 1 : .Durability = 1 : .Rarity = 100 : .Icon = "100" : .Weight = 1 : .Tier = 10 : .StackLimit = 50 : .Prefix = "小型船" : .Suffix = "海賊船1"
+            .Bonus = 1 : .FleetSlot = 1 : .Durability = 1 : .Rarity = 100 : .Icon = "100" : .Weight = 1 : .Tier = 10 : .StackLimit = 50 : .Prefix = "小型船" : .Suffix = "海賊船1"
         End With
         Dim pirates As New Collection
         pirates.Add(raider)
