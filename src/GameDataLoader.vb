@@ -340,76 +340,58 @@ Public Class GameDataLoader
     ''' what the lookups below find, and the same holds for every getter in this group.
     ''' </summary>
     Public Function GetShipDefinitions() As Collection
-        Dim records As Collection = shipDefinitionRecords
-        Return records
+        Return shipDefinitionRecords
     End Function
     Public Function GetBonusTable() As Collection
-        Dim records As Collection = skillRecords
-        Return records
+        Return skillRecords
     End Function
     Public Function GetQuestRecords() As Collection
-        Dim records As Collection = questRecords
-        Return records
+        Return questRecords
     End Function
     Public Function GetMapRecords() As Collection
-        Dim records As Collection = mapRecords
-        Return records
+        Return mapRecords
     End Function
     Public Function GetItems() As Collection
-        Dim records As Collection = shipItemRecords
-        Return records
+        Return shipItemRecords
     End Function
     Public Function GetCrewList() As Collection
-        Dim records As Collection = crewRecords
-        Return records
+        Return crewRecords
     End Function
     Public Function GetFleetRecords() As Collection
-        Dim records As Collection = fleetRecords
-        Return records
+        Return fleetRecords
     End Function
     Public Function GetRuinRecords() As Collection
-        Dim records As Collection = ruinRecords
-        Return records
+        Return ruinRecords
     End Function
     Public Function GetIslands() As Collection
-        Dim records As Collection = islandRecords
-        Return records
+        Return islandRecords
     End Function
     Public Function GetRoutePoints() As Collection
-        Dim records As Collection = terrainRecords
-        Return records
+        Return terrainRecords
     End Function
     Public Function GetItemEffectRecords() As Collection
-        Dim records As Collection = itemEffectRecords
-        Return records
+        Return itemEffectRecords
     End Function
     Public Function GetItemStats() As Collection
-        Dim records As Collection = itemStatRecords
-        Return records
+        Return itemStatRecords
     End Function
     Public Function GetTrophyRecords() As Collection
-        Dim records As Collection = trophyRecords
-        Return records
+        Return trophyRecords
     End Function
     Public Function GetGoodRecords() As Collection
-        Dim records As Collection = goodRecords
-        Return records
+        Return goodRecords
     End Function
     Public Function GetUpgradeTable() As Collection
-        Dim records As Collection = zoneRecords
-        Return records
+        Return zoneRecords
     End Function
     Public Function GetWeaponRecords() As Collection
-        Dim records As Collection = weaponRecords
-        Return records
+        Return weaponRecords
     End Function
     Public Function GetRewardTable() As Collection
-        Dim records As Collection = levelRecords
-        Return records
+        Return levelRecords
     End Function
     Public Function GetGridPositionRecords() As Collection
-        Dim records As Collection = gridPositionRecords
-        Return records
+        Return gridPositionRecords
     End Function
 
     ''' <summary>
@@ -422,7 +404,7 @@ Public Class GameDataLoader
         Try
             ' Collection string keys compare without regard to case, and the id is turned into
             ' text the same way as when loading, e.g. 7 becomes "ID7".
-            record = CType(shipDefinitionRecords(CType("ID" & id, String)), ShipDefinition)
+            record = CType(shipDefinitionRecords("ID" & id), ShipDefinition)
         Catch
             record = New ShipDefinition
         End Try
@@ -431,7 +413,7 @@ Public Class GameDataLoader
     Public Function GetBonusSlot(ByVal id As Integer) As ItemSlot
         Dim record As ItemSlot
         Try
-            record = CType(questRecords(CType("ID" & id, String)), ItemSlot)
+            record = CType(questRecords("ID" & id), ItemSlot)
         Catch
             record = New ItemSlot
         End Try
@@ -440,7 +422,7 @@ Public Class GameDataLoader
     Public Function GetItemCategory(ByVal id As Integer) As RangeRecord
         Dim record As RangeRecord
         Try
-            record = CType(mapRecords(CType("ID" & id, String)), RangeRecord)
+            record = CType(mapRecords("ID" & id), RangeRecord)
         Catch
             record = New RangeRecord
         End Try
@@ -449,7 +431,7 @@ Public Class GameDataLoader
     Public Function GetShipItem(ByVal id As Integer) As ItemRecord
         Dim record As ItemRecord
         Try
-            record = CType(shipItemRecords(CType("ID" & id, String)), ItemRecord)
+            record = CType(shipItemRecords("ID" & id), ItemRecord)
         Catch
             record = New ItemRecord
         End Try
@@ -458,7 +440,7 @@ Public Class GameDataLoader
     Public Function GetCrewInfo(ByVal id As Integer) As MixedRecord
         Dim record As MixedRecord
         Try
-            record = CType(crewRecords(CType("ID" & id, String)), MixedRecord)
+            record = CType(crewRecords("ID" & id), MixedRecord)
         Catch
             record = New MixedRecord
         End Try
@@ -467,7 +449,7 @@ Public Class GameDataLoader
     Public Function GetFleetRecord(ByVal id As Integer) As Pair
         Dim record As Pair
         Try
-            record = CType(fleetRecords(CType("ID" & id, String)), Pair)
+            record = CType(fleetRecords("ID" & id), Pair)
         Catch
             record = New Pair
         End Try
@@ -476,7 +458,7 @@ Public Class GameDataLoader
     Public Function GetRuinRecord(ByVal id As Integer) As ShortRecord
         Dim record As ShortRecord
         Try
-            record = CType(ruinRecords(CType("ID" & id, String)), ShortRecord)
+            record = CType(ruinRecords("ID" & id), ShortRecord)
         Catch
             record = New ShortRecord
         End Try
@@ -485,7 +467,7 @@ Public Class GameDataLoader
     Public Function GetPort(ByVal id As Integer) As PairRecord
         Dim record As PairRecord
         Try
-            record = CType(islandRecords(CType("ID" & id, String)), PairRecord)
+            record = CType(islandRecords("ID" & id), PairRecord)
         Catch
             record = New PairRecord
         End Try
@@ -494,7 +476,7 @@ Public Class GameDataLoader
     Public Function GetEffect(ByVal id As Integer) As SingleRecord
         Dim record As SingleRecord
         Try
-            record = CType(itemEffectRecords(CType("ID" & id, String)), SingleRecord)
+            record = CType(itemEffectRecords("ID" & id), SingleRecord)
         Catch
             record = New SingleRecord
         End Try
@@ -503,7 +485,7 @@ Public Class GameDataLoader
     Public Function GetItem(ByVal id As Integer) As UnitStats
         Dim record As UnitStats
         Try
-            record = CType(itemStatRecords(CType("ID" & id, String)), UnitStats)
+            record = CType(itemStatRecords("ID" & id), UnitStats)
         Catch
             record = New UnitStats
         End Try
@@ -512,7 +494,7 @@ Public Class GameDataLoader
     Public Function GetGrowthTable(ByVal id As Integer) As NineFieldRecord
         Dim record As NineFieldRecord
         Try
-            record = CType(trophyRecords(CType("ID" & id, String)), NineFieldRecord)
+            record = CType(trophyRecords("ID" & id), NineFieldRecord)
         Catch
             record = New NineFieldRecord
         End Try
@@ -521,7 +503,7 @@ Public Class GameDataLoader
     Public Function GetGood(ByVal id As Integer) As SegmentRecord
         Dim record As SegmentRecord
         Try
-            record = CType(goodRecords(CType("ID" & id, String)), SegmentRecord)
+            record = CType(goodRecords("ID" & id), SegmentRecord)
         Catch
             record = New SegmentRecord
         End Try
@@ -530,7 +512,7 @@ Public Class GameDataLoader
     Public Function GetExchangeRate(ByVal id As Integer) As Triple
         Dim record As Triple
         Try
-            record = CType(weaponRecords(CType("ID" & id, String)), Triple)
+            record = CType(weaponRecords("ID" & id), Triple)
         Catch
             record = New Triple
         End Try
@@ -539,7 +521,7 @@ Public Class GameDataLoader
     Public Function GetGridPosition(ByVal id As Integer) As GridPosition
         Dim record As GridPosition
         Try
-            record = CType(gridPositionRecords(CType("ID" & id, String)), GridPosition)
+            record = CType(gridPositionRecords("ID" & id), GridPosition)
         Catch
             record = New GridPosition
         End Try
