@@ -16,25 +16,36 @@ Public Class BattleTests
         Throw New InvalidOperationException(caption & " is not shown")
     End Sub
 
+    ' A small ship of the player's, by its id, fleet slot and hull.
+    Private Shared Function SmallShip(ByVal id As Integer, ByVal slot As Integer, ByVal hull As Integer) As PlayerProfile
+        Dim ship As New PlayerProfile(Screens.GameTitle)
+        With ship
+            .Level = id : .Strength = slot : .Deaths = slot : .Agility = 50 : .Name = "小型船" : .Notes = slot + 1 & "番船"
+            .Luck = 300 : .Dexterity = 300 : .Mana = hull : .Health = 500 : .Speed = 500 : .Focus = 10 : .Defense = 10
+        End With
+        Return ship
+    End Function
+
+    ' One weak pirate ship in slot 1 with a single crew.
+    Private Shared Function WeakRaider() As EquipmentState
+        Dim raider As New EquipmentState(Screens.GameTitle)
+        With raider
+            .Bonus = 1 : .FleetSlot = 1 : .Durability = 1 : .Rarity = 100 : .Icon = "100" : .Weight = 1 : .Tier = 10 : .StackLimit = 50 : .Prefix = "小型船" : .Suffix = "海賊船1"
+        End With
+        Return raider
+    End Function
+
     <Fact>
     Public Sub BoardingBeatsAWeakPirateAndTheVoyageGoesOnAsWon()
         Screens.Game.StartNewGame(1)
         Dim form As New Form With {.Size = New Size(1120, 630)}
         form.Show()
         Dim battle As New BattleScreen(form)
-        Dim ship As New PlayerProfile(Screens.GameTitle)
-        With ship
-            .Level = 1 : .Strength = 0 : .Deaths = 0 : .Agility = 50 : .Name = "小型船" : .Notes = "一番船"
-            .Luck = 300 : .Dexterity = 300 : .Mana = 500 : .Health = 500 : .Speed = 500 : .Focus = 10 : .Defense = 10
-        End With
         Dim ships As New Collection
-        ships.Add(ship, "ID1")
+        ships.Add(SmallShip(1, 0, 500), "ID1")
         Dim pirate As New StatBlock(Screens.GameTitle)
         pirate.Stamina = 1 : pirate.Mana = 10
-        Dim raider As New EquipmentState(Screens.GameTitle)
-        With raider
-            .Bonus = 1 : .FleetSlot = 1 : .Durability = 1 : .Rarity = 100 : .Icon = "100" : .Weight = 1 : .Tier = 10 : .StackLimit = 50 : .Prefix = "小型船" : .Suffix = "海賊船1"
-        End With
+        Dim raider As EquipmentState = WeakRaider()
         Dim pirates As New Collection
         pirates.Add(raider)
         Dim won As Boolean? = Nothing
@@ -77,21 +88,12 @@ Public Class BattleTests
             Dim owned As PlayerStats = Screens.TradeGoods.CreateRecruit(1, slot)
             Screens.TradeGoods.AddShip(owned)
             owned.Mana = slot
-            Dim ship As New PlayerProfile(Screens.GameTitle)
-            With ship
-                .Level = owned.Strength : .Strength = slot : .Deaths = slot : .Agility = 50 : .Name = "小型船" : .Notes = slot + 1 & "番船"
-                .Luck = 300 : .Dexterity = 300 : .Mana = If(slot = 2, 0, 500) : .Health = 500 : .Speed = 500 : .Focus = 10 : .Defense = 10
-            End With
-            ships.Add(ship, "ID" & ship.Level)
+            ships.Add(SmallShip(owned.Strength, slot, If(slot = 2, 0, 500)), "ID" & owned.Strength)
         Next
         Dim pirate As New StatBlock(Screens.GameTitle)
         pirate.Stamina = 1 : pirate.Mana = 10
-        Dim raider As New EquipmentState(Screens.GameTitle)
-        With raider
-            .Bonus = 1 : .FleetSlot = 1 : .Durability = 1 : .Rarity = 100 : .Icon = "100" : .Weight = 1 : .Tier = 10 : .StackLimit = 50 : .Prefix = "小型船" : .Suffix = "海賊船1"
-        End With
         Dim pirates As New Collection
-        pirates.Add(raider)
+        pirates.Add(WeakRaider())
 
         battle.BeginEncounter(ships, pirate, pirates)
         Click(form, "切込")
