@@ -914,7 +914,7 @@ Public Class PortShopForm
                     n8 = Screens.Islands.GetListingPrice(l3.FirstValue)
                     If n8 >= l3.SecondValue Then
                         Dim ju1 As ItemRecord2 = Me.shipList("ID" & cnt)
-                        If l3.FirstValue = ju1.Slots Then
+                        If l3.FirstValue = ju1.Slots AndAlso l3.ThirdValue = 0 Then
                             Screens.TradeGoods.SetShipExpedition(cnt, l3.FirstValue, l3.SecondValue + ju1.Rarity)
                         Else
                             Screens.TradeGoods.SetShipExpedition(cnt, l3.FirstValue, l3.SecondValue)
@@ -1491,6 +1491,7 @@ Public Class PortShopForm
                 Dim n7 As Integer = 0
                 If l3.FirstValue = Me.draggedGoodId Then
                     n7 = sh7.Weight - l3.SecondValue
+                    If l3.FirstValue = sh7.Slots AndAlso l3.ThirdValue = 0 Then n7 -= sh7.Rarity
                     If n7 > sh8.Secondary Then
                         n7 = sh8.Secondary
                     End If

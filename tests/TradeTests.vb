@@ -43,6 +43,36 @@ Public Class TradeTests
         Assert.Equal(0, Screens.TradeGoods.GetShipSummaryList()("ID0").Rarity)
     End Sub
 
+    ' Dropping more of a ship's own good on it fills it no further than its hold. Marking its cargo
+    ' for sale and loading the same good again sells the old cargo: it carries only the new load.
+    <Fact>
+    Public Sub ReloadingAShipsOwnGoodNeverLoadsMoreThanItsHold()
+        NewGameOnForm(7)
+        Screens.Game.Location = 1
+        Screens.TradeGoods.AddShip(Screens.TradeGoods.CreateRecruit(1, 7))
+        Dim good As Integer = Screens.Islands.GetVillageOffers(1)("ID0").Primary
+        Dim hold As Integer = Screens.TradeGoods.GetShipSummaryList()("ID0").Weight
+        Screens.TradeGoods.SetShipExpedition(0, good, hold - 1)
+        Dim shop As New PortShopForm(Screens.MainForm)
+        shop.ShowTradeHome()
+        ' Two on offer: one more than the room left in the hold.
+        CType(Member(shop, "goodsOffers")("ID0"), TimedState).Secondary = 2
+        Dim panel As PictureBox = CType(Member(shop, "shipPanels"), PictureBox())(0)
+        GetType(PortShopForm).GetField("draggedGoodId", Flags).SetValue(shop, good)
+        Dim drop As New DragEventArgs(New DataObject("特産品:0"), 0, 0, 0, DragDropEffects.Move, DragDropEffects.Move)
+        Handle(shop, "ShipPanel_DragDrop", panel, drop)
+        Handle(shop, "ShipPanel_DragDrop", panel, drop)
+        Assert.Equal(1, CType(Member(shop, "cargoPlans")("ID0"), StatBlock3).SecondValue)
+
+        shop.ShowTradeHome()
+        Handle(shop, "ShipPanel_MouseUp", panel, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+        Handle(shop, "ShipPanel_DragDrop", panel, drop)
+        Dim loaded As Integer = CType(Member(shop, "cargoPlans")("ID0"), StatBlock3).SecondValue
+        ChooseCrew(shop)
+        Answering(shop, "cMSG", "cMSG_Closed", Sub() Handle(shop, "MenuButton_Click", "確定"))
+        Assert.Equal(loaded, Screens.TradeGoods.GetShipSummaryList()("ID0").Rarity)
+    End Sub
+
     <Fact>
     Public Sub ConsumingARecoveryItemRaisesActionPointsAndLowersItsCount()
         NewGameOnForm(7)
