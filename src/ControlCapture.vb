@@ -531,8 +531,8 @@ Module ControlCapture
         Private Sub OKEnable(sender As Object, e As EventArgs) Handles cText.TextChanged
             If cText.Text <> "" Then
                 ' Counts characters; with maxLength 10, an 11-character entry clears the result
-                ' and disables OK.
-                If cText.Text.Count <= maxLength Then
+                ' and disables OK, as does a pasted entry holding one of the six rejected characters.
+                If cText.Text.Count <= maxLength AndAlso cText.Text.IndexOfAny("/:;.\,".ToCharArray()) < 0 Then
                     lblOK.Enabled = True
                     selectOrg = cText.Text
                 Else

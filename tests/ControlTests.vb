@@ -97,4 +97,20 @@ Public Class ControlTests
         Assert.Equal({"5 True", "5 False"}, got)
         Assert.Equal(5, slider.Value)
     End Sub
+
+    ' The name box: a pasted name holding the save's separator "/" leaves OK off; a plain name
+    ' turns it on.
+    <Fact>
+    Public Sub ANameHoldingTheSavesSeparatorIsNotTaken()
+        Dim form As New Form With {.Size = New Size(1120, 630)}
+        form.Show()
+        Dim dialog As New ControlCapture.DialogOverlay(form, New Point(240, 75), New Size(640, 480), New Bitmap(1120, 630))
+        dialog.ShowMessage("名前を入力してください", True, True, 10, "")
+        Dim box As TextBox = CType(Member(dialog, "cText"), TextBox)
+        box.Text = "ルーク/1"
+        Assert.False(CType(Member(dialog, "lblOK"), Label).Enabled)
+        box.Text = "ルーク"
+        Assert.True(CType(Member(dialog, "lblOK"), Label).Enabled)
+        form.Dispose()
+    End Sub
 End Class
