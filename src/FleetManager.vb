@@ -1977,7 +1977,7 @@ Public Class FleetManager
             Dim ship As PlayerStats = ownedShips("ID" & shipId)
             Dim oldSlot As Integer = ship.Mana
             ownedShips.Remove("ID" & shipId)
-            If oldSlot < 5 Then
+            If oldSlot <= 5 Then
                 For Each other As PlayerStats In ownedShips
                     With other
                         If .Mana > oldSlot AndAlso .Mana <= 5 Then

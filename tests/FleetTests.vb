@@ -37,6 +37,22 @@ Public Class FleetTests
         Assert.Equal(0, fleet.GetFleetCount())
     End Sub
 
+    ' Selling the ship in the fleet's last slot leaves the ships in port in port.
+    <Fact>
+    Public Sub SellingTheLastFleetShipKeepsThePortShipsInPort()
+        Dim fleet As FleetManager = NewFleet()
+        Dim ids As New List(Of Integer)
+        For slot As Integer = 0 To 6
+            Dim ship As PlayerStats = fleet.CreateRecruit(1, slot)
+            fleet.AddShip(ship)
+            ship.Mana = slot
+            ids.Add(ship.Strength)
+        Next
+        fleet.SetShipOwned(ids(5))
+        Assert.Equal(5, fleet.GetFleetCount())
+        Assert.Equal(1, fleet.CountShipsInPort())
+    End Sub
+
     ' 買収 and the dock's expansion, and the repairs done at the dock that level its shipyard.
     <Fact>
     Public Sub DockIsBoughtExpandedAndLevelledByRepairs()
