@@ -293,7 +293,7 @@ Public Class FleetManager
             With DirectCast(item, StatBlock)
                 If .Health = pirateId Then
                     Dim identified As Boolean = False
-                    If .Score >= .Stamina * 100 Then
+                    If .Score >= Math.Min(.Stamina * 100, GetPirateMaxHp(.Health)) Then
                         identified = True
                     End If
                     If Screens.Calendar.HasRequest(GuildManager.RequestKind.PirateHunt, pirateId, 0) = True Then

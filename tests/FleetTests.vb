@@ -93,6 +93,7 @@ Public Class FleetTests
         fleet.SetScouted(pirateId, 0)
         Assert.StartsWith("宝箱 ", fleet.GetPirateRecord(pirateId, "索敵").Value(2))
         Assert.False(fleet.CanScout(pirateId))
+        Assert.DoesNotContain("未判明", fleet.GetPirateImageName(pirateId))
     End Sub
 
     ' A battle's results are counted (a beaten pirate's rank as sea battle points) and, with the
