@@ -614,6 +614,7 @@ Partial Public Class CrewManager
                 Do
                     If GetExperienceForLevel(crew.ReadPrimary(kind)) <= points Then
                         points -= GetExperienceForLevel(crew.ReadPrimary(kind))
+                        crew.WriteSecondary(kind, points)
                         crew.Pulse(kind)
                         gained += 1
                         If hasSkill = False Then

@@ -621,6 +621,7 @@ Public Class GameState
                 If Me.GetLevelCost(levelCell.GetValue) <= ext Then
                     'ちょうどランクアップの時成功
                     ext -= Me.GetLevelCost(Me.levelCell.GetValue)
+                    Me.fameCell.SetValue(ext)
                     Me.levelCell.Increase(1)
                     Me.actionPointCell.Increase(1)
                     result = True

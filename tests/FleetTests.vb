@@ -171,6 +171,9 @@ Public Class FleetTests
         Assert.Equal(1, crew.TrainAbility(2, kind, 1 + crew.GetExperienceForLevel(level + 1) \ 2, learned, False))
         Assert.Equal(level + 1, crew.GetAbilityValue(2, kind, False))
         Assert.Equal((crew.GetExperienceForLevel(level + 1) \ 2) * 100 \ crew.GetExperienceForLevel(level + 1), crew.GetTrainingPercent(2, kind))
+        ' Experience that reaches the level exactly leaves none towards the next.
+        Assert.Equal(1, crew.TrainAbility(2, kind, crew.GetExperienceForLevel(level + 1) - crew.GetExperienceForLevel(level + 1) \ 2, learned, False))
+        Assert.Equal(0, crew.GetTrainingPercent(2, kind))
     End Sub
 
     ' The tavern: a captain who asks for a crew member of some command refuses until one of the

@@ -31,6 +31,17 @@ Public Class GameStateTests
         Assert.Equal(9999999, game.Gold)
     End Sub
 
+    ' Fame that reaches the level's cost exactly levels up and leaves none towards the next level.
+    <Fact>
+    Public Sub FameExactlyAtTheLevelsCostLevelsUpAndLeavesNone()
+        Dim game As New GameState
+        game.StartNewGame(1)
+        game.AddFame(5)
+        Assert.True(game.AddFame(game.GetLevelCost(1) - 5))
+        Assert.Equal(2, game.Level)
+        Assert.Equal(0, game.Fame)
+    End Sub
+
     <Fact>
     Public Sub SaveDataReadsBackIntoAFreshGameState()
         Dim game As New GameState
