@@ -1581,10 +1581,11 @@ Partial Public Class CrewManager
                         Case CrewRole.Strategist : kind = CType(3, DeviceRegisters.RegisterIndex)
                     End Select
 
+                    Dim memberPoints As Integer = points
                     If captainId > 0 AndAlso .Third <> 1 Then
                         Dim command As Integer = GetAbilityValue(captainId, CType(0, DeviceRegisters.RegisterIndex), True, False)
                         Dim gain As Integer = 1 + command \ 10
-                        points += gain
+                        memberPoints += gain
                         Dim captain As DeviceRegisters = crews("ID" & captainId)
                         Dim member As DeviceRegisters = crews("ID" & .Second)
 
@@ -1606,7 +1607,7 @@ Partial Public Class CrewManager
                         End Select
                     End If
 
-                    Dim gained As Integer = TrainAbility(.Second, kind, points, learned, True)
+                    Dim gained As Integer = TrainAbility(.Second, kind, memberPoints, learned, True)
 
                     If gained > 0 Then
                         Dim info As MixedRecord = Screens.ShipItems.GetCrewInfo(.Second)

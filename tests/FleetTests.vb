@@ -176,6 +176,27 @@ Public Class FleetTests
         Assert.Equal(0, crew.GetTrainingPercent(2, kind))
     End Sub
 
+    ' After a voyage each crew member with a role on a ship trains with the captain's command
+    ' bonus once: the gunner trains the same whether or not others before them have roles.
+    <Fact>
+    Public Sub EveryRoleMemberGetsTheCaptainsBonusOnce()
+        LoadData()
+        Dim trained As New List(Of Integer)
+        For Each others As Boolean In {False, True}
+            Dim crew As New CrewManager
+            crew.CreateInitialState(7)
+            crew.SetRoleCrew(0, CrewManager.CrewRole.Captain, 1)
+            If others Then
+                crew.SetRoleCrew(0, CrewManager.CrewRole.Deputy, 3)
+                crew.SetRoleCrew(0, CrewManager.CrewRole.BoardingLeader, 4)
+            End If
+            crew.SetRoleCrew(0, CrewManager.CrewRole.Gunner, 2)
+            crew.ApplyRoleEffects(0, 0)
+            trained.Add(crew.GetAbilityValue(2, 0, False) * 1000 + crew.GetTrainingPercent(2, 0))
+        Next
+        Assert.Equal(trained(0), trained(1))
+    End Sub
+
     ' The tavern: a captain who asks for a crew member of some command refuses until one of the
     ' joined crew has trained that far.
     <Fact>
