@@ -627,6 +627,7 @@ Public Class HarborScreen
                     .Counter0 = 1
                 End With
                 rewards.Add(reward)
+                gold = 9000
             Case 9
                 reward = New TripleSettings("王国見聞録2")
                 With reward

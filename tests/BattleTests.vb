@@ -77,6 +77,29 @@ Public Class BattleTests
         form.Dispose()
     End Sub
 
+    ' A season ended eighth in the guild pays gold between what the seventh and the ninth get.
+    <Fact>
+    Public Sub ASeasonEndedEighthInTheGuildPaysItsGold()
+        TestGame.NewGame(7)
+        Dim form As New Form With {.Size = New Size(1120, 630)}
+        form.Show()
+        Dim harbor As New HarborScreen(form)
+        Dim above As Integer = 0
+        For Each fleet As Nation In CType(Member(Screens.Crew, "fleets"), Collection)
+            fleet.Harvest = 0
+            If fleet.Province = Screens.Calendar.GetCurrentRegionIndex() AndAlso above < 7 Then
+                fleet.Harvest = 100000
+                above += 1
+            End If
+        Next
+        Assert.Equal(8, Screens.Crew.GetGuildRank())
+        Dim gold As Integer = Screens.Game.Gold
+        ' The report waits for 確認, which CloseDialog stands for.
+        Answering(harbor, "waiting", "CloseDialog", Sub() Handle(harbor, "ShowSeasonEnd"))
+        Assert.Equal(gold + 9000, Screens.Game.Gold)
+        form.Dispose()
+    End Sub
+
     <Fact>
     Public Sub AShipSunkInAFullFleetClosesUpTheSlotsBehindIt()
         Screens.Game.StartNewGame(1)
