@@ -373,7 +373,7 @@ Public Class WorldManager
                             End If
                         End If
                         If .Counter3 = 11 Then
-                            If progress > CalcSpotLevelCost(10, spot.Counter4) Then
+                            If progress >= CalcSpotLevelCost(10, spot.Counter4) Then
                                 .Counter3 = 10
                                 .Counter2 = CalcSpotLevelCost(10, spot.Counter4)
                                 levelUp = True

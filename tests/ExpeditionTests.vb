@@ -83,6 +83,18 @@ Public Class ExpeditionTests
         Assert.True(crew.All(Function(id) id > 0 AndAlso Screens.Ships.IsMoodFlagged(id)))
     End Sub
 
+    ' An area at level 10 worked to exactly its cost stays at level 10, fully worked.
+    <Fact>
+    Public Sub AnAreaWorkedToExactlyItsLastCostStaysFinished()
+        NewGame(7)
+        Dim spot As MediumSettings = Screens.Islands.GetSpot(1, 1)
+        spot.Counter3 = 10
+        Dim cost As Integer = Screens.Islands.GetSpotCost(1, 1)
+        Assert.True(Screens.Islands.TryWorkSpot(1, 1, cost, 0))
+        Assert.Equal(10, spot.Counter3)
+        Assert.Equal(cost, spot.Counter2)
+    End Sub
+
     ' 調査 and 発掘 on the region's explored areas: an area whose ruin is not found is not taken for 調査
     ' (the code's message); two crew survey the ruin, and once a floor is surveyed two crew dig
     ' it the next turn. Each run advances the ruin and shows its result.
