@@ -1672,7 +1672,7 @@ Public Class WorldManager
         Dim nearestId As Integer
         nearestId = 1
         Dim nearestDistance As Integer
-        nearestDistance = 0
+        nearestDistance = -1
         Dim places As Collection
         places = Screens.ShipItems.GetIslands()
         Dim place As PairRecord
@@ -1680,7 +1680,7 @@ Public Class WorldManager
             With place
                 Dim distance As Integer
                 distance = Fix(Math.Sqrt(Math.Abs(.Width - posX) ^ 2 + Math.Abs(.Height - posY) ^ 2))
-                If nearestDistance = 0 Or nearestDistance > distance Then
+                If nearestDistance = -1 Or nearestDistance > distance Then
                     nearestDistance = distance
                     nearestId = .Id
                 End If
