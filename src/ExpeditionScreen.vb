@@ -472,8 +472,8 @@ Public Class ExpeditionScreen
             Screens.Game.AddActionPoints((番号 + 1) * 10)
             Screens.DrawHeader(Me.Disp, "探検")
             Screens.DrawActionPoints(Me.APアイテム)
-            Me.枠書換()
             Me.メニュー書き換え()
+            Me.枠書換()
             Me.金額計算()
         End If
     End Sub
@@ -602,8 +602,8 @@ Public Class ExpeditionScreen
         Dim 枠 As Integer = CInt(CType(sender, PictureBox).Tag)
         If Me.選択航海士(枠) > 0 AndAlso e.Button = MouseButtons.Right Then
             Me.選択航海士(枠) = 0
-            Me.枠書換()
             Me.メニュー書き換え()
+            Me.枠書換()
             Me.金額計算()
             Me.詳細.Visible = False
         End If

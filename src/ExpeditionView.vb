@@ -643,8 +643,8 @@ Partial Public Class ExpeditionView
       '再描画する
       Screens.DrawHeader(Display, "探検")
       Screens.DrawActionPoints(cSmallMsg)
-      lDisplay()
       lSetList()
+      lDisplay()
       RefreshInfoBar()
     End If
   End Sub
@@ -906,8 +906,8 @@ Partial Public Class ExpeditionView
         '右クリックで枠から外す
         AssignedSlots(cID) = 0
 
-        lDisplay()
         lSetList()
+        lDisplay()
         RefreshInfoBar()
         cBar.Visible = False
       End If

@@ -1423,8 +1423,8 @@ Public Class PortShopForm
 
             Screens.DrawHeader(Me.Disp, "商店街")
             Screens.DrawActionPoints(Me.apItemIcons)
-            Me.DrawCrewSlots()
             Me.LoadCrewList()
+            Me.DrawCrewSlots()
             If Me.currentMode = "交易" Then
                 Me.UpdateTradeStatus()
 
@@ -1788,8 +1788,8 @@ Public Class PortShopForm
         If Me.slotCrewIds(n6) > 0 Then
             If e.Button = Windows.Forms.MouseButtons.Right Then
                 Me.slotCrewIds(n6) = 0
-                Me.DrawCrewSlots()
                 Me.LoadCrewList()
+                Me.DrawCrewSlots()
                 If Me.currentMode = "交易" Then
                     Me.UpdateTradeStatus()
 

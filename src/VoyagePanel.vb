@@ -1140,8 +1140,8 @@ Partial Public Class VoyagePanel
 
             Screens.DrawHeader(Disp, "商店街")
             Screens.DrawActionPoints(cBtnGd)
-            DispPlayer()
             DispMenPlayer()
+            DispPlayer()
 
             Select Case MSelect
                 Case "安売り", "流行"
@@ -1339,8 +1339,8 @@ Partial Public Class VoyagePanel
         If PbMember(i) > 0 Then
             If e.Button = MouseButtons.Right Then
                 PbMember(i) = 0
-                DispPlayer()
                 DispMenPlayer()
+                DispPlayer()
                 Select Case MSelect
                     Case "安売り", "流行"
                         DispSaleStatus()

@@ -54,6 +54,23 @@ Public Class ExpeditionTests
         Next
     End Sub
 
+    ' 訓練: taking one of two placed crew off with a right click, or using an action point item,
+    ' leaves the other crew's card shown in its slot.
+    <Fact>
+    Public Sub TheCrewLeftInTheSlotsStayShown()
+        NewGameOnForm(7)
+        Screens.Game.Location = 1
+        Screens.Game.IncrementUpgrade(GameState.UpgradeKind.Training)
+        Dim training As New ExpeditionScreen(Screens.MainForm)
+        training.Begin()
+        Dim list As GraphicalGridControl = CType(Member(training, "cList"), GraphicalGridControl)
+        Dim slots() As PictureBox = CType(Member(training, "航海士枠"), PictureBox())
+        For i As Integer = 0 To 1
+            Handle(training, "航海士枠_DragDrop", slots(i), New DragEventArgs(New DataObject("航海士:" & list.GetCellValueByHeader(0, "ID")), 0, 0, 0, DragDropEffects.Move, DragDropEffects.Move))
+        Next
+        AssertSecondSlotStaysShown(training, slots, "航海士枠_MouseUp", "APアイテム_MouseUp", "APアイテム")
+    End Sub
+
     ' 探検: with no crew the code's reason is kept for 確定; two crew sent to an area work it,
     ' pay its cost, are marked as used and the result is shown.
     <Fact>

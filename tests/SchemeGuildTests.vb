@@ -49,6 +49,19 @@ Public Class SchemeGuildTests
         Assert.False(Screens.Islands.HasPromotion(WorldManager.PromotionKind.Sale, good))
     End Sub
 
+    ' Taking one of two chosen navigators off with a right click, or using an action point item,
+    ' leaves the other navigator's card shown in its slot.
+    <Fact>
+    Public Sub TheNavigatorsLeftInTheSlotsStayShown()
+        NewGameOnForm(5)
+        Screens.Game.IncrementUpgrade(GameState.UpgradeKind.Navigators)
+        Dim panel As New VoyagePanel(Screens.MainForm)
+        panel.StartSale()
+        Handle(panel, "cListSelect", 0, 0)
+        Handle(panel, "cListSelect", 0, 0)
+        AssertSecondSlotStaysShown(panel, CType(Member(panel, "cPlayer"), PictureBox()), "surfaceUp", "btngdMouseUp", "cBtnGd")
+    End Sub
+
     ' A 金貨納品 request taken from the guild's board (確定) is on the 納品 board; delivering for it at
     ' its island pays the gold and adds its GP reward.
     <Fact>

@@ -88,6 +88,30 @@ Module TestGame
         Return count
     End Function
 
+    ' The empty crew frame is drawn red here, so that a slot showing a card can be told from it.
+    Private Function ShowsCard(slot As PictureBox) As Boolean
+        Return CType(slot.Image, Bitmap).GetPixel(28, 28).ToArgb() <> Color.Red.ToArgb()
+    End Function
+
+    ' With crew in the first two slots, takes the first off with a right click (slotUp) and then
+    ' uses an action point item (itemUp on the first of the icons); the second stays shown.
+    Sub AssertSecondSlotStaysShown(screen As Object, slots() As PictureBox, slotUp As String, itemUp As String, icons As String)
+        Dim blank As New Bitmap(56, 56)
+        Using g As Graphics = Graphics.FromImage(blank)
+            g.Clear(Color.Red)
+        End Using
+        CType(Member(Screens.Images, "images"), Dictionary(Of String, Bitmap))("枠空欄") = blank
+        Handle(screen, slotUp, slots(0), New MouseEventArgs(MouseButtons.Right, 1, 0, 0, 0))
+        Assert.False(ShowsCard(slots(0)))
+        Assert.True(ShowsCard(slots(1)))
+
+        Screens.Ships.AddItem(160)
+        Screens.Game.ConsumeActionPoints(10)
+        Handle(screen, itemUp, CType(Member(screen, icons), PictureBox())(0), New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+        Assert.Equal(0, Screens.Ships.GetItemCount(160))
+        Assert.True(ShowsCard(slots(1)))
+    End Sub
+
     Sub NewGame(ByVal seed As Integer)
         LoadData()
         MainWindow.SetUpNewGame("テスト", 2, seed)

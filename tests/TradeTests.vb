@@ -73,6 +73,20 @@ Public Class TradeTests
         Assert.Equal(loaded, Screens.TradeGoods.GetShipSummaryList()("ID0").Rarity)
     End Sub
 
+    ' Taking one of two chosen crew off with a right click, or using an action point item, leaves
+    ' the other crew's card shown in its slot.
+    <Fact>
+    Public Sub TheCrewLeftInTheSlotsStayShown()
+        NewGameOnForm(7)
+        Screens.Game.Location = 1
+        Screens.Game.IncrementUpgrade(GameState.UpgradeKind.Trade)
+        Dim shop As New PortShopForm(Screens.MainForm)
+        shop.ShowTradeHome()
+        Handle(shop, "cList_RowSelected", 0, 0)
+        Handle(shop, "cList_RowSelected", 0, 0)
+        AssertSecondSlotStaysShown(shop, CType(Member(shop, "crewSlots"), PictureBox()), "CrewSlot_MouseUp", "ApItem_MouseUp", "apItemIcons")
+    End Sub
+
     <Fact>
     Public Sub ConsumingARecoveryItemRaisesActionPointsAndLowersItsCount()
         NewGameOnForm(7)
